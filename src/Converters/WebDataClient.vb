@@ -133,7 +133,7 @@ Namespace Converters
 
                     Try
                         p.ParseText(d.Content, d.Data, nextUrl)
-                    Catch ex As Xml.XmlException
+                    Catch ex As System.Xml.XmlException
                         'Try parse as HTML - result is sometimes a HTML page
                         p = New ParserHTML(parserParameters)
                         p.ParseText(d.Content, d.Data, nextUrl)

@@ -31,6 +31,20 @@ Namespace DbCore
             Return Nothing
         End Function
 
+        ''' <summary>
+        ''' Single-key form of the list overload, e.g. GetStringValue(s, "Data Source=").
+        ''' </summary>
+        Friend Shared Function GetStringValue(connectionString As String, term As String) As String
+            Return GetStringValue(connectionString, New String() {term})
+        End Function
+
+        ''' <summary>
+        ''' Single-key form of the list overload, e.g. GetNullableInteger(s, "Version=").
+        ''' </summary>
+        Friend Shared Function GetNullableInteger(connectionString As String, term As String) As Integer?
+            Return GetNullableInteger(connectionString, New String() {term})
+        End Function
+
         Friend Shared Function GetNullableInteger(connectionString As String, terms As IList(Of String)) As Integer?
             If String.IsNullOrEmpty(connectionString) Then
                 Return New Integer?()

@@ -57,7 +57,7 @@ Namespace DbCore
         Friend Function AddDataType(dataType As String, excelType As DbExcelType, dbType As DbTypeEx,
                                     dataTypeNameFormat As String, selectFieldFormat As String,
                                     isWhereSuitable As Boolean, sqlValueFormat As String,
-                                    toStringFormat As String) As DbDataTypeProperties
+                                    Optional toStringFormat As String = Nothing) As DbDataTypeProperties
             Dim dataTypeProperty = GetAddedDataType(dataType, excelType, dbType,
                                     dataTypeNameFormat, selectFieldFormat, isWhereSuitable, sqlValueFormat,
                                     toStringFormat, Nothing, Nothing)

@@ -105,6 +105,13 @@ Namespace DbCore
 			End If
 		End Sub
 
+		''' <summary>
+		''' Stores SQL code as the query object, so its type is code.
+		''' </summary>
+		Friend Sub SetQueryObject(ByVal schema As String, ByVal name As String, ByVal code As String)
+			SetQueryObject(schema, name, code, DbObjectTypeKindExtensions.Name(DbObjectTypeKind.Code))
+		End Sub
+
 		Private Sub IDbObjectInfo_SetQueryObject(ByVal schema As String, ByVal name As String, ByVal code As String, ByVal typeName As String) Implements IDbObjectInfo.SetQueryObject
 			Me.SetQueryObject(schema, name, code, typeName)
 		End Sub
@@ -152,7 +159,7 @@ Namespace DbCore
 		''' <summary>
 		''' Gets the type of the query object
 		''' </summary>
-		Friend ReadOnly Property ObjectType As DbObjectType
+		Friend ReadOnly Property ObjectType As DbObjectType Implements IDbObjectInfo.ObjectType
 			Get
 				Return _ObjectType
 			End Get

@@ -20,15 +20,15 @@ Namespace DbCore
         ''' </summary>
         Private Shared ReadOnly ServerTypeNames() As String = New String() {"NotInitialized",
             "Unknown", "SqlServer", "PostgreSQL", "MySQL", "Oracle", "DB2", "NuoDB", "Snowflake", "SqlServerCE",
-            "SQLite", "OData", "DBGate", "Text", "DBF", "FoxPro", "Excel", "CSV"}
+            "SQLite", "OData", "DBGate", "Text", "DBF", "FoxPro", "Excel", "CSV", "Access"}
 
 #Region " Server Factory "
 
         ''' <summary>
-        ''' Holds 18 slots, indices 0 to 17, one per entry in ServerTypeNames. A DbServerType value
-        ''' above 17 makes GetServer throw IndexOutOfRangeException.
+        ''' Holds 19 slots, indices 0 to 18, one per entry in ServerTypeNames. A DbServerType value
+        ''' above 18 makes GetServer throw IndexOutOfRangeException.
         ''' </summary>
-        Private Shared ReadOnly Servers(17) As DbServer
+        Private Shared ReadOnly Servers(18) As DbServer
         Private Shared ReadOnly GetServerLock As New Object()
 
         Friend Shared Function GetServer(serverType As DbServerType) As DbServer

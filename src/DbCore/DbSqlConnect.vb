@@ -228,7 +228,7 @@ Friend NotInheritable Class DbSqlConnect
                                query As String, commandProcessor As DbCommandProcessor(Of T), dataReaderProcessor As DbDataReaderProcessor(Of T),
                                ByRef context As T, infoMessageHandler As EventHandler(Of DbInfoMessageEventArgs),
                                ByRef encrypt As Boolean, ByRef trustServerCertificate As Boolean,
-                               inTransaction As Boolean?)
+                               Optional inTransaction As Boolean? = Nothing)
         If String.IsNullOrEmpty(connectionString) Then
             DbLastExecuteStatus.LastStatus = DbExecuteStatus.EmptyConnectionString
             DbLastExecuteStatus.LastMessage = "Empty Connection String"

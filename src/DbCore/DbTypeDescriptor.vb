@@ -57,7 +57,25 @@ Namespace DbCore
         Friend NativeDbTypePropertyName As String
         Friend NativeDbType As Integer
 
+        ''' <summary>
+        ''' One of SpecialCases, set by the descriptors whose values need handling of their own.
+        ''' </summary>
         Friend SpecialCase As Integer
+
+        ''' <summary>
+        ''' The values of SpecialCase.
+        ''' </summary>
+        Friend Enum SpecialCases
+            None = 0
+            ''' <summary>SQLite date and datetime, which the server stores as text or numbers.</summary>
+            [Date] = 1
+            ''' <summary>SQL Server geography and geometry, read as well-known text.</summary>
+            Geo = 2
+            ''' <summary>SQL Server hierarchyid, read as text.</summary>
+            HierarchyId = 3
+            ''' <summary>PostgreSQL timestamp with time zone.</summary>
+            Timestamptz = 4
+        End Enum
 
         ''' <summary>
         ''' SkipSelect blocks every provider. The ODBC and OLE DB flags can only add a block, never

@@ -74,6 +74,11 @@ Namespace DbCore
         ''' <param name="objectInfo">The object to copy from</param>
         Sub CopyFromObjectInfo(objectInfo As IDbObjectInfo)
 
+        ''' <summary>
+        ''' Gets the type of the object (table, view, routine or code)
+        ''' </summary>
+        ReadOnly Property ObjectType As DbObjectType
+
     End Interface
 
 
@@ -280,6 +285,30 @@ Namespace DbCore
         Property SkipSelect As Boolean
 
         Property DoNotSave As Boolean
+
+        ''' <summary>
+        ''' The members below are read-only here because the query builders only read them; a
+        ''' class may still implement them with read/write properties.
+        ''' </summary>
+        ReadOnly Property DataTypeProperties As DbDataTypeProperties
+
+        ReadOnly Property IsPrimaryKey As Boolean
+
+        ReadOnly Property IsIdentity As Boolean
+
+        ReadOnly Property IsNullable As Boolean
+
+        ReadOnly Property IsComputed As Boolean
+
+        ReadOnly Property IsUnique As Boolean
+
+        ReadOnly Property ColumnDefault As String
+
+        ''' <summary>
+        ''' The name matched against the source columns and values. DbQueryBuilderParameter binds by
+        ''' it, so it must not be Nothing: return Name when the source has no other name.
+        ''' </summary>
+        ReadOnly Property SourceName As String
 
     End Interface
 

@@ -319,7 +319,7 @@ Namespace QueryBuilders
                             sb.Append(DbSqlValueHelper.FormatSqlValue(exp.Value2, field.DataTypeProperties, True))
                         Case DbExpressionType.Array
                             sb.Append(" IN (")
-                            For Each val In exp.Values
+                            For Each val As Object In exp.Values
                                 ' Null array items are left out of the IN list. The trailing comma
                                 ' is then removed.
                                 If val IsNot Nothing Then

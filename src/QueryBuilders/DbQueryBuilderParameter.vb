@@ -45,7 +45,7 @@ Friend Class DbQueryBuilderParameter
 
     Friend Sub New(ByVal server As DbServer,
             ByVal name As String)
-        Me.New(server, name, Nothing)
+        Me.New(server, name, CStr(Nothing))
     End Sub
 
     Friend Sub New(ByVal server As DbServer,

@@ -152,7 +152,8 @@ Namespace QueryBuilders
             End Set
         End Property
 
-        Public Property TotalCount As Integer
+        Public Property TotalCount As Integer _
+            Implements IDbQueryBuilderTable.TotalCount
             Get
                 Return _TotalCount
             End Get
@@ -180,7 +181,8 @@ Namespace QueryBuilders
         ''' </summary>
         ''' <returns>A string containing the file name.</returns>
         ''' <remarks>This member must be set only directly after the declaration of this class. I.e. at time to live.</remarks>
-        Public Property FileName As String
+        Public Property FileName As String _
+            Implements IDbQueryBuilderTable.FileName
 
         ''' <summary>
         ''' The character encoding of the file used to store the query.
@@ -188,7 +190,8 @@ Namespace QueryBuilders
         ''' <returns>An Encoding object.</returns>
         ''' <remarks>If this encoding is not set, UTF8 is used.
         ''' This member must be set only directly after the declaration of this class. I.e. at time to live.</remarks>
-        Public Property Encoding As Text.Encoding
+        Public Property Encoding As Text.Encoding _
+            Implements IDbQueryBuilderTable.Encoding
 
         ''' <summary>
         ''' Indicates whether the cell data must be insert backward.

@@ -349,7 +349,7 @@ Partial Friend Class DbQueryBuilderTableMerge
         End If
     End Sub
 
-    Public Overridable Function GetInsertQuery(ByVal tableData As Object(,), ByVal tableRow As Integer, ByVal row As Integer) As String Implements IDbQueryBuilderRow.GetInsertQuery
+    Public Overridable Function GetInsertQuery(ByVal tableData As Object(,), ByVal tableRow As Integer, ByVal row As Integer) As String Implements IDbQueryBuilderTable.GetInsertQuery
         Dim insertCommand As String = Nothing
         Dim updateCommand As String = Nothing
         GetQueries(tableData, tableRow, insertCommand, updateCommand)

@@ -11,7 +11,7 @@ Namespace WebAuth
     Friend MustInherit Class AuthDataBase
         Implements IAuthData
 
-        Friend ReadOnly Property AuthMethod As HttpAuthenticationMethod
+        Friend ReadOnly Property AuthMethod As HttpAuthenticationMethod Implements IAuthData.AuthMethod
 
         Public Overridable ReadOnly Property DisplayName As String Implements IAuthData.DisplayName
             Get

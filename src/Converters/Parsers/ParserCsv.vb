@@ -14,14 +14,14 @@ Namespace Converters.Parsers
     Friend Class ParserCsv
         Implements IParser
 
-        Friend Property AddRowNum As Boolean?
-        Friend Property RowNumBase As Integer?
-        Friend Property HasRowNum As Boolean?
-        Friend Property FirstRow As Integer?
+        Friend Property AddRowNum As Boolean? Implements IParser.AddRowNum
+        Friend Property RowNumBase As Integer? Implements IParser.RowNumBase
+        Friend Property HasRowNum As Boolean? Implements IParser.HasRowNum
+        Friend Property FirstRow As Integer? Implements IParser.FirstRow
 
-        Friend Property FirstRowHasNames As Boolean?
+        Friend Property FirstRowHasNames As Boolean? Implements IParser.FirstRowHasNames
 
-        Friend Property DataCleaned As Boolean
+        Friend Property DataCleaned As Boolean Implements IParser.DataCleaned
 
         Friend Property Unquote As Boolean = True
         Friend Property ColumnSeparator As String
@@ -346,7 +346,7 @@ Namespace Converters.Parsers
         ''' <summary>
         ''' Always clears nextUrl.
         ''' </summary>
-        Friend Sub GetNextUrl(ByVal text As String, ByRef nextUrl As String)
+        Friend Sub GetNextUrl(ByVal text As String, ByRef nextUrl As String) Implements IParser.GetNextUrl
             nextUrl = Nothing
         End Sub
     End Class

@@ -13,14 +13,14 @@ Namespace Converters.Parsers
     Friend Class ParserHTML
         Implements IParser
 
-        Friend Property AddRowNum As Boolean?
-        Friend Property RowNumBase As Integer?
-        Friend Property HasRowNum As Boolean?
-        Friend Property FirstRow As Integer?
+        Friend Property AddRowNum As Boolean? Implements IParser.AddRowNum
+        Friend Property RowNumBase As Integer? Implements IParser.RowNumBase
+        Friend Property HasRowNum As Boolean? Implements IParser.HasRowNum
+        Friend Property FirstRow As Integer? Implements IParser.FirstRow
 
-        Friend Property FirstRowHasNames As Boolean?
+        Friend Property FirstRowHasNames As Boolean? Implements IParser.FirstRowHasNames
 
-        Friend Property DataCleaned As Boolean
+        Friend Property DataCleaned As Boolean Implements IParser.DataCleaned
 
         Friend Property RootPath As String
         Friend Property TableIndexes As Integer()
@@ -95,7 +95,7 @@ Namespace Converters.Parsers
             nextUrl = Nothing
         End Sub
 
-        Friend Sub GetNextUrl(ByVal text As String, ByRef nextUrl As String)
+        Friend Sub GetNextUrl(ByVal text As String, ByRef nextUrl As String) Implements IParser.GetNextUrl
             ' On entry nextUrl holds the current page URL. It is copied because the call
             ' overwrites nextUrl.
             Dim url As String = nextUrl

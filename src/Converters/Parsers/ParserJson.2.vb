@@ -187,12 +187,12 @@ Namespace Converters.Parsers
     Friend Class ParserText
         Implements IParser
 
-        Friend Property AddRowNum As Boolean?
-        Friend Property RowNumBase As Integer?
-        Friend Property HasRowNum As Boolean?
-        Friend Property FirstRow As Integer?
-        Friend Property FirstRowHasNames As Boolean?
-        Friend Property DataCleaned As Boolean
+        Friend Property AddRowNum As Boolean? Implements IParser.AddRowNum
+        Friend Property RowNumBase As Integer? Implements IParser.RowNumBase
+        Friend Property HasRowNum As Boolean? Implements IParser.HasRowNum
+        Friend Property FirstRow As Integer? Implements IParser.FirstRow
+        Friend Property FirstRowHasNames As Boolean? Implements IParser.FirstRowHasNames
+        Friend Property DataCleaned As Boolean Implements IParser.DataCleaned
 
         Friend Sub New(ByVal parserParameters As IDictionary(Of String, Object))
             ParserUtils.SetParserValues(parserParameters, Me)
@@ -442,7 +442,7 @@ Namespace Converters.Parsers
             FillArray(lines, columns, arr)
         End Sub
 
-        Friend Sub GetNextUrl(ByVal text As String, ByRef nextUrl As String)
+        Friend Sub GetNextUrl(ByVal text As String, ByRef nextUrl As String) Implements IParser.GetNextUrl
             nextUrl = Nothing
         End Sub
 

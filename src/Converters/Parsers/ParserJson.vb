@@ -27,13 +27,13 @@ Friend NotInheritable Class ParserJson
 
 #Region "Properties"
 
-    Friend Property AddRowNum As Boolean?
-    Friend Property RowNumBase As Integer?
+    Friend Property AddRowNum As Boolean? Implements IParser.AddRowNum
+    Friend Property RowNumBase As Integer? Implements IParser.RowNumBase
 
-    Friend Property HasRowNum As Boolean?
-    Friend Property FirstRow As Integer?
-    Friend Property FirstRowHasNames As Boolean?
-    Friend Property DataCleaned As Boolean
+    Friend Property HasRowNum As Boolean? Implements IParser.HasRowNum
+    Friend Property FirstRow As Integer? Implements IParser.FirstRow
+    Friend Property FirstRowHasNames As Boolean? Implements IParser.FirstRowHasNames
+    Friend Property DataCleaned As Boolean Implements IParser.DataCleaned
 
     Public Property RootPath As String
     Public Property SkippedNodes As String
@@ -905,7 +905,8 @@ Friend NotInheritable Class ParserJson
         ' Next URL priority: a "__next" column, then the first collected link, then the special
         ' formats, and finally ParserUtils.GetNextPageUrl on the current URL.
         If Not String.IsNullOrEmpty(nextUrlColumn) Then
-            Return CStr(metadata(nextUrlColumn).LastValue)
+            ' LastValue is raw JSON text, so the quotes are taken off.
+            Return CStr(GetJsonTypedValue(CStr(metadata(nextUrlColumn).LastValue)))
         ElseIf nextLinks.Count > 0 Then
             Return nextLinks(0)
         End If
@@ -919,7 +920,7 @@ Friend NotInheritable Class ParserJson
     ''' <summary>
     ''' nextUrl holds the current URL on entry. With empty text it is left unchanged.
     ''' </summary>
-    Friend Sub GetNextUrl(ByVal text As String, ByRef nextUrl As String)
+    Friend Sub GetNextUrl(ByVal text As String, ByRef nextUrl As String) Implements IParser.GetNextUrl
         If String.IsNullOrEmpty(text) Then
             Return
         End If

@@ -13,13 +13,13 @@ Namespace Converters.Parsers
         ' Parser Data
         Private ReadOnly ParserData As XML.ParserMetadata
 
-        Friend Property AddRowNum As Boolean?
-        Friend Property RowNumBase As Integer?
+        Friend Property AddRowNum As Boolean? Implements IParser.AddRowNum
+        Friend Property RowNumBase As Integer? Implements IParser.RowNumBase
 
-        Friend Property HasRowNum As Boolean?
-        Friend Property FirstRow As Integer?
-        Friend Property FirstRowHasNames As Boolean?
-        Friend Property DataCleaned As Boolean
+        Friend Property HasRowNum As Boolean? Implements IParser.HasRowNum
+        Friend Property FirstRow As Integer? Implements IParser.FirstRow
+        Friend Property FirstRowHasNames As Boolean? Implements IParser.FirstRowHasNames
+        Friend Property DataCleaned As Boolean Implements IParser.DataCleaned
 
         ' XML Parameters
         Friend ReadOnly Property RootPath As String
@@ -827,7 +827,7 @@ Namespace Converters.Parsers
             Return value1.TrimEnd & " " & value2.Trim
         End Function
 
-        Friend Sub GetNextUrl(ByVal text As String, ByRef nextUrl As String)
+        Friend Sub GetNextUrl(ByVal text As String, ByRef nextUrl As String) Implements IParser.GetNextUrl
             Dim reader As StringReader = Nothing
             Dim xmlReader As XmlReader = Nothing
 

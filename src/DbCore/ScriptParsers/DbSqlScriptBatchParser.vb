@@ -15,9 +15,9 @@ Namespace DbCore.ScriptParsers
 		Public Sub New(script As String, terminator As String, nameDelimiters() As Char)
 			Me.Script = script
 			Me.Terminator = terminator
-			' These are the characters the scanner stops at: quote, dash, CR, LF and the given
-			' name delimiters. A closing "]" is seen only if it is in nameDelimiters.
-			Dim builder As New StringBuilder("'-" & vbCrLf)
+			' These are the characters the scanner stops at: quote, dash, slash, CR, LF and the
+			' given name delimiters. A closing "]" is seen only if it is in nameDelimiters.
+			Dim builder As New StringBuilder("'-/" & vbCrLf)
 			For Each c In nameDelimiters
 				builder.Append(c)
 			Next
@@ -71,6 +71,15 @@ Namespace DbCore.ScriptParsers
 											If found < 0 Then Exit Do
 											If found < LastCharIndex AndAlso Script(found + 1) = vbLf Then found += 1
 										End If
+									Case "/"
+										' A block comment is skipped whole, so quotes and
+										' terminators inside it count for nothing. Unclosed, it
+										' runs to the end of the script.
+										If found < LastCharIndex AndAlso Script(found + 1) = "*"c Then
+											found = Script.IndexOf("*/", found + 2, StringComparison.Ordinal)
+											If found < 0 Then Exit Do
+											found += 1
+										End If
 									Case Else
 
 										' An empty line at the start of a batch. With ";" it
@@ -88,17 +97,19 @@ Namespace DbCore.ScriptParsers
 											End If
 											lastCutoff = found + 1
 										ElseIf found - TerminatorLength >= lastCutoff Then
-											' The terminator counts only directly before the
-											' break. For example, "SELECT 1;\r\nSELECT 2" returns
-											' "SELECT 1" and resumes at index 11.
-											If String.Equals(Script.Substring(found - TerminatorLength, TerminatorLength), Terminator, ComparisonType) Then
+											' The terminator counts only at the end of a line,
+											' trailing blanks aside. For example,
+											' "SELECT 1;\r\nSELECT 2" returns "SELECT 1" and resumes
+											' at index 11.
+											Dim lineEnd = TrimmedLineEnd(found, lastCutoff)
+											If IsTerminatorAt(lineEnd, lastCutoff) Then
 												If found < LastCharIndex AndAlso Script(found + 1) = vbLf Then 'support windows cr+lf line breaks
 													Current = found + 2
 												Else
 													Current = found + 1
 												End If
 
-												Return Script.Substring(lastCutoff, found - TerminatorLength - lastCutoff)
+												Return Script.Substring(lastCutoff, lineEnd - TerminatorLength - lastCutoff)
 											End If
 											' A leading line of at most five characters that trims
 											' to GO is dropped from the batch.
@@ -118,12 +129,34 @@ Namespace DbCore.ScriptParsers
 
 			If Current >= LastCharIndex Then Return Nothing
 			' The rest of the script becomes the last command, and the next call returns Nothing.
-			' A remainder that trims to GO also gives Nothing.
+			' A terminator ending the script is cut off, and a remainder that trims to GO gives
+			' Nothing.
 			Current = LastCharIndex + 1
-			If Not (LastCharIndex - TerminatorLength >= lastCutoff AndAlso String.Equals(Script.Substring(LastCharIndex - TerminatorLength, TerminatorLength), Terminator, ComparisonType)) OrElse Script(LastCharIndex) = "'"c Then
+			Dim scriptEnd = TrimmedLineEnd(LastCharIndex + 1, lastCutoff)
+			If Not IsTerminatorAt(scriptEnd, lastCutoff) OrElse Script(LastCharIndex) = "'"c Then
 				Return If(String.Equals(Script.Substring(lastCutoff).Trim, "GO", StringComparison.OrdinalIgnoreCase), Nothing, Script.Substring(lastCutoff))
 			End If
-			Return Script.Substring(lastCutoff, LastCharIndex - TerminatorLength - lastCutoff)
+			Return Script.Substring(lastCutoff, scriptEnd - TerminatorLength - lastCutoff)
+		End Function
+
+		''' <summary> Index just after the last character before lineBreak that is not a space or tab, never below lastCutoff </summary>
+		Private Function TrimmedLineEnd(lineBreak As Integer, lastCutoff As Integer) As Integer
+			Dim lineEnd = lineBreak
+			Do While lineEnd > lastCutoff AndAlso (Script(lineEnd - 1) = " "c OrElse Script(lineEnd - 1) = vbTab)
+				lineEnd -= 1
+			Loop
+			Return lineEnd
+		End Function
+
+		''' <summary> True if the terminator ends at lineEnd. A word terminator such as GO must also stand alone on its line, so "SELECT * FROM LOGO" is not cut. </summary>
+		Private Function IsTerminatorAt(lineEnd As Integer, lastCutoff As Integer) As Boolean
+			Dim start = lineEnd - TerminatorLength
+			If start < lastCutoff OrElse Not String.Equals(Script.Substring(start, TerminatorLength), Terminator, ComparisonType) Then Return False
+			If IsSemicolonTerminator Then Return True
+			Do While start > lastCutoff AndAlso (Script(start - 1) = " "c OrElse Script(start - 1) = vbTab)
+				start -= 1
+			Loop
+			Return start = lastCutoff OrElse Script(start - 1) = vbCr OrElse Script(start - 1) = vbLf
 		End Function
 	End Class
 End Namespace

@@ -594,6 +594,11 @@ Namespace Converters.Parsers
         Unknown = 0
 
         ''' <summary>
+        ''' Not set yet (the name the type detection reads)
+        ''' </summary>
+        UnknownType = Unknown
+
+        ''' <summary>
         ''' String value
         ''' </summary>
         StringType
@@ -672,6 +677,11 @@ Namespace Converters.Parsers.XML
         Unknown
 
         ''' <summary>
+        ''' The value a column starts with, before its type is detected
+        ''' </summary>
+        DefaultType = Unknown
+
+        ''' <summary>
         ''' Indicates that the data type is string
         ''' </summary>
         StringType
@@ -735,6 +745,41 @@ Namespace Converters.Parsers
         ''' Gets the roots found in the text
         ''' </summary>
         Function GetRoots(text As String) As String
+
+        ''' <summary>
+        ''' Gets or sets whether a _RowNum column is added to the output
+        ''' </summary>
+        Property AddRowNum As Boolean?
+
+        ''' <summary>
+        ''' Gets or sets the number given to the first data row
+        ''' </summary>
+        Property RowNumBase As Integer?
+
+        ''' <summary>
+        ''' Gets or sets whether the input already holds a _RowNum column
+        ''' </summary>
+        Property HasRowNum As Boolean?
+
+        ''' <summary>
+        ''' Gets or sets the 1-based input row the data starts at
+        ''' </summary>
+        Property FirstRow As Integer?
+
+        ''' <summary>
+        ''' Gets or sets whether the first row holds the column names
+        ''' </summary>
+        Property FirstRowHasNames As Boolean?
+
+        ''' <summary>
+        ''' Gets or sets whether the parser has already converted the values, so no cleaning is needed
+        ''' </summary>
+        Property DataCleaned As Boolean
+
+        ''' <summary>
+        ''' Finds the url of the next page in the text; nextUrl holds the current url on entry
+        ''' </summary>
+        Sub GetNextUrl(text As String, ByRef nextUrl As String)
 
     End Interface
 
@@ -867,6 +912,10 @@ Namespace DbCore
         ''' Additional types that are unknown
         ''' </summary>
         NotSupported
+
+        ''' <summary>
+        ''' Large binary data that is not written back as a value. </summary>
+        Blob
     End Enum
 
     ''' <summary>
@@ -965,6 +1014,8 @@ Namespace DbCore
         Dsn = 5
         Web = 6
         Text = 7
+        NativeClient = 8
+        OdbcNative = 9
     End Enum
 
     ''' <summary>
@@ -1054,6 +1105,7 @@ Namespace DbCore
         FoxPro = 15
         Excel = 16
         CSV = 17
+        Access = 18
     End Enum
 
     ''' <summary>
@@ -1111,6 +1163,7 @@ Namespace DbCore
         GeometryPoint = 48
         GeometryPolygon = 49
         NotSupported = 50
+        Unknown = NotSupported
     End Enum
 
 End Namespace

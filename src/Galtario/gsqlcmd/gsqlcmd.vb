@@ -25,7 +25,7 @@ Public NotInheritable Class gsqlcmd
 
         ' Lists only providers that are installed and shown in the connection wizard. An Unknown
         ' server type disables the filter.
-        For Each provider In DbProviders.ProviderList()
+        For Each provider As DbProvider In DbProviders.ProviderList()
             If provider.ShowInConnectionWizard AndAlso provider.Installed Then
                 If server.ServerType = DbServerType.Unknown OrElse server.ServerType = provider.ServerType Then
                     Console.WriteLine(provider.DefaultConnectionString)
@@ -602,7 +602,7 @@ Public NotInheritable Class gsqlcmd
             Case CommandLineParameters.Modes.Download
                 Convert.Download(p)
             Case CommandLineParameters.Modes.Convert
-                Convert.Convert(p)
+                Convert.ConvertData(p)
             Case CommandLineParameters.Modes.Import, CommandLineParameters.Modes.Make
                 Make.MakeCommands(p.Input, p.Output, p)
             Case CommandLineParameters.Modes.GetSchema
@@ -697,6 +697,8 @@ Public NotInheritable Class gsqlcmd
     Public Shared Sub Main()
         Dim parameters As CommandLineParameters = Nothing
         Try
+            ' The code pages that -InputCodePage names come from this provider on .NET.
+            Text.Encoding.RegisterProvider(Text.CodePagesEncodingProvider.Instance)
             Dim args() As String = Environment.GetCommandLineArgs
             parameters = New CommandLineParameters(args)
 

@@ -1,17 +1,10 @@
 Namespace Converters.Parsers.XML
 
     ''' <summary>
-    ''' Metadata starts as an empty dictionary; the other fields start at zero, False or Nothing.
+    ''' The XML parse state over XML columns; all its fields come from ParserMetadataBase.
     ''' </summary>
     Friend Class ParserMetadata
-        Friend Metadata As New Dictionary(Of String, ColumnData)
-        Friend NextUrlColumn As String
-        Friend ColumnCount As Integer
-        Friend RowCount As Integer
-        Friend StartRow As Integer
-        Friend AddRowNum As Boolean
-        Friend NumOffset As Integer
-        Friend FirstCol As Integer
+        Inherits ParserMetadataBase(Of ColumnData)
     End Class
 
 End Namespace
