@@ -10,18 +10,14 @@ Friend NotInheritable Class Program
     Private Sub New()
     End Sub
 
-    ''' <summary>The main project's build output, beside which the provider DLLs lie.</summary>
-    Friend Shared ReadOnly Property Dll As String = FindDll()
+    ''' <summary>The program as the build copies it beside the tests, with the provider DLLs and stand-ins.</summary>
+    Friend Shared ReadOnly Property Dll As String = Path.Combine(AppContext.BaseDirectory, "gsqlcmd.dll")
 
-    Private Shared Function FindDll() As String
-        ' The test assembly lies in tests/GaltarioData.Tests/bin/<Configuration>/net10.0.
-        Dim dir = New DirectoryInfo(AppContext.BaseDirectory)
-        Dim configuration = dir.Parent.Name
-        Do Until File.Exists(Path.Combine(dir.FullName, "src", "GaltarioData.vbproj"))
-            dir = dir.Parent
-        Loop
-        Return Path.Combine(dir.FullName, "src", "bin", configuration, "net10.0", "gsqlcmd.dll")
-    End Function
+    ''' <summary>The MariaDB test database that .ci/run starts on 127.0.0.1.</summary>
+    Friend Const MariaDb As String = "MySqlConnector;Server=127.0.0.1;Database=gsqltest;User ID=gsqltest;Password=gsqltest"
+
+    ''' <summary>The PostgreSQL test database that .ci/run starts on 127.0.0.1.</summary>
+    Friend Const PostgreSql As String = "Npgsql;Host=127.0.0.1;Database=gsqltest;Username=gsqltest;Password=gsqltest"
 
     ''' <summary>A new empty folder to run in.</summary>
     Friend Shared Function NewFolder() As String
@@ -40,6 +36,8 @@ Friend NotInheritable Class Program
             .UseShellExecute = False,
             .StandardOutputEncoding = Encoding.UTF8
         }
+        ' The user's configuration folder is the run's own, so no run sees another's connections.
+        info.Environment("XDG_CONFIG_HOME") = Path.Combine(info.WorkingDirectory, ".config")
         info.ArgumentList.Add(Dll)
         For Each a In args
             info.ArgumentList.Add(a)

@@ -100,8 +100,9 @@ Friend Class DataReaderToFileConverter
             ' Path.Combine returns the second part when it is rooted, and names may contain "..".
             ' Rows that resolve outside Directory are skipped and do not count toward Limit.
             If Not IsInsideDirectory(Me.Directory, fileName) Then Continue Do
-            ' An existing file with the same name is overwritten.
-            File.WriteAllText(fileName, content, Me.OutputEncoding)
+            ' An existing file with the same name is overwritten. Without an output encoding the
+            ' file is UTF-8 without a BOM, as the other converters write it.
+            File.WriteAllText(fileName, content, If(Me.OutputEncoding, New UTF8Encoding(False)))
             rowCount += 1
             ' Limit counts files written, not rows read.
             If Me.Limit > 0 AndAlso rowCount >= Me.Limit Then Exit Do
