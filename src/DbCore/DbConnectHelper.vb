@@ -1083,6 +1083,9 @@ FoundName:
                     command = If(fieldInfo Is Nothing, Nothing, fieldInfo.GetValue(reader))
 
                 Case "Npgsql.NpgsqlDefaultDataReader", "Npgsql.NpgsqlDataReader"
+                    ' Npgsql names the column type, so a plain value, as of "SELECT count(*)", is
+                    ' not taken for a cursor name.
+                    If Not String.Equals(reader.GetDataTypeName(0), "refcursor", StringComparison.OrdinalIgnoreCase) Then Return False
                     Dim propertyInfo As PropertyInfo = commandType.GetProperty("Command",
                             BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.GetProperty)
                     command = propertyInfo?.GetValue(reader)

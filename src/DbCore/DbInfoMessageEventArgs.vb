@@ -23,13 +23,13 @@ Namespace DbCore
             End If
             Try
                 Select Case eventArgs.GetType.ToString
-                    Case "MySql.Data.MySqlClient.MySqlInfoMessageEventArgs"
-                        ' MySQL reports an array of errors. Each message goes on its own line, so
-                        ' the text ends with a line break.
-                        Dim errors() As Object = DirectCast(CallByName(eventArgs, "errors", CallType.Get), Object())
+                    Case "MySql.Data.MySqlClient.MySqlInfoMessageEventArgs", "MySqlConnector.MySqlInfoMessageEventArgs"
+                        ' MySQL reports a list of errors (an array in MySql.Data). Each message
+                        ' goes on its own line, so the text ends with a line break.
+                        Dim errors As IEnumerable = DirectCast(CallByName(eventArgs, "errors", CallType.Get), IEnumerable)
                         Dim sb As New StringBuilder
-                        For i As Integer = 0 To errors.Length - 1
-                            sb.AppendLine(CStr(CallByName(errors(i), "Message", CallType.Get)))
+                        For Each e As Object In errors
+                            sb.AppendLine(CStr(CallByName(e, "Message", CallType.Get)))
                         Next
                         Message = sb.ToString
                     Case "Npgsql.NpgsqlNoticeEventArgs"
@@ -37,7 +37,7 @@ Namespace DbCore
                         If notice Is Nothing Then
                             Return
                         End If
-                        Message = CStr(CallByName(notice, "Message", CallType.Get))
+                        Message = CStr(CallByName(notice, "MessageText", CallType.Get))
                     Case Else
                         ' Any other arguments type must expose a Message property.
                         Message = CStr(CallByName(eventArgs, "Message", CallType.Get))

@@ -3,44 +3,36 @@ Namespace DbCore
     ''' <summary>
     ''' OData and other web services reached through the web provider. The service URL takes the
     ''' place of server and database, queries are URLs rather than SQL, and parameters are written
-    ''' as {name} or {name=value} in the URL.
+    ''' as {name} or {name=value} in the URL. The text provider shares these settings.
     ''' </summary>
     Friend Class DbServerOData
         Inherits DbServer
 
         Friend Sub New()
-            MyBase.New(DbServerType.OData)
+            Me.New(DbServerType.OData)
             Name = "OData"
             DefaultProvider = DbProviders.NetProviderNames.GaltarioDataWeb
+            ' Windows authentication is offered, but a service is anonymous unless told otherwise.
+            IsIntegratedSecurityByDefault = False
+            IsPasswordRequired = False
+        End Sub
+
+        ''' <summary>
+        ''' Takes the type so that DbServerText can share these settings under its own type.
+        ''' </summary>
+        Protected Sub New(serverType As DbServerType)
+            MyBase.New(serverType)
             IsServerSupported = False
             IsServerRequired = False
-            IsServerNameCaseSensitive = False
             IsDatabaseSupported = False
-            IsDatabaseDiscoverable = False
-            ' Windows authentication is offered, but a service is anonymous unless told otherwise.
-            IsIntegratedSecuritySupported = True
-            IsIntegratedSecurityByDefault = False
-            IsUserNameSupported = True
-            IsPasswordSupported = True
-            IsPasswordRequired = False
-            IsCommandTimeoutSupported = True
-            IsFolderAsDatabase = False
-            IsFileNameSupported = False
-            FileNameFilter = String.Empty
             IsSqlDB = False
             IsStoredProcedureSupported = False
             IsTransactionSupported = False
-            IsMultiCommandsSupported = False
             IsFrameworkSupported = False
-            IsQueryListSupported = True
             IsSavingChangesSupported = False
             IsSchemaRequired = False
             IsSchemaSupported = False
-            IsDatabaseObjectInUppercase = False
-            IsDatabaseObjectInLowercase = False
-            IsColumnNameInUppercase = False
-            IsColumnNameInLowercase = False
-            ' URL names are not quoted.
+            ' Names are not quoted.
             ObjectNameFormat = "{0}"
             ColumnNameFormat = "{0}"
             CodeParameterFormat = "{{{0}}}"

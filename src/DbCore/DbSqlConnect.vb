@@ -632,7 +632,10 @@ Friend NotInheritable Class DbSqlConnect
                                 Throw
                             End If
                         ElseIf myInfoMessageHandler IsNot Nothing Then
-                            myInfoMessageHandler.InternalInfoMessageHandler(ex.Message)
+                            ' Without a transaction the script goes on; the failure is kept as the
+                            ' last status, so the caller reports it and ends non-zero.
+                            DbSqlException.ProcessException(ex, provider.ProviderType, False,
+                                DbLastExecuteStatus.LastMessage, DbLastExecuteStatus.LastStatus)
                         Else
                             Throw
                         End If

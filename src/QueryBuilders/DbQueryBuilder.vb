@@ -31,9 +31,10 @@ Friend NotInheritable Class DbQueryBuilder
 
     Try
       If objectInfo.ObjectType.IsTableOrView Then
-        Dim tableName As String = server.GetCanonicObject(objectInfo.ObjectSchema, objectInfo.ObjectName)
+        ' Both builders quote the name themselves, so a quoted name would be quoted twice.
+        Dim tableName As String = server.GetQueryObject(objectInfo.ObjectSchema, objectInfo.ObjectName)
         If merge Then
-          builder = New DbQueryBuilderTableMerge(server, tableName, fields, fieldColumns, commandValues, insertIdentity, culture)
+          builder = New DbQueryBuilderTableMerge(server, objectInfo.ObjectSchema, objectInfo.ObjectName, fields, fieldColumns, commandValues, insertIdentity, culture)
         Else
           builder = New DbQueryBuilderTableSave(server, tableName, fields, fieldColumns, Nothing, commandValues, insertIdentity, culture)
           CType(builder, DbQueryBuilderTableSave).InsertNulls = insertNulls

@@ -605,9 +605,9 @@ Namespace QueryBuilders
 					)
 			Else
 				' With one key column or none, no constraint line follows, so the comma that ends
-				' the last column line is removed. It is counted back past a two-character line
-				' break, so the comma sits three characters from the end.
-				sb.Remove(sb.Length - 3, 1)
+				' the last column line is removed. It is counted back past the line break
+				' AppendLine wrote, which is one character on Linux and two on Windows.
+				sb.Remove(sb.Length - Environment.NewLine.Length - 1, 1)
 			End If
 			sb.AppendLine(");")
 			If Not isTableOnly Then

@@ -371,7 +371,8 @@ Namespace QueryBuilders
             If insert Then
                 ' Argument order must match the template placeholders {0} to {4}.
                 insertCommand = String.Format(Globalization.CultureInfo.InvariantCulture, insertCommandFormat, sbS.ToString(), sbInsertFields.ToString(), sbInsertValues.ToString(), sbUpdateWhere.ToString(), tableKey)
-                If Not String.IsNullOrEmpty(updateCommandFormat) AndAlso Not updateWhereIdentity Then
+                ' A row whose update columns are all NULL and not nullable has nothing to set.
+                If Not String.IsNullOrEmpty(updateCommandFormat) AndAlso Not updateWhereIdentity AndAlso sbSet.Length > 0 Then
                     updateCommand = String.Format(Globalization.CultureInfo.InvariantCulture, updateCommandFormat, sbSet.ToString(), sbInsertWhere.ToString())
                 End If
             End If
@@ -516,7 +517,10 @@ Namespace QueryBuilders
                     If sbWhere.Length > 0 Then sbWhere.Append(" AND ")
                     sbWhere.Append(field.SqlName)
                     sbWhere.Append(" = ")
-                    If useTableColumns Then
+                    If useTableColumns AndAlso field.TableColumn < 0 Then
+                        ' A key with no data column takes its given value, as in BuildUpdateQuery.
+                        sbWhere.Append(field.CommonSQLValue)
+                    ElseIf useTableColumns Then
                         If inverseArray Then
                             sbWhere.Append(DbSqlValueHelper.FormatSqlValue(loadedData(field.TableColumn, loadedRow), field.DataTypeProperties, field.IsNullable, culture))
                         Else

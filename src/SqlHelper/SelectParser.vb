@@ -235,6 +235,9 @@ Namespace SqlHelper
             ' name.
             Me.ExpandColumns(arr)
 
+            ' WHERE filters the source rows, so it may name columns that are not selected.
+            ApplyWhereAndOrderBy(arr, Me.Where, Nothing)
+
             Dim positions As New Dictionary(Of String, Integer)(StringComparer.OrdinalIgnoreCase)
 
             For i = 0 To arr.GetUpperBound(0)
@@ -317,7 +320,7 @@ Namespace SqlHelper
                 Next
             Next
 
-            Me.ApplyWhereAndOrderBy(newArr, Me.Where, Me.OrderBy)
+            Me.ApplyWhereAndOrderBy(newArr, Nothing, Me.OrderBy)
 
             arr = newArr
         End Sub

@@ -301,7 +301,8 @@ Namespace WebAuth
 
       'copy result to values
       For Each item In result
-        tokenFields.Add(item.Key)
+        ' valid_to is listed already.
+        If Not tokenFields.Contains(item.Key) Then tokenFields.Add(item.Key)
         ' Response values overwrite existing keys of the same name.
         values(item.Key) = item.Value
       Next

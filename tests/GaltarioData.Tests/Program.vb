@@ -28,6 +28,11 @@ Friend NotInheritable Class Program
 
     ''' <summary>Runs gsqlcmd with the arguments in the folder; returns the exit code and the output.</summary>
     Friend Shared Function Run(folder As String, ParamArray args() As String) As (ExitCode As Integer, Output As String)
+        Return RunDll(Dll, folder, args)
+    End Function
+
+    ''' <summary>Runs a copy of gsqlcmd.dll with the arguments in the folder.</summary>
+    Friend Shared Function RunDll(dllPath As String, folder As String, ParamArray args() As String) As (ExitCode As Integer, Output As String)
         Dim info As New ProcessStartInfo("dotnet") With {
             .WorkingDirectory = If(folder, Path.GetTempPath()),
             .RedirectStandardOutput = True,
@@ -38,7 +43,7 @@ Friend NotInheritable Class Program
         }
         ' The user's configuration folder is the run's own, so no run sees another's connections.
         info.Environment("XDG_CONFIG_HOME") = Path.Combine(info.WorkingDirectory, ".config")
-        info.ArgumentList.Add(Dll)
+        info.ArgumentList.Add(dllPath)
         For Each a In args
             info.ArgumentList.Add(a)
         Next

@@ -576,16 +576,16 @@ Partial Friend NotInheritable Class DataCleaner
                 dateFormat = dateFormats(0)
             Else
                 ' Only the first character of the preferred format is compared, ignoring case.
-                ' "dd/MM/yyyy" picks the first surviving format that starts with "d", including
-                ' the standard "d" and "D" patterns.
+                ' "dd/MM/yyyy" picks the first surviving custom format that starts with "d"; the
+                ' one-letter standard formats ("d" is en-US month first) are names, not patterns.
                 Dim mostConveniendeFormat As String = preferredDateFormat.Substring(0, 1)
+                dateFormat = dateFormats(0)
                 For Each kvp In dateFormats
-                    If String.Equals(kvp.Item2.Substring(0, 1), mostConveniendeFormat, StringComparison.OrdinalIgnoreCase) Then
+                    If kvp.Item2.Length > 1 AndAlso String.Equals(kvp.Item2.Substring(0, 1), mostConveniendeFormat, StringComparison.OrdinalIgnoreCase) Then
                         dateFormat = kvp
-                        Return True
+                        Exit For
                     End If
                 Next
-                dateFormat = dateFormats(0)
             End If
         End If
 

@@ -212,8 +212,9 @@ Namespace Converters.Parsers
             ' The column offset depends on the two flags. AddRowNum False with HasRowNum True
             ' gives -1, which drops the file's row-number column. AddRowNum True with HasRowNum
             ' False gives +1, which adds a new column 0. One extra row is kept when names are
-            ' generated, because the first row then moves to row 1.
-            ReDim arr(firstRowNames.Count - 1 + If(AddRowNum = False, If(HasRowNum, -1, 0), If(HasRowNum = False, 1, 0)), CsvReader.GetRowCount(text, quoteChar) - 1 + If(FirstRowHasNames = False, 1, 0))
+            ' generated, because the first row then moves to row 1; rows skipped by FirstRow are
+            ' left out.
+            ReDim arr(firstRowNames.Count - 1 + If(AddRowNum = False, If(HasRowNum, -1, 0), If(HasRowNum = False, 1, 0)), CsvReader.GetRowCount(text, quoteChar) - If(FirstRow Is Nothing, 1, Math.Max(FirstRow.Value, 1)) + If(FirstRowHasNames = False, 1, 0))
 
             Dim containsQuotes(arr.GetUpperBound(0)) As Boolean
             ' Starting at 1, with offset -1, keeps the file's row-number column out of the table.

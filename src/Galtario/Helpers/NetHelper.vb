@@ -315,6 +315,8 @@ Friend NotInheritable Class NetHelper
                             p.ActualContentLength = p.Content.Length
                         End Using
                     Case DownloadResult.File
+                        ' An error page is not saved as the download: its status tells the failure.
+                        If p.StatusCode >= 400 Then Return
                         p.OutputFileName = p.FileName
 
                         If Not String.IsNullOrEmpty(p.FileName) Then

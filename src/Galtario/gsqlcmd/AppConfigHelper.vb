@@ -41,7 +41,8 @@ Friend NotInheritable Class AppConfigHelper
     ''' </summary>
     ''' <param name="subPath">The folder under the application data folder.</param>
     Friend Shared Function GetUserConfigurationFileName(subPath As String) As String
-        Dim folder As String = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), subPath)
+        ' Not verified: on Linux the folder may not exist yet, and a verified path is then empty.
+        Dim folder As String = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData, Environment.SpecialFolderOption.DoNotVerify), subPath)
         Return IO.Path.Combine(folder, IO.Path.GetFileName(GetConfigurationFileName()))
     End Function
 

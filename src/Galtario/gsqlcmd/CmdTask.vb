@@ -152,7 +152,11 @@ Class CmdTask
             Return {New CmdTask()}
         End If
 
-        Return CmdTaskReader.ReadPositionalTaskFile(inputParam)
+        Dim tasks = CmdTaskReader.ReadPositionalTaskFile(inputParam)
+        ' A query read as a mask that matches no file, such as "...; select * from t", runs as
+        ' the base query.
+        If tasks.Count = 0 AndAlso inputParam = query AndAlso inputParam = BaseQuery Then Return {New CmdTask()}
+        Return tasks
     End Function
 
     Private Shared Function GetDatabaseTaskFile(

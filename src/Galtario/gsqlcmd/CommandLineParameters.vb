@@ -360,6 +360,8 @@ Friend Class CommandLineParameters
     Public Property PostData As String
     ''' <summary>Number of pages to download.</summary>
     Public Property Pages As Integer
+    ''' <summary>A downloaded file keeps the Last-Modified time of the page.</summary>
+    Public Property KeepTimestamp As Boolean
     ''' <summary>Rows of the output; 0 means all (capped for a copy that is not a paid edition).</summary>
     Public Property Limit As Integer
     ''' <summary>Rows skipped before the output starts.</summary>
@@ -518,7 +520,7 @@ Friend Class CommandLineParameters
             If Me._ParserParameters Is Nothing Then
                 Dim d As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
                 For Each name As String In {NameOf(InputSeparator), NameOf(InputDateFormat), NameOf(FirstRow), NameOf(FirstRowHasNames),
-                                            NameOf(Unquote), NameOf(HasRowNum), NameOf(RowNumBase), NameOf(AddRowNum),
+                                            NameOf(FormatFile), NameOf(Unquote), NameOf(HasRowNum), NameOf(RowNumBase), NameOf(AddRowNum),
                                             NameOf(RootPath), NameOf(SkippedNodes), NameOf(KeptNodes), NameOf(AttributedColumns),
                                             NameOf(CollapsedNodes), NameOf(IgnoredTags), NameOf(AsIs), NameOf(RowValues),
                                             NameOf(CapitalLetter), NameOf(ApiResult)}
@@ -573,10 +575,10 @@ Friend Class CommandLineParameters
     Public Property PlaceHolder As String
     ''' <summary>HTML and XML output have no template.</summary>
     Public Property NoTemplate As Boolean
-    ''' <summary>Root element of XML output.</summary>
-    Public Property XmlRoot As String
-    ''' <summary>Row element of XML output.</summary>
-    Public Property XmlRow As String
+    ''' <summary>Root element of XML output; empty writes the rows without one.</summary>
+    Public Property XmlRoot As String = "table"
+    ''' <summary>Row element of XML output; empty writes the cells without one.</summary>
+    Public Property XmlRow As String = "row"
     ''' <summary>Columns the input must have, separated by OutputSeparator.</summary>
     Public Property RequiredColumns As String
 
@@ -721,6 +723,7 @@ Friend Class CommandLineParameters
                 Dim d As New Helpers.DownloadParameters(CStr(Nothing), Helpers.DownloadResult.Auto)
                 d.OutputEncoding = Me.OutputEncoding
                 d.CleanHtml = Me.CleanHtml
+                d.KeepTimestamp = Me.KeepTimestamp
 
                 If Me.AuthData Is Nothing Then Me.CreateAuthData()
                 Dim authData As Galtario.Data.WebAuth.AuthDataBase = Me.AuthData

@@ -178,6 +178,8 @@ Namespace Global.Galtario.gsqlcmd
                         If Not String.IsNullOrEmpty(t.InputFileName) Then
                             Console.WriteLine(My.Resources.NotFound, t.InputFileName)
                         End If
+                        ' As for a missing task file (CmdTaskReader): the run goes on, failed.
+                        Environment.ExitCode = 3
                         Return False
                     End If
 

@@ -219,8 +219,10 @@ Namespace Global.Galtario.gsqlcmd
                 Dim charMaxLength As String = "NULL"
                 Dim precision As String = "NULL"
                 Dim scale As String = "NULL"
-                If columnDefault IsNot Nothing AndAlso TypeOf columnDefault Is String Then
-                    columnDefault = "'" & CStr(columnDefault) & "'"
+                ' The default's SQL text becomes a string literal; no default stays the NULL
+                ' literal.
+                If Not reader.IsDBNull(4) Then
+                    columnDefault = "'" & QuoteName(CStr(columnDefault)) & "'"
                 End If
 
                 primaryKeys += isPrimaryKey

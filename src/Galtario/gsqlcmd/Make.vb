@@ -485,23 +485,25 @@ PreRead:
                 If Not GetBuilder(t, fieldColumns) OrElse Not ConfigureBuilder(t) Then Exit Do
                 Try
                     Dim rowNumber As Integer = 0
-                    ' A single row buffer is reused for every record and passed as row 0, while
-                    ' rowNumber numbers the rows. DBNull is stored as Nothing.
-                    Dim vals(0, reader.FieldCount - 1) As Object
+                    ' Each record gets a one-row buffer whose row index is rowNumber, as a data row
+                    ' has in the array path, so rownum columns count the rows. DBNull is stored as
+                    ' Nothing.
+                    Dim vals As Object(,)
                     Dim currentValues(reader.FieldCount - 1) As Object
                     Do While (reader.Read())
                         drw.GetValues(currentValues)
-                        For c As Integer = 0 To reader.FieldCount - 1
-                            vals(0, c) = If(IsDBNull(currentValues(c)), Nothing, currentValues(c))
-                        Next
                         rowNumber += 1
+                        vals = CType(Array.CreateInstance(GetType(Object), {1, reader.FieldCount}, {rowNumber, 0}), Object(,))
+                        For c As Integer = 0 To reader.FieldCount - 1
+                            vals(rowNumber, c) = If(IsDBNull(currentValues(c)), Nothing, currentValues(c))
+                        Next
                         Select Case t.CommandLineParameters.Commands
                             Case Make.MakeOperations.Update
-                                t.QueryBuilder.UpdateQuery(vals, 0, rowNumber)
+                                t.QueryBuilder.UpdateQuery(vals, rowNumber, rowNumber)
                             Case Make.MakeOperations.Delete
-                                t.QueryBuilder.DeleteQuery(vals, 0, rowNumber)
+                                t.QueryBuilder.DeleteQuery(vals, rowNumber, rowNumber)
                             Case Else
-                                t.QueryBuilder.InsertQuery(vals, 0, rowNumber)
+                                t.QueryBuilder.InsertQuery(vals, rowNumber, rowNumber)
                         End Select
                         ' rowNumber restarts for each result set, so the limit applies per result
                         ' set.

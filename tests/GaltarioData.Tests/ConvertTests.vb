@@ -1,0 +1,131 @@
+Imports System.IO
+Imports Xunit
+
+''' <summary>
+''' The convert jobs: CSV, fixed-width text, JSON, XML and HTML tables in, TXT, CSV and JSON out;
+''' the bare SELECT over a file, show-roots and a missing input file.
+''' </summary>
+Public Class ConvertTests
+
+    ''' <summary>
+    ''' Writes the input into a new folder and converts it to o.txt, o.csv and o.json with the
+    ''' options; returns the three files' texts with LF line ends.
+    ''' </summary>
+    Private Shared Function ConvertToAll(inputName As String, content As String, ParamArray options() As String) As String()
+        Dim folder = Program.NewFolder()
+        File.WriteAllText(Path.Combine(folder, inputName), content)
+        Dim result As New List(Of String)
+        For Each outputName In {"o.txt", "o.csv", "o.json"}
+            Dim args As New List(Of String) From {"convert", inputName, outputName}
+            args.AddRange(options)
+            Dim r = Program.Run(folder, args.ToArray())
+            Assert.True(r.ExitCode = 0, r.Output)
+            result.Add(File.ReadAllText(Path.Combine(folder, outputName)).Replace(vbCrLf, vbLf))
+        Next
+        Return result.ToArray()
+    End Function
+
+    <Fact>
+    Public Sub CommaAndSemicolonCsvWithQuotedFields()
+        Dim comma = ConvertToAll("a.csv", "id,name,price" & vbLf & "1,""Smith, John"",10.5" & vbLf & "2,""Say """"hi"""""",20" & vbLf)
+        Assert.Equal("id name        price" & vbLf & " 1 Smith, John  10.5" & vbLf & " 2 Say ""hi""       20" & vbLf, comma(0))
+        Assert.Equal("id,""name"",price" & vbLf & "1,""Smith, John"",10.5" & vbLf & "2,""Say """"hi"""""",20" & vbLf, comma(1))
+        Assert.Equal("[{""id"":1,""name"":""Smith, John"",""price"":10.5}" & vbLf & ",{""id"":2,""name"":""Say \""hi\"""",""price"":20}" & vbLf & "]" & vbLf, comma(2))
+
+        ' A semicolon file reads its decimal commas as numbers.
+        Dim semicolon = ConvertToAll("b.csv", "id;name;price" & vbCrLf & "1;""Smith; John"";10,5" & vbCrLf & "2;B;20" & vbCrLf)
+        Assert.Equal("id name        price" & vbLf & " 1 Smith; John  10.5" & vbLf & " 2 B              20" & vbLf, semicolon(0))
+        Assert.Equal("id,""name"",price" & vbLf & "1,""Smith; John"",10.5" & vbLf & "2,""B"",20" & vbLf, semicolon(1))
+        Assert.Equal("[{""id"":1,""name"":""Smith; John"",""price"":10.5}" & vbLf & ",{""id"":2,""name"":""B"",""price"":20}" & vbLf & "]" & vbLf, semicolon(2))
+    End Sub
+
+    <Fact>
+    Public Sub FixedWidthText()
+        Dim text = ConvertToAll("c.txt", "code name        price" & vbLf & "A1   Smith, John  10.5" & vbLf & "B22  Jones          20" & vbLf)
+        Assert.Equal("code name        price" & vbLf & "A1   Smith, John  10.5" & vbLf & "B22  Jones          20" & vbLf, text(0))
+        Assert.Equal("""code"",""name"",price" & vbLf & """A1"",""Smith, John"",10.5" & vbLf & """B22"",""Jones"",20" & vbLf, text(1))
+        Assert.Equal("[{""code"":""A1"",""name"":""Smith, John"",""price"":10.5}" & vbLf & ",{""code"":""B22"",""name"":""Jones"",""price"":20}" & vbLf & "]" & vbLf, text(2))
+
+        ' A first line with a comma looks like CSV; a fixed-width format file keeps it fixed-width.
+        Dim folder = Program.NewFolder()
+        File.WriteAllText(Path.Combine(folder, "d.txt"), "code city, state" & vbLf & "A1   Paris, FR" & vbLf & "B22  Rome, IT" & vbLf)
+        File.WriteAllText(Path.Combine(folder, "d.fmt"), "9.0" & vbLf & "2" & vbLf &
+                          "1   SQLCHAR   0  5    """"           1   ""code""    """"" & vbLf &
+                          "2   SQLCHAR   0  255  ""\n""         2   ""city""    """"" & vbLf)
+        Assert.Contains("""code city"",""state""", Program.Run(folder, "convert", "d.txt", "-csv").Output)
+        Dim r = Program.Run(folder, "convert", "d.txt", "-csv", "-FormatFile=d.fmt")
+        Assert.Equal(0, r.ExitCode)
+        Assert.Equal("""code"",""city, state""" & vbLf & """A1"",""Paris, FR""" & vbLf & """B22"",""Rome, IT""" & vbLf, r.Output.Replace(vbCrLf, vbLf))
+    End Sub
+
+    <Fact>
+    Public Sub NestedJsonWithRootPath()
+        Dim json = "{""users"":[{""id"":1,""name"":""Ann""},{""id"":2,""name"":""Bob""},{""id"":3,""name"":""Cy""}]," &
+                   """orders"":{""list"":[{""no"":""A-1"",""total"":10.5,""user"":{""id"":1}},{""no"":""B-2"",""total"":7,""user"":{""id"":2}}]}}"
+        Dim orders = ConvertToAll("n.json", json, "-RootPath=orders.list")
+        Assert.Equal("no  total user_id" & vbLf & "A-1  10.5       1" & vbLf & "B-2     7       2" & vbLf, orders(0))
+        Assert.Equal("""no"",total,user_id" & vbLf & """A-1"",10.5,1" & vbLf & """B-2"",7,2" & vbLf, orders(1))
+        Assert.Equal("[{""no"":""A-1"",""total"":10.5,""user_id"":1}" & vbLf & ",{""no"":""B-2"",""total"":7,""user_id"":2}" & vbLf & "]" & vbLf, orders(2))
+    End Sub
+
+    <Fact>
+    Public Sub XmlWithRepeatedElementsAndAttributes()
+        Dim xml = "<?xml version=""1.0"" encoding=""utf-8""?>" & vbLf & "<catalog>" & vbLf &
+                  "  <book id=""b1"" lang=""en""><title>Alpha</title><price>10.5</price></book>" & vbLf &
+                  "  <book id=""b2"" lang=""fr""><title>Beta &amp; Co</title><price>7</price></book>" & vbLf & "</catalog>" & vbLf
+        Dim books = ConvertToAll("x.xml", xml)
+        Assert.Equal("id lang title     price" & vbLf & "b1 en   Alpha      10.5" & vbLf & "b2 fr   Beta & Co     7" & vbLf, books(0))
+        Assert.Equal("""id"",""lang"",""title"",price" & vbLf & """b1"",""en"",""Alpha"",10.5" & vbLf & """b2"",""fr"",""Beta & Co"",7" & vbLf, books(1))
+        Assert.Equal("[{""id"":""b1"",""lang"":""en"",""title"":""Alpha"",""price"":10.5}" & vbLf & ",{""id"":""b2"",""lang"":""fr"",""title"":""Beta & Co"",""price"":7}" & vbLf & "]" & vbLf, books(2))
+    End Sub
+
+    <Fact>
+    Public Sub HtmlPageSecondTable()
+        Dim html = "<!DOCTYPE html>" & vbLf & "<html><head><title>T</title></head><body>" & vbLf &
+                   "<table><tr><th>k</th><th>v</th></tr><tr><td>x</td><td>1</td></tr><tr><td>y</td><td>2</td></tr><tr><td>z</td><td>3</td></tr></table>" & vbLf &
+                   "<p>between</p>" & vbLf &
+                   "<table><tr><th>code</th><th>amount</th></tr><tr><td>A</td><td>1,234.5</td></tr><tr><td>B &amp; C</td><td>2</td></tr></table>" & vbLf &
+                   "</body></html>" & vbLf
+        Dim second = ConvertToAll("h.htm", html, "-RootPath=2")
+        Assert.Equal("code  amount" & vbLf & "A     1234.5" & vbLf & "B & C      2" & vbLf, second(0))
+        Assert.Equal("""code"",amount" & vbLf & """A"",1234.5" & vbLf & """B & C"",2" & vbLf, second(1))
+        Assert.Equal("[{""code"":""A"",""amount"":1234.5}" & vbLf & ",{""code"":""B & C"",""amount"":2}" & vbLf & "]" & vbLf, second(2))
+    End Sub
+
+    <Fact>
+    Public Sub BareSelectFiltersOnAnyColumnAndSorts()
+        Dim folder = Program.NewFolder()
+        File.WriteAllText(Path.Combine(folder, "data.csv"), "id,a,b" & vbLf & "1,1,zeta" & vbLf & "2,3,alpha" & vbLf & "3,2,mid" & vbLf & "4,5,beta" & vbLf)
+        Dim r = Program.Run(folder, "SELECT b, a FROM data.csv WHERE a > 1 ORDER BY b")
+        Assert.Equal(0, r.ExitCode)
+        Assert.Equal("b     a" & vbLf & "alpha 3" & vbLf & "beta  5" & vbLf & "mid   2" & vbLf, r.Output.Replace(vbCrLf, vbLf))
+
+        ' WHERE reads the file's rows, so it may name a column that is not selected.
+        r = Program.Run(folder, "SELECT b FROM data.csv WHERE id >= 3 ORDER BY b DESC")
+        Assert.Equal("b" & vbLf & "mid" & vbLf & "beta" & vbLf, r.Output.Replace(vbCrLf, vbLf))
+    End Sub
+
+    <Fact>
+    Public Sub ShowRootsOfJsonAndXml()
+        Dim folder = Program.NewFolder()
+        File.WriteAllText(Path.Combine(folder, "data.json"), "{""meta"":{""count"":2},""data"":{""items"":[{""id"":1,""tags"":{""color"":""red""}},{""id"":2}]}}")
+        File.WriteAllText(Path.Combine(folder, "data.xml"), "<catalog><book id=""1""><title>A</title></book><book id=""2""><title>B</title></book></catalog>")
+        Dim json = Program.Run(folder, "show-roots", "data.json")
+        Assert.Equal(0, json.ExitCode)
+        Assert.Equal("meta" & vbLf & "meta.count" & vbLf & "data" & vbLf & "data.items" & vbLf & "data.items.id" & vbLf &
+                     "data.items.tags" & vbLf & "data.items.tags.color" & vbLf, json.Output.Replace(vbCrLf, vbLf))
+        Dim xml = Program.Run(folder, "show-roots", "data.xml")
+        Assert.Equal(0, xml.ExitCode)
+        Assert.Equal("catalog" & vbLf & "catalog.book" & vbLf & "catalog.book.id" & vbLf & "catalog.book.title" & vbLf, xml.Output.Replace(vbCrLf, vbLf))
+    End Sub
+
+    <Fact>
+    Public Sub MissingInputFileFails()
+        Dim folder = Program.NewFolder()
+        Dim r = Program.Run(folder, "convert", "nosuch.csv", "out.json")
+        Assert.Equal(3, r.ExitCode)
+        Assert.Contains("Not found: nosuch.csv", r.Output)
+        Assert.False(File.Exists(Path.Combine(folder, "out.json")))
+    End Sub
+
+End Class
