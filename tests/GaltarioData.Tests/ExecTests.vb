@@ -93,6 +93,17 @@ Public Class ExecTests
     End Sub
 
     <Fact>
+    Public Sub ExecWritesPostgreSqlDatesAndTimesAsJsonStrings()
+        ' The reader expects the provider's DateTime and TimeSpan values for date and time.
+        Dim r = Program.Run(Program.NewFolder(), "exec", Program.PostgreSql, "select date '2024-01-02' as d, time '03:04:05' as t", "-JSON")
+        Assert.Equal(0, r.ExitCode)
+        Using json = JsonDocument.Parse(r.Output)
+            Assert.StartsWith("2024-01-02", json.RootElement(0).GetProperty("d").GetString())
+            Assert.Equal("03:04:05", json.RootElement(0).GetProperty("t").GetString())
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ExecToFilesWritesAFilePerRowAndNeedsAnOutputName()
         Dim folder = NewSQLite()
         Dim r = Program.Run(folder, "exec", "t.db", "select 'f' || id as fn, name from exec_t", "fn.txt", "-ToFiles")
