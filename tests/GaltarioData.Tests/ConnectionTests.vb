@@ -163,6 +163,10 @@ Public Class ConnectionTests
         Assert.Equal(0, rows.ExitCode)
         Assert.Equal({"name", "one"}, Lines(rows.Output))
 
+        ' exec takes the engine's own command too.
+        Assert.Equal(0, Program.Run(folder, "exec", "other.db", "CreateDatabase").ExitCode)
+        Assert.True(File.Exists(Path.Combine(folder, "other.db")))
+
         ' Without a known file type there is no database to create.
         Dim unknown = Program.Run(folder, "create-database", "conn.txt")
         Assert.Equal(3, unknown.ExitCode)

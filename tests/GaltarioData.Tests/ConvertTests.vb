@@ -120,6 +120,15 @@ Public Class ConvertTests
     End Sub
 
     <Fact>
+    Public Sub SetFillsNamesAndAddAddsColumns()
+        Dim folder = Program.NewFolder()
+        File.WriteAllText(Path.Combine(folder, "d.csv"), "a,b" & vbLf & "1,x" & vbLf)
+        Dim r = Program.Run(folder, "convert", "d.csv", "{n}.csv", "-Set=n=out", "-Add=c={n}")
+        Assert.Equal(0, r.ExitCode)
+        Assert.Equal("c,a,""b""" & vbLf & "out,1,""x""" & vbLf, File.ReadAllText(Path.Combine(folder, "out.csv")).Replace(vbCrLf, vbLf))
+    End Sub
+
+    <Fact>
     Public Sub MissingInputFileFails()
         Dim folder = Program.NewFolder()
         Dim r = Program.Run(folder, "convert", "nosuch.csv", "out.json")
