@@ -1061,8 +1061,8 @@ FoundName:
 
         ''' <summary>
         ''' Only a reader with exactly one column, from Npgsql or from ODBC on a PostgreSQL
-        ''' connection, is checked. Its command is read through non-public members. If a member is
-        ''' not found, the result is False.
+        ''' connection, is checked; from Npgsql only when that column is a refcursor. Its command is
+        ''' read through non-public members. If a member is not found, the result is False.
         ''' </summary>
         Friend Shared Function IsReadRefcursor(reader As IDataReader, ByRef newCommandText As String) As Boolean
 

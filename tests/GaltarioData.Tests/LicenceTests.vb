@@ -11,8 +11,7 @@ Imports Xunit
 ''' </summary>
 Public Class LicenceTests
 
-    ''' <summary>The cap of CommandLineParameters.UnregisteredRowLimit.</summary>
-    Private Const Cap As Integer = 100
+    Private Const Cap As Integer = CommandLineParameters.UnpaidEditionRowLimit
 
     <Fact>
     Public Sub HelpShowsTheVersionWithTheUnregisteredEdition()
@@ -44,11 +43,11 @@ Public Class LicenceTests
     Public Sub AutoUpdateStartsTheUpdaterAndANormalRunDoesNot()
         Dim r = Program.Run(Nothing, "auto-update")
         Assert.Equal(0, r.ExitCode)
-        Assert.Contains("gUpdate: started", r.Output)
+        Assert.Contains("AutoUpdate: started", r.Output)
 
         Dim normal = Program.Run(Program.NewFolder(), "del-if-empty", "nothing*")
         Assert.Equal(0, normal.ExitCode)
-        Assert.DoesNotContain("gUpdate", normal.Output)
+        Assert.DoesNotContain("AutoUpdate", normal.Output)
     End Sub
 
     <Fact>

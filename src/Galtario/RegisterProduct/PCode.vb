@@ -10,10 +10,10 @@ Namespace Global.Galtario.RegisterProduct
 Friend NotInheritable Class PCode
 
     ''' <summary>
-    ''' The edition code, compared with the edition codes of RegConfiguration. 0 when the product
-    ''' code cannot be read.
+    ''' The edition code, compared with the edition codes of RegConfiguration, which keep it in a
+    ''' Byte. 0 when the product code cannot be read.
     ''' </summary>
-    Friend ReadOnly Property Product As Integer
+    Friend ReadOnly Property Product As Byte
 
     ''' <summary>
     ''' The key number, whose four bytes RCode spreads over the two numbers of a registration
@@ -32,9 +32,9 @@ Friend NotInheritable Class PCode
         Dim digits As String = productCode.Replace("-", "")
         If digits.Length < 13 Then Return
 
-        Dim product As Integer
+        Dim product As Byte
         Dim key As UInteger
-        If Integer.TryParse(digits.Substring(0, 3), Globalization.NumberStyles.None, Globalization.CultureInfo.InvariantCulture, product) AndAlso
+        If Byte.TryParse(digits.Substring(0, 3), Globalization.NumberStyles.None, Globalization.CultureInfo.InvariantCulture, product) AndAlso
             UInteger.TryParse(digits.Substring(3, 10), Globalization.NumberStyles.None, Globalization.CultureInfo.InvariantCulture, key) Then
             Me.Product = product
             Me.Key = key

@@ -431,7 +431,7 @@ Friend NotInheritable Class RegRegistry
         Return Convert.ToString(value, Globalization.CultureInfo.InvariantCulture)
     End Function
 
-    Private Shared Function GetInteger(keyName As String, valueName As String, defaultValue As Integer) As Integer
+    Friend Shared Function GetInteger(keyName As String, valueName As String, defaultValue As Integer) As Integer
         Dim value As Object = GetValue(keyName, valueName)
         If TypeOf value Is Integer Then Return CInt(value)
 
@@ -444,7 +444,7 @@ Friend NotInheritable Class RegRegistry
     ''' Dates are kept in the round-trip format, so their Kind, which the install id covers, comes
     ''' back unchanged. A missing or unreadable value gives Date.MinValue.
     ''' </summary>
-    Private Shared Function GetDate(keyName As String, valueName As String) As Date
+    Friend Shared Function GetDate(keyName As String, valueName As String) As Date
         Dim text As String = GetString(keyName, valueName)
         Dim result As Date
         If Not String.IsNullOrEmpty(text) AndAlso Date.TryParseExact(text, "o", Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.RoundtripKind, result) Then Return result
@@ -466,7 +466,7 @@ Friend NotInheritable Class RegRegistry
         SetValue(keyName, valueName, value, Microsoft.Win32.RegistryValueKind.DWord)
     End Sub
 
-    Private Shared Sub SetDate(keyName As String, valueName As String, value As Date)
+    Friend Shared Sub SetDate(keyName As String, valueName As String, value As Date)
         SetValue(keyName, valueName, value.ToString("o", Globalization.CultureInfo.InvariantCulture), Microsoft.Win32.RegistryValueKind.String)
     End Sub
 

@@ -13,7 +13,7 @@ Friend NotInheritable Class AutoUpdateOptions
     ''' <summary>
     ''' The updater program, in the program folder.
     ''' </summary>
-    Private Const UpdaterFileName As String = "gUpdate.exe"
+    Private Const UpdaterFileName As String = "AutoUpdate.exe"
 
     ''' <summary>
     ''' The argument that asks the updater to check quietly and to show itself only when an update
@@ -50,23 +50,11 @@ Friend NotInheritable Class AutoUpdateOptions
     ''' <param name="keyName">The full key name, starting with HKEY_CURRENT_USER.</param>
     Friend Shared Sub LoadOptions(keyName As String)
         _KeyName = keyName
-        CheckUpdates = False
-        CheckPeriod = DefaultCheckPeriod
-        LastCheckDate = Date.MinValue
-
-        If Not OperatingSystem.IsWindows Then Return
-
-        Dim value As Object = Microsoft.Win32.Registry.GetValue(keyName, "CheckUpdates", Nothing)
-        If TypeOf value Is Integer Then CheckUpdates = CInt(value) <> 0
-
-        value = Microsoft.Win32.Registry.GetValue(keyName, "CheckPeriod", Nothing)
-        If TypeOf value Is Integer AndAlso CInt(value) >= 0 Then CheckPeriod = CInt(value)
-
-        Dim text As String = TryCast(Microsoft.Win32.Registry.GetValue(keyName, "LastCheckDate", Nothing), String)
-        Dim lastCheck As Date
-        If Not String.IsNullOrEmpty(text) AndAlso Date.TryParseExact(text, "o", Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.RoundtripKind, lastCheck) Then
-            LastCheckDate = lastCheck
-        End If
+        ' The registration store reads nothing off Windows, so the options keep their defaults.
+        CheckUpdates = RegisterProduct.RegRegistry.GetInteger(keyName, "CheckUpdates", 0) <> 0
+        Dim period As Integer = RegisterProduct.RegRegistry.GetInteger(keyName, "CheckPeriod", DefaultCheckPeriod)
+        If period >= 0 Then CheckPeriod = period
+        LastCheckDate = RegisterProduct.RegRegistry.GetDate(keyName, "LastCheckDate")
     End Sub
 
     ''' <summary>
@@ -84,13 +72,8 @@ Friend NotInheritable Class AutoUpdateOptions
     ''' </summary>
     Friend Shared Sub StartCheckUpdates()
         LastCheckDate = Date.Now
-        If OperatingSystem.IsWindows AndAlso Not String.IsNullOrEmpty(_KeyName) Then
-            Try
-                Microsoft.Win32.Registry.SetValue(_KeyName, "LastCheckDate", LastCheckDate.ToString("o", Globalization.CultureInfo.InvariantCulture))
-            Catch ex As UnauthorizedAccessException
-                ' Without the record the check only runs again on the next start.
-            Catch ex As Security.SecurityException
-            End Try
+        If Not String.IsNullOrEmpty(_KeyName) Then
+            RegisterProduct.RegRegistry.SetDate(_KeyName, "LastCheckDate", LastCheckDate)
         End If
 
         Helpers.CommandLine.StartProcess(GetExecutable(), SilentArgument)

@@ -12,7 +12,7 @@ Friend Class CommandLineParameters
     ''' Row cap of the output for a copy that is not a paid edition, except where
     ''' AllowUnlimitedRows lifts it (exec, exec-file, get-schema).
     ''' </summary>
-    Private Const UnregisteredRowLimit As Integer = 100
+    Friend Const UnpaidEditionRowLimit As Integer = 100
 
 #Region " Enums "
 
@@ -688,13 +688,13 @@ Friend Class CommandLineParameters
     End Sub
 
     ''' <summary>
-    ''' -Limit, capped at UnregisteredRowLimit for a copy that is not a paid edition; a limit of 0
+    ''' -Limit, capped at UnpaidEditionRowLimit for a copy that is not a paid edition; a limit of 0
     ''' (all rows) is capped too.
     ''' </summary>
     Private Function GetOutputLimit() As Integer
         If Me._UnlimitedRows OrElse Galtario.RegisterProduct.RegFunctions.Configuration.IsPaidEdition() Then Return Me.Limit
-        If Me.Limit > 0 AndAlso Me.Limit < UnregisteredRowLimit Then Return Me.Limit
-        Return UnregisteredRowLimit
+        If Me.Limit > 0 AndAlso Me.Limit < UnpaidEditionRowLimit Then Return Me.Limit
+        Return UnpaidEditionRowLimit
     End Function
 
     ''' <summary>
