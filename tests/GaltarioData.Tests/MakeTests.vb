@@ -7,18 +7,6 @@ Imports Xunit
 ''' </summary>
 Public Class MakeTests
 
-    ''' <summary>The connection of a server name; "sqlite" is the file test.db in the folder, made on first use.</summary>
-    Private Shared Function Connection(server As String, folder As String) As String
-        Select Case server
-            Case "mariadb"
-                Return Program.MariaDb
-            Case "postgresql"
-                Return Program.PostgreSql
-        End Select
-        If Not File.Exists(Path.Combine(folder, "test.db")) Then Program.Run(folder, "create-database", "test.db")
-        Return "test.db"
-    End Function
-
     ''' <summary>Runs SQL that must succeed.</summary>
     Private Shared Sub Exec(folder As String, connection As String, sql As String)
         Dim r = Program.Run(folder, "exec", connection, sql)
@@ -33,7 +21,7 @@ Public Class MakeTests
     <Fact>
     Public Sub InsertWritesARowEachAndTheTotalsWithPrintTotals()
         Dim folder = Program.NewFolder()
-        Dim db = Connection("sqlite", folder)
+        Dim db = Program.Connection("sqlite", folder)
         Exec(folder, db, "CREATE TABLE make_ins (id INT NOT NULL PRIMARY KEY, name TEXT NOT NULL, price REAL)")
         Csv(folder, "make_ins.csv", "id,name,price", "1,Apple,1.5", "2,O'Brien,")
 
@@ -80,7 +68,7 @@ Public Class MakeTests
     <InlineData("postgresql", "(SELECT 3::integer AS ""id"", NULL::integer AS ""qty"") s")>
     Public Sub MergeUpdatesAndInsertsInTheDialectOfEachServer(server As String, dialect As String)
         Dim folder = Program.NewFolder()
-        Dim db = Connection(server, folder)
+        Dim db = Program.Connection(server, folder)
         Exec(folder, db, "DROP TABLE IF EXISTS make_mrg")
         Exec(folder, db, "CREATE TABLE make_mrg (id INT NOT NULL PRIMARY KEY, qty INT NOT NULL DEFAULT 0)")
         Exec(folder, db, "INSERT INTO make_mrg (id, qty) VALUES (1, 1)")
@@ -123,7 +111,7 @@ Public Class MakeTests
     <Fact>
     Public Sub AQueryOnTheTargetConnectionIsTheSource()
         Dim folder = Program.NewFolder()
-        Dim db = Connection("sqlite", folder)
+        Dim db = Program.Connection("sqlite", folder)
         Exec(folder, db, "CREATE TABLE make_src (id INT NOT NULL PRIMARY KEY, name TEXT); INSERT INTO make_src VALUES (1, 'a'), (2, NULL)")
         Exec(folder, db, "CREATE TABLE make_dst (name TEXT, rownum INT)")
 
@@ -145,7 +133,7 @@ Public Class MakeTests
     <InlineData("postgresql", "CREATE PROCEDURE make_proc(p_id INT, p_name VARCHAR) LANGUAGE SQL AS $$ INSERT INTO make_pt (id, name) VALUES (p_id, p_name) $$", "CALL public.make_proc(7::integer, 'O''Neil'::character varying);")>
     Public Sub AProcedureTableMakesOneCallPerRow(server As String, createProcedure As String, call7 As String)
         Dim folder = Program.NewFolder()
-        Dim db = Connection(server, folder)
+        Dim db = Program.Connection(server, folder)
         Exec(folder, db, "DROP TABLE IF EXISTS make_pt; CREATE TABLE make_pt (id INT NOT NULL PRIMARY KEY, name VARCHAR(20))")
         Exec(folder, db, "DROP PROCEDURE IF EXISTS make_proc")
         Exec(folder, db, createProcedure)
@@ -165,7 +153,7 @@ Public Class MakeTests
     <InlineData("postgresql", ":")>
     Public Sub SqlCodeTableMakesTheCodeOncePerRow(server As String, prefix As String)
         Dim folder = Program.NewFolder()
-        Dim db = Connection(server, folder)
+        Dim db = Program.Connection(server, folder)
         Csv(folder, "code.csv", "id,name", "7,O'Neil", "8,")
 
         Dim r = Program.Run(folder, "make", db, "code.csv", $"-Table=INSERT INTO make_code (id, name) VALUES ({prefix}id, {prefix}name)")
@@ -177,7 +165,7 @@ Public Class MakeTests
     <Fact>
     Public Sub NoTableNameExitsWithThree()
         Dim folder = Program.NewFolder()
-        Dim db = Connection("sqlite", folder)
+        Dim db = Program.Connection("sqlite", folder)
         Dim r = Program.Run(folder, "make", db, "SELECT 1 AS id")
         Assert.Equal(3, r.ExitCode)
         Assert.Equal(Galtario.Data.My.Resources.TableRequired, r.Output.Trim())
@@ -189,7 +177,7 @@ Public Class MakeTests
     <InlineData("postgresql")>
     Public Sub ImportWritesTheRowsAndABrokenConstraintCommitsNothing(server As String)
         Dim folder = Program.NewFolder()
-        Dim db = Connection(server, folder)
+        Dim db = Program.Connection(server, folder)
         Exec(folder, db, "DROP TABLE IF EXISTS make_imp")
         Exec(folder, db, "CREATE TABLE make_imp (id INT NOT NULL PRIMARY KEY, name VARCHAR(20) NOT NULL)")
         Csv(folder, "make_imp.csv", "id,name", "1,A", "2,B")
@@ -208,7 +196,7 @@ Public Class MakeTests
     <Fact>
     Public Sub AnotherConnectionOrADatabaseTaskListNeedsTheEnterpriseEdition()
         Dim folder = Program.NewFolder()
-        Dim db = Connection("sqlite", folder)
+        Dim db = Program.Connection("sqlite", folder)
         Exec(folder, db, "CREATE TABLE make_ent (id INT)")
         For Each source In {"other.db::SELECT 1 AS id", "@test.db::SELECT 'a.csv' AS input"}
             Dim r = Program.Run(folder, "make", db, source, "-Table=make_ent")
@@ -220,7 +208,7 @@ Public Class MakeTests
     <Fact>
     Public Sub QuoteOptionsSetTheQuotesOfNames()
         Dim folder = Program.NewFolder()
-        Dim db = Connection("sqlite", folder)
+        Dim db = Program.Connection("sqlite", folder)
         Exec(folder, db, "CREATE TABLE make_q (id INT NOT NULL PRIMARY KEY, name TEXT)")
         Csv(folder, "make_q.csv", "id,name", "1,A")
 

@@ -10,24 +10,12 @@ Imports Xunit
 ''' </summary>
 Public Class MetadataTests
 
-    ''' <summary>The connection of a server; SQLite is a file in the folder the program runs in.</summary>
-    Private Shared Function Connection(server As String, folder As String) As String
-        Select Case server
-            Case "mariadb"
-                Return Program.MariaDb
-            Case "postgresql"
-                Return Program.PostgreSql
-            Case Else
-                Return "conn.db"
-        End Select
-    End Function
-
     ''' <summary>
     ''' Makes the table conn_m (an identity key, a text column with a default holding a quote, a
     ''' decimal) and the view conn_mv with two rows, and returns the connection.
     ''' </summary>
     Private Shared Function MakeTable(server As String, folder As String) As String
-        Dim c = Connection(server, folder)
+        Dim c = Program.Connection(server, folder)
         Dim id = If(server = "mariadb", "int auto_increment", If(server = "postgresql", "serial", "integer"))
         Dim r = Program.Run(folder, "exec", c,
             "DROP VIEW IF EXISTS conn_mv; DROP TABLE IF EXISTS conn_m; " &
@@ -61,7 +49,7 @@ Public Class MetadataTests
     <InlineData("postgresql", "CREATE FUNCTION conn_mp(a int, b text) RETURNS TABLE (a1 int, b1 text) AS 'SELECT a + 1, b' LANGUAGE sql")>
     Public Sub ExecOfARoutineNameCallsItWithTheSetValues(server As String, create As String)
         Dim folder = Program.NewFolder()
-        Dim c = Connection(server, folder)
+        Dim c = Program.Connection(server, folder)
         Dim drop = If(server = "mariadb", "DROP PROCEDURE IF EXISTS conn_mp", "DROP FUNCTION IF EXISTS conn_mp(int, text)")
         Assert.Equal(0, Program.Run(folder, "exec", c, drop & ";" & vbLf & create).ExitCode)
 

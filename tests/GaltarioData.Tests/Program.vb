@@ -19,6 +19,21 @@ Friend NotInheritable Class Program
     ''' <summary>The PostgreSQL test database that .ci/run starts on 127.0.0.1.</summary>
     Friend Const PostgreSql As String = "Npgsql;Host=127.0.0.1;Database=gsqltest;Username=gsqltest;Password=gsqltest"
 
+    ''' <summary>
+    ''' The connection of a server name: mariadb, postgresql, or else the SQLite file test.db in
+    ''' the folder, made on first use.
+    ''' </summary>
+    Friend Shared Function Connection(server As String, folder As String) As String
+        Select Case server
+            Case "mariadb"
+                Return MariaDb
+            Case "postgresql"
+                Return PostgreSql
+        End Select
+        If Not File.Exists(Path.Combine(folder, "test.db")) Then Run(folder, "create-database", "test.db")
+        Return "test.db"
+    End Function
+
     ''' <summary>A new empty folder to run in.</summary>
     Friend Shared Function NewFolder() As String
         Dim folder = Path.Combine(Path.GetTempPath(), "gsqlcmd-tests", Guid.NewGuid().ToString("N"))
