@@ -101,6 +101,11 @@ Public Class ConnectionTests
         Assert.Equal("MySqlConnector", Program.Run(folder, "show-connection", "conn_maria", "provider").Output.Trim())
         Assert.Equal("Npgsql", Program.Run(folder, "show-connection", "conn_pg", "provider").Output.Trim())
         Assert.Equal("gsqltest", Program.Run(folder, "show-connection", "conn_pg", "username").Output.Trim())
+
+        ' The SQL Server provider's builder gives Encrypt as a Boolean.
+        Dim sql = Program.Run(folder, "show-connection", "Microsoft.Data.SqlClient;Server=localhost;Database=x;User ID=u;Password=p;Encrypt=true", "connectionstring")
+        Assert.Equal(0, sql.ExitCode)
+        Assert.Equal("Data Source=localhost;Initial Catalog=x;Password=p;User ID=u;Encrypt=True", sql.Output.Trim())
     End Sub
 
     <Fact>
