@@ -7,7 +7,9 @@ Listens on 127.0.0.1 on a free port. For each consumer it opens one session, as 
 had already granted access (the program cannot do that interactive step), and prints
 "port=N" and then "KEY oauth_token=... oauth_token_secret=... oauth_session_handle=..." lines.
 POST /access_token with oauth_token and oauth_session_handle, signed with the consumer secret and
-the token secret, answers a new token and token secret in the form-urlencoded body. A request
+the token secret, answers a new token and token secret in the form-urlencoded body. GET or POST
+/resource, a protected resource, answers consumer=KEY to a request signed for its own method, also
+two-legged (an empty oauth_token, signed with the consumer secret alone). A request
 whose signature, consumer, token, session, timestamp or nonce fails is refused with 401 and
 oauth_problem=... (the problem-reporting extension).
 """
@@ -75,7 +77,7 @@ class Handler(BaseHTTPRequestHandler):
                     params.append((urllib.parse.unquote(name), urllib.parse.unquote(value.strip('"'))))
         p = dict(params)
 
-        if split.path != "/access_token":
+        if split.path not in ("/access_token", "/resource"):
             return self.reply(404, {"oauth_problem": "not_found"})
         consumer_key = p.get("oauth_consumer_key")
         if consumer_key not in CONSUMERS:
@@ -89,19 +91,24 @@ class Handler(BaseHTTPRequestHandler):
         if abs(time.time() - timestamp) > 600:
             return self.reply(401, {"oauth_problem": "timestamp_refused"})
         token = p.get("oauth_token", "")
-        if token not in TOKENS or TOKENS[token][0] != consumer_key:
+        if token == "" and split.path == "/resource":
+            token_secret = ""
+        elif token not in TOKENS or TOKENS[token][0] != consumer_key:
             return self.reply(401, {"oauth_problem": "token_rejected"})
-        _, token_secret, session = TOKENS[token]
+        else:
+            _, token_secret, session = TOKENS[token]
 
         host = self.headers.get("Host", "%s:%d" % self.server.server_address).lower()
         url = "http://" + (host[:-3] if host.endswith(":80") else host) + split.path
-        expected = signature("POST", url, params, CONSUMERS[consumer_key], token_secret)
+        expected = signature(self.command, url, params, CONSUMERS[consumer_key], token_secret)
         if not hmac.compare_digest(expected, p.get("oauth_signature", "")):
             return self.reply(401, {"oauth_problem": "signature_invalid"})
         nonce = (consumer_key, timestamp, p.get("oauth_nonce", ""))
         if nonce in NONCES:
             return self.reply(401, {"oauth_problem": "nonce_used"})
         NONCES.add(nonce)
+        if split.path == "/resource":
+            return self.reply(200, {"consumer": consumer_key})
 
         if p.get("oauth_session_handle") != session or SESSIONS.get(session) != token:
             return self.reply(401, {"oauth_problem": "permission_denied"})
@@ -109,6 +116,8 @@ class Handler(BaseHTTPRequestHandler):
         token, token_secret, session = open_session(consumer_key, session)
         self.reply(200, {"oauth_token": token, "oauth_token_secret": token_secret,
                          "oauth_session_handle": session, "oauth_expires_in": EXPIRES_IN})
+
+    do_GET = do_POST
 
 
 def main():

@@ -154,6 +154,16 @@ Public Class TokenTests
     End Sub
 
     <Fact>
+    Public Sub OAuth1DownloadIsSignedForItsMethod()
+        Dim folder = Program.NewFolder()
+        Dim auth = "-Auth=auth_method=OAuth1;consumer_key=ck;consumer_secret=cs"
+        Assert.Equal(0, Program.Run(folder, "download", S.OAuth1Url & "/resource", "get.txt", auth).ExitCode)
+        Assert.Equal("consumer=ck", File.ReadAllText(Path.Combine(folder, "get.txt")))
+        Assert.Equal(0, Program.Run(folder, "download", S.OAuth1Url & "/resource", "post.txt", "-PostData={""a"":1}", auth).ExitCode)
+        Assert.Equal("consumer=ck", File.ReadAllText(Path.Combine(folder, "post.txt")))
+    End Sub
+
+    <Fact>
     Public Sub OAuth1RevokeTokenIsAnUnknownMode()
         Dim r = Program.Run(Program.NewFolder(), "revoke-token", "-Auth=auth_method=OAuth1;consumer_key=ck;consumer_secret=cs")
         Assert.Equal(3, r.ExitCode)

@@ -132,7 +132,9 @@ Friend NotInheritable Class NetHelper
 
         ' This is set after the bulk headers, so p.Cookie replaces any Cookie entry in p.Headers.
         If p.Cookie IsNot Nothing Then request.Headers("Cookie") = p.Cookie
-        ' Runs after every header is set, so the hook sees the final request and can override it.
+        request.Method = p.RequestMethod
+        ' Runs after every header and the method are set, so the hook sees the final request and
+        ' can override it.
         If p.SetRequestAuth?.Invoke(request, message) = False Then
             p.Canceled = True
             p.StatusCode = CInt(HttpStatusCode.Unauthorized)
@@ -141,8 +143,6 @@ Friend NotInheritable Class NetHelper
         End If
 
         If Not String.IsNullOrEmpty(p.PostData) Then
-            request.Method = p.RequestMethod
-
             ' UTF8Encoding created this way writes no byte order mark.
             Dim buffer As Byte() = New UTF8Encoding().GetBytes(p.PostData)
             ' A body wrapped in braces is sent as JSON, and anything else is sent as form data,
@@ -170,8 +170,6 @@ Friend NotInheritable Class NetHelper
                 Return Nothing
             End Try
         Else
-            request.Method = p.RequestMethod
-
             Select Case p.Method
                 Case HttpMethod.PostAction, HttpMethod.PutAction, HttpMethod.PatchAction, HttpMethod.MergeAction
                     ' A POST, PUT, PATCH or MERGE without a body still sends an explicit
