@@ -365,7 +365,8 @@ Namespace SqlHelper
                     If rnc = 1 Then newArr(0, r) = CInt(n)
 
                     For c = rnc To arr.GetUpperBound(0)
-                        newArr(c, r) = row(c)
+                        ' The array holds Nothing for a null cell, where the DataTable holds DBNull.
+                        newArr(c, r) = If(row.IsNull(c), Nothing, row(c))
                     Next
                 Next
 

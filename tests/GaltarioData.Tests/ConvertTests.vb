@@ -45,17 +45,6 @@ Public Class ConvertTests
         Assert.Equal("code name        price" & vbLf & "A1   Smith, John  10.5" & vbLf & "B22  Jones          20" & vbLf, text(0))
         Assert.Equal("""code"",""name"",price" & vbLf & """A1"",""Smith, John"",10.5" & vbLf & """B22"",""Jones"",20" & vbLf, text(1))
         Assert.Equal("[{""code"":""A1"",""name"":""Smith, John"",""price"":10.5}" & vbLf & ",{""code"":""B22"",""name"":""Jones"",""price"":20}" & vbLf & "]" & vbLf, text(2))
-
-        ' A first line with a comma looks like CSV; a fixed-width format file keeps it fixed-width.
-        Dim folder = Program.NewFolder()
-        File.WriteAllText(Path.Combine(folder, "d.txt"), "code city, state" & vbLf & "A1   Paris, FR" & vbLf & "B22  Rome, IT" & vbLf)
-        File.WriteAllText(Path.Combine(folder, "d.fmt"), "9.0" & vbLf & "2" & vbLf &
-                          "1   SQLCHAR   0  5    """"           1   ""code""    """"" & vbLf &
-                          "2   SQLCHAR   0  255  ""\n""         2   ""city""    """"" & vbLf)
-        Assert.Contains("""code city"",""state""", Program.Run(folder, "convert", "d.txt", "-csv").Output)
-        Dim r = Program.Run(folder, "convert", "d.txt", "-csv", "-FormatFile=d.fmt")
-        Assert.Equal(0, r.ExitCode)
-        Assert.Equal("""code"",""city, state""" & vbLf & """A1"",""Paris, FR""" & vbLf & """B22"",""Rome, IT""" & vbLf, r.Output.Replace(vbCrLf, vbLf))
     End Sub
 
     <Fact>
@@ -103,6 +92,23 @@ Public Class ConvertTests
         ' WHERE reads the file's rows, so it may name a column that is not selected.
         r = Program.Run(folder, "SELECT b FROM data.csv WHERE id >= 3 ORDER BY b DESC")
         Assert.Equal("b" & vbLf & "mid" & vbLf & "beta" & vbLf, r.Output.Replace(vbCrLf, vbLf))
+
+        ' An empty cell stays null through WHERE and ORDER BY.
+        File.WriteAllText(Path.Combine(folder, "n.csv"), "id,note" & vbLf & "1," & vbLf & "2,x" & vbLf)
+        Assert.Equal(0, Program.Run(folder, "SELECT id, note FROM n.csv WHERE id > 0 ORDER BY id DESC", "n.json").ExitCode)
+        Assert.Equal("[{""id"":2,""note"":""x""}" & vbLf & ",{""id"":1,""note"":null}" & vbLf & "]" & vbLf,
+                     File.ReadAllText(Path.Combine(folder, "n.json")).Replace(vbCrLf, vbLf))
+    End Sub
+
+    <Fact>
+    Public Sub ToFilesWritesAFilePerRowNamedByTheOutputColumn()
+        Dim folder = Program.NewFolder()
+        File.WriteAllText(Path.Combine(folder, "files.csv"), "content,name" & vbLf & "hello,a" & vbLf & """x, y"",b" & vbLf)
+        Directory.CreateDirectory(Path.Combine(folder, "out"))
+        Dim r = Program.Run(folder, "convert", "files.csv", "out/name.txt", "-ToFiles")
+        Assert.True(r.ExitCode = 0, r.Output)
+        Assert.Equal("hello", File.ReadAllText(Path.Combine(folder, "out", "a.txt")))
+        Assert.Equal("x, y", File.ReadAllText(Path.Combine(folder, "out", "b.txt")))
     End Sub
 
     <Fact>

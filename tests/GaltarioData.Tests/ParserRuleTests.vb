@@ -35,16 +35,6 @@ Public Class ParserRuleTests
     Public Sub ParameterOverridesTheContent()
         ' A separator given makes any text CSV.
         Assert.IsType(Of ParserCsv)(InputConverter.GetParser("id name" & vbLf & "1 Ann", Params("InputSeparator", " ")))
-
-        ' A format file of fixed-width fields makes CSV-looking text fixed-width; a CSV one does not.
-        Dim folder = Program.NewFolder()
-        Dim fixedFmt = Path.Combine(folder, "fixed.fmt")
-        Dim csvFmt = Path.Combine(folder, "csv.fmt")
-        File.WriteAllText(fixedFmt, "9.0" & vbLf & "2" & vbLf & "1 SQLCHAR 0 3 """" 1 ""a"" """"" & vbLf & "2 SQLCHAR 0 255 ""\n"" 2 ""b"" """"" & vbLf)
-        File.WriteAllText(csvFmt, "9.0" & vbLf & "2" & vbLf & "1 SQLCHAR 0 255 "","" 1 ""a"" """"" & vbLf & "2 SQLCHAR 0 255 ""\n"" 2 ""b"" """"" & vbLf)
-        Assert.IsType(Of ParserText)(InputConverter.GetParser("a,b" & vbLf & "1,2", Params("FormatFile", fixedFmt)))
-        Assert.IsType(Of ParserCsv)(InputConverter.GetParser("a,b" & vbLf & "1,2", Params("FormatFile", csvFmt)))
-        Assert.IsType(Of ParserCsv)(InputConverter.GetParser("a,b" & vbLf & "1,2", Params("FormatFile", Path.Combine(folder, "none.fmt"))))
     End Sub
 
     <Fact>

@@ -43,16 +43,17 @@ Friend Class DataReaderToFileConverter
         ' Every result set is handled in turn, starting with the first. Limit and the row count
         ' start again for each one.
         Do
-            Me.ConvertDataReaderToText(reader)
+            Me.ConvertDataReaderToText(New DataReaderSource(reader))
         Loop While reader.NextResult()
 
     End Sub
 
     Public Sub ConvertArray(data As Object(,), transposed As Boolean) Implements IDataReaderConverter.ConvertArray
+        Me.ConvertDataReaderToText(New ArrayDataSource(data, transposed))
     End Sub
 
 
-    Private Sub ConvertDataReaderToText(reader As IDataReader)
+    Private Sub ConvertDataReaderToText(reader As IDataSource)
 
         '  Check that there are enough columns to make the export possible...
         If reader Is Nothing OrElse reader.FieldCount = 0 Then Exit Sub

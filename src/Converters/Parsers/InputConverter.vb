@@ -5,8 +5,6 @@ Namespace Converters.Parsers
     ''' parser is chosen from the parameters and the content, in this order:
     ''' <list type="number">
     ''' <item>empty text: no parser;</item>
-    ''' <item>a "FormatFile" parameter whose fields (all but the last) have empty terminators:
-    ''' fixed-width text (ParserText);</item>
     ''' <item>JSON (JsonHelper.IsJSON, callbacks included): ParserJson;</item>
     ''' <item>text starting with "&lt;!DOCTYPE html", "&lt;html" or "&lt;table" (any case), or
     ''' passing ParserHTML.IsHtml: ParserHTML;</item>
@@ -82,10 +80,6 @@ Namespace Converters.Parsers
         Friend Shared Function GetParser(ByVal text As String, ByVal parserParameters As IDictionary(Of String, Object)) As IParser
             If String.IsNullOrEmpty(text) Then
                 Return Nothing
-            End If
-
-            If IsFixedLengthFormat(parserParameters) Then
-                Return New ParserText(parserParameters)
             End If
 
             If ParserJson.IsJSON(text) Then
@@ -182,32 +176,6 @@ Namespace Converters.Parsers
             Return s.StartsWith("<!DOCTYPE html", StringComparison.OrdinalIgnoreCase) OrElse
                 s.StartsWith("<html", StringComparison.OrdinalIgnoreCase) OrElse
                 s.StartsWith("<table", StringComparison.OrdinalIgnoreCase)
-        End Function
-
-        ''' <summary>
-        ''' Tells whether the "FormatFile" parameter names an existing format file of fixed-width
-        ''' fields, where every field but the last has an empty terminator.
-        ''' </summary>
-        Private Shared Function IsFixedLengthFormat(ByVal parserParameters As IDictionary(Of String, Object)) As Boolean
-            If parserParameters Is Nothing Then
-                Return False
-            End If
-            Dim value As Object = Nothing
-            If Not parserParameters.TryGetValue("FormatFile", value) OrElse String.IsNullOrEmpty(TryCast(value, String)) OrElse
-                Not IO.File.Exists(CStr(value)) Then
-                Return False
-            End If
-
-            Dim fields As List(Of FmtField) = New FmtReader(CStr(value), Nothing).Fields
-            If fields.Count < 2 Then
-                Return False
-            End If
-            For i As Integer = 0 To fields.Count - 2
-                If fields(i).Separator <> """""" Then
-                    Return False
-                End If
-            Next
-            Return True
         End Function
 
     End Class

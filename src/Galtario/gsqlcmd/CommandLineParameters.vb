@@ -520,7 +520,7 @@ Friend Class CommandLineParameters
             If Me._ParserParameters Is Nothing Then
                 Dim d As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
                 For Each name As String In {NameOf(InputSeparator), NameOf(InputDateFormat), NameOf(FirstRow), NameOf(FirstRowHasNames),
-                                            NameOf(FormatFile), NameOf(Unquote), NameOf(HasRowNum), NameOf(RowNumBase), NameOf(AddRowNum),
+                                            NameOf(Unquote), NameOf(HasRowNum), NameOf(RowNumBase), NameOf(AddRowNum),
                                             NameOf(RootPath), NameOf(SkippedNodes), NameOf(KeptNodes), NameOf(AttributedColumns),
                                             NameOf(CollapsedNodes), NameOf(IgnoredTags), NameOf(AsIs), NameOf(RowValues),
                                             NameOf(CapitalLetter), NameOf(ApiResult)}

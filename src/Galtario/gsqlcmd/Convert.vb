@@ -322,7 +322,8 @@ Namespace Global.Galtario.gsqlcmd
 
             d.ConvertArray(data, True)
             Dim outputText As String = d.Result
-            If String.IsNullOrEmpty(outputText) Then
+            ' ToFiles writes its files itself and gives no text.
+            If String.IsNullOrEmpty(outputText) AndAlso c.OutputDataFormat <> Output.OutputDataFormat.ToFiles Then
                 Return False
             End If
             Output.OutputConverter.WriteOutputText(outputFileName, c, outputText)
