@@ -279,7 +279,7 @@ Namespace My.Resources
         End Property
 
         '''<summary>
-        '''  Looks up a localized string similar to Warning: the unregistered edition makes commands for a limited numb....
+        '''  Looks up a localized string similar to -- Warning: the unregistered edition makes commands for a limited n....
         '''</summary>
         Friend ReadOnly Property UnregisteredEditionSqlWarning() As String
             Get

@@ -116,6 +116,16 @@ Public Class ExecTests
     End Sub
 
     <Fact>
+    Public Sub ExecRunsATaskListWhoseHeaderStartsWithFileName()
+        Dim folder = NewSQLite()
+        File.WriteAllText(Path.Combine(folder, "q.sql"), "select name from exec_t where id = @id")
+        File.WriteAllText(Path.Combine(folder, "list.txt"), "FileName,id" & vbLf & "q.sql,2" & vbLf & "q.sql,1" & vbLf)
+        Dim r = Program.Run(folder, "exec", "t.db", "@list.txt")
+        Assert.Equal(0, r.ExitCode)
+        Assert.Equal({"name", "c""d", "name", "a<b"}, Rows(r.Output))
+    End Sub
+
+    <Fact>
     Public Sub ExecPreparePrintsTheQueryWithSetValues()
         Dim folder = NewSQLite()
         Dim r = Program.Run(folder, "exec", "t.db", "select * from exec_t where id = @id and name = @name", "-Set=id=2;name=it's", "-Prepare")

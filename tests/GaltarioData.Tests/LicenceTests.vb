@@ -64,6 +64,9 @@ Public Class LicenceTests
         Dim inserts = File.ReadAllLines(Path.Combine(folder, "rows.sql")).Where(Function(s) s.StartsWith("INSERT")).ToArray()
         Assert.Equal(Cap, inserts.Length)
         Assert.EndsWith("'n" & Cap & "');", inserts.Last())
+        ' On the console the warning is an SQL comment, so the printed script runs as it is.
+        File.WriteAllText(Path.Combine(folder, "printed.sql"), Program.Run(folder, "make", "lic.db", "rows.csv", "-Table=lic_rows").Output)
+        Assert.Equal(0, Program.Run(folder, "exec", "lic.db", "printed.sql").ExitCode)
 
         Assert.Equal(0, Program.Run(folder, "convert", "rows.csv", "out.csv").ExitCode)
         Assert.Equal(Cap + 1, File.ReadAllLines(Path.Combine(folder, "out.csv")).Length)

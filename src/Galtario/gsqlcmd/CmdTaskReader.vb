@@ -47,7 +47,7 @@ Friend NotInheritable Class CmdTaskReader
         End If
 
         Dim firstLine = GetFirstLine(text)
-        If firstLine.IndexOf("URL", StringComparison.OrdinalIgnoreCase) > 0 OrElse firstLine.IndexOf("FileName", StringComparison.OrdinalIgnoreCase) > 0 Then
+        If firstLine.IndexOf("URL", StringComparison.OrdinalIgnoreCase) >= 0 OrElse firstLine.IndexOf("FileName", StringComparison.OrdinalIgnoreCase) >= 0 Then
             Dim colNames = firstLine.Split(New Char() {" "c, ";"c, ","c, ControlChars.Tab}, StringSplitOptions.RemoveEmptyEntries)
             ' Only a whole column named URL or FileName, in any case, switches to header parsing.
             ' "MyURL" does not.
