@@ -200,7 +200,6 @@ Public Class TokenTests
             Dim r = Program.Run(folder, "download", $"http://127.0.0.1:{port}/data.csv", "data.csv", "-Auth=auth_method=Basic;username=user;password=pa ss")
             Assert.Equal(0, r.ExitCode)
             Assert.Equal("a,b" & vbLf & "1,2" & vbLf, File.ReadAllText(Path.Combine(folder, "data.csv")))
-            listener.Stop()
         End Using
     End Sub
 
