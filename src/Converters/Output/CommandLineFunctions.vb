@@ -200,7 +200,7 @@ Friend NotInheritable Class CommandLineFunctions
         Dim f As String() = {"yyyyMMddHHmmss", "yyyyMMdd-HHmmss", "yyyyMMddTHHmmss", "yyyy-MM-dd", "yyyyMMdd", "HHmmss"}
         ' Candidate lengths, tried longest first. For each length, the text right after the last
         ' "-" is tried, then the tail of the name.
-        Dim i As Integer() = {16, 17, 10, 8, 6}
+        Dim i As Integer() = {15, 14, 10, 8, 6}
         Dim k As New List(Of String)
         Dim m As Integer = s.LastIndexOf("-"c)
         For Each n As Integer In i
