@@ -319,7 +319,7 @@ Friend Class DataReaderConverterBase
                                      "F{0}", i + 1)
             End If
             Dim rowOutCol As New OutputColumn(name, i)
-            If Not String.IsNullOrEmpty(rowOutCol.SourceColumnName) OrElse Not columnsByAlias.ContainsKey(rowOutCol.SourceColumnName) Then
+            If String.IsNullOrEmpty(rowOutCol.SourceColumnName) OrElse Not columnsByAlias.ContainsKey(rowOutCol.SourceColumnName) Then
                 OutputColumns.Add(rowOutCol)
             End If
         Next
@@ -436,7 +436,7 @@ Friend Class DataReaderConverterBase
                 ' A first row counts as headers when every value is Nothing, a string, or a whole
                 ' Double whose invariant text has 1, 2 or 4 characters. For example, 12 and 2024
                 ' are accepted as headers but 123 or 1.5 are not.
-                If DirectCast(firstValue, Double) = CInt(firstValue) Then
+                If DirectCast(firstValue, Double) = Math.Truncate(DirectCast(firstValue, Double)) Then
                     Dim len As Integer = CDbl(firstValue).ToString("G", System.Globalization.CultureInfo.InvariantCulture).Length
                     If (len >= 1 AndAlso len <= 2) OrElse len = 4 Then
                         ' Accept years as headers
@@ -862,9 +862,9 @@ default1:                   Return GetStringValue(stringValue)
                 ' "G" switches to exponent form for very small or large values. When the exponent
                 ' has two digits (E at length minus 4, e.g. "1E-05"), the text is rewritten
                 ' through Decimal as "0.00001".
-                If currentValue.Length > 4 AndAlso currentValue(currentValue.Length - 4) = "E"c Then
+                If currentValue.Length > 4 AndAlso currentValue(currentValue.Length - 4) = "E"c AndAlso Math.Abs(d) < CDbl(Decimal.MaxValue) Then
                     Dim decValue As Decimal = d
-                    currentValue = decValue.ToString("G29", Me.OutputCulture)
+                    If CDbl(decValue) = d Then currentValue = decValue.ToString("G29", Me.OutputCulture)
                 End If
                 Return currentValue
             Case "Single"
