@@ -109,7 +109,7 @@ Friend Class DataReaderToCsvConverter
 
 
         ' ...and then add the End Of Line CRLF.
-        sb.Remove(sb.Length - 1, 1)
+        sb.Remove(sb.Length - If(Me.Separator, "").Length, If(Me.Separator, "").Length)
         sb.Append(Me.NewLine)
 
     End Sub
