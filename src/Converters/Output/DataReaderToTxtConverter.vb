@@ -64,10 +64,10 @@ Friend Class DataReaderToTxtConverter
                 End If
             End If
 
-            rowNo += 1
-
             Me.RowNumber += 1
             If Me.RowNumber = rowLimit Then Exit While
+
+            rowNo += 1
 
             '   If the current size of the array has been reached, then
             '   increase the size of the array.
