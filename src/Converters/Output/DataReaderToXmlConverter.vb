@@ -89,14 +89,14 @@ Friend Class DataReaderToXmlConverter
         Dim tdR As String = If(IsHtml, $"<{TdTag} class=""r"">", Nothing)
         Dim tn0 As String = td0
         Dim tnL As String = tdL
+        Dim rowNumTag As String = RowNumName
         If Not String.IsNullOrEmpty(RowNumName) Then
-            ' Overwrites the RowNumName property with its encoded form, so the converter keeps the
-            ' encoded name after this call.
-            RowNumName = If(IsHtml, System.Net.WebUtility.HtmlEncode(RowNumName), System.Xml.XmlConvert.EncodeName(RowNumName))
+            ' Encodes into a local copy, so the RowNumName property keeps the name as given.
+            rowNumTag = If(IsHtml, System.Net.WebUtility.HtmlEncode(RowNumName), System.Xml.XmlConvert.EncodeName(RowNumName))
         End If
         If Not IsHtml Then
-            tn0 = $"<{RowNumName}>"
-            tnL = $"</{RowNumName}>"
+            tn0 = $"<{rowNumTag}>"
+            tnL = $"</{rowNumTag}>"
         End If
 
         Dim value As Object = Nothing
@@ -204,10 +204,11 @@ Friend Class DataReaderToXmlConverter
     End Sub
 
     Private Function GetHtmlStringValue(value As String) As String
+        Dim encoded As String = System.Net.WebUtility.HtmlEncode(value)
         If value.IndexOf(ControlChars.Lf) <> value.LastIndexOf(ControlChars.Lf) Then
-            value = value.Replace(vbCrLf, vbLf).Replace(vbLf, "<br>")
+            encoded = encoded.Replace(vbCrLf, vbLf).Replace(vbLf, "<br>")
         End If
-        Return System.Net.WebUtility.HtmlEncode(value)
+        Return encoded
     End Function
 
     Private Function GetXmlStringValue(value As String) As String
@@ -290,7 +291,7 @@ Friend Class DataReaderToXmlConverter
         If String.IsNullOrEmpty(text) Then
             Return text
         End If
-        text = System.Text.RegularExpressions.Regex.Replace(text, "(<meta [^<]*?charset=)([^""']+)", "$1" & charset)
+        text = System.Text.RegularExpressions.Regex.Replace(text, "(<meta [^<]*?charset=[""']?)([^""']+)", "$1" & charset)
         text = System.Text.RegularExpressions.Regex.Replace(text, "(<?xml [^<]*?encoding="")([^""]+)", "$1" & charset)
         Return text
     End Function
