@@ -81,14 +81,14 @@ Friend Class OutputConverter
         End Select
         Dim kv As IList(Of KeyValuePair(Of String, Object)) = CommandLineFunctions.GetParameterValues(params.Add, inputFileName, params.InputEncoding)
         If Not String.IsNullOrEmpty(params.Add) AndAlso
-           params.Add.IndexOf("FileName", StringComparison.OrdinalIgnoreCase) > 0 Then
+           params.Add.IndexOf("FileName", StringComparison.OrdinalIgnoreCase) >= 0 Then
             For i As Integer = 0 To kv.Count - 1
                 Dim item As KeyValuePair(Of String, Object) = kv.Item(i)
                 Dim txt As String = TryCast(item.Value, String)
                 ' Decodes escaped slashes in added text values, e.g. "a%2Fb" becomes "a/b", but
                 ' only when no slash is already present.
                 If txt IsNot Nothing AndAlso
-                   txt.IndexOf("%2F") > 0 AndAlso
+                   txt.IndexOf("%2F") >= 0 AndAlso
                    txt.IndexOfAny({"\"c, "/"c}) < 0 Then
                     kv.Item(i) = New KeyValuePair(Of String, Object)(item.Key, System.Uri.UnescapeDataString(txt))
                 End If
