@@ -162,7 +162,7 @@ Namespace Converters.Parsers
                 ElseIf temp = Me.QuotedDelimiter Then
                     temp = Nothing
                     isQuoted = True
-                ElseIf temp.StartsWith(CStr(Me.Delimiter), StringComparison.Ordinal) AndAlso temp.EndsWith(CStr(Me.Delimiter), StringComparison.Ordinal) Then
+                ElseIf temp.Length >= 2 AndAlso temp.StartsWith(CStr(Me.Delimiter), StringComparison.Ordinal) AndAlso temp.EndsWith(CStr(Me.Delimiter), StringComparison.Ordinal) Then
                     temp = temp.Substring(1, temp.Length - 2)
                     ' "" => "
                     temp = temp.Replace(Me.QuotedDelimiter, CStr(Me.Delimiter))
@@ -216,7 +216,7 @@ Namespace Converters.Parsers
                     If Not isWithinStringDelimiters Then
                         ' For a multi-character separator, matching the first character is not
                         ' enough; the whole separator must match.
-                        If Me.Separator.Length <= 1 OrElse pos < Me.SourceText.Length - Me.Separator.Length AndAlso Me.SourceText.Substring(pos, Me.Separator.Length) = Me.Separator Then
+                        If Me.Separator.Length <= 1 OrElse pos <= Me.SourceText.Length - Me.Separator.Length AndAlso Me.SourceText.Substring(pos, Me.Separator.Length) = Me.Separator Then
                             ' We found the end of a column value.
                             Me.CurrentState = CsvReaderState.ColumnEnd
                             ' The value is the substring from ColumnStart to ColumnEnd.
