@@ -1,4 +1,4 @@
-Imports System.IO, System.Text, System.Globalization
+Imports System.IO, System.Text, System.Globalization, System.Text.RegularExpressions
 
 Namespace Converters.Parsers
 
@@ -157,7 +157,10 @@ Namespace Converters.Parsers
                     If iPos >= 0 AndAlso Not overwrite Then Return
                     ' The section ends before the next line starting with "["; without one it runs
                     ' to the end of the text.
-                    If iPos >= 0 Then iEnd = iniText.IndexOf(Environment.NewLine & "[", iPos + q.Length, StringComparison.Ordinal)
+                    If iPos >= 0 Then
+                        Dim m As Match = New Regex("[\r\n]\[").Match(iniText, iPos + q.Length)
+                        If m.Success Then iEnd = m.Index + 1
+                    End If
                 End If
             End If
 
@@ -213,7 +216,7 @@ Namespace Converters.Parsers
 
             Dim ini As New StringBuilder
             ini.AppendLine(String.Format(CultureInfo.InvariantCulture, "[{0}]", Path.GetFileName(srcFileName)))
-            ini.AppendLine("ColNameHeader=True")
+            ini.AppendLine(If(d.Parser.FirstRowHasNames.Value, "ColNameHeader=True", "ColNameHeader=False"))
             If fixedLength Then
                 ini.AppendLine("Format=FixedLength")
             ElseIf d.ColumnSeparator = vbTab Then
@@ -308,7 +311,7 @@ Namespace Converters.Parsers
             Dim d As New CsvData(s, prmDic)
             d.ApplyFormatFile(fmtFileName, e)
 
-            Return MakeBulk(srcFileName, fmtFileName, inputCodePage, d.FieldNames, d.SkippedColumns, table, insertIdentity, local)
+            Return MakeBulk(srcFileName, fmtFileName, inputCodePage, d.FieldNames, d.SkippedColumns, table, insertIdentity, local, d.Parser.FirstRowHasNames.Value)
         End Function
 
         ''' <summary>
@@ -316,7 +319,7 @@ Namespace Converters.Parsers
         ''' skip the same names in the same order, so they line up. IDENTITY_INSERT is switched on
         ''' and off only when a table is given.
         ''' </summary>
-        Friend Shared Function MakeBulk(srcFileName As String, fmtFileName As String, inputCodePage As Integer, columns As IList(Of String), skippedColumns As ISet(Of String), table As String, insertIdentity As Boolean, local As Boolean) As String
+        Friend Shared Function MakeBulk(srcFileName As String, fmtFileName As String, inputCodePage As Integer, columns As IList(Of String), skippedColumns As ISet(Of String), table As String, insertIdentity As Boolean, local As Boolean, firstRowHasNames As Boolean) As String
             If columns.Count = 0 Then Return Nothing
             Dim q As New StringBuilder
 
@@ -330,7 +333,7 @@ Namespace Converters.Parsers
                 s = "( "
                 For i As Integer = 0 To columns.Count - 1
                     If skippedColumns.Contains(columns(i)) Then Continue For
-                    q.AppendLine(String.Format(CultureInfo.InvariantCulture, "    {1}[{0}]", columns(i), s))
+                    q.AppendLine(String.Format(CultureInfo.InvariantCulture, "    {1}[{0}]", columns(i).Replace("]", "]]"), s))
                     s = ", "
                 Next
                 q.AppendLine("    )")
@@ -339,7 +342,7 @@ Namespace Converters.Parsers
             s = ""
             For i As Integer = 0 To columns.Count - 1
                 If skippedColumns.Contains(columns(i)) Then Continue For
-                q.AppendLine(String.Format(CultureInfo.InvariantCulture, "    {1}t.[{0}]", columns(i), s))
+                q.AppendLine(String.Format(CultureInfo.InvariantCulture, "    {1}t.[{0}]", columns(i).Replace("]", "]]"), s))
                 s = ", "
             Next
 
@@ -349,13 +352,13 @@ Namespace Converters.Parsers
             s = ""
             For i As Integer = 0 To columns.Count - 1
                 If skippedColumns.Contains(columns(i)) Then Continue For
-                q.AppendLine(String.Format(CultureInfo.InvariantCulture, "        {1}[{0}] AS [{0}]", columns(i), s))
+                q.AppendLine(String.Format(CultureInfo.InvariantCulture, "        {1}[{0}] AS [{0}]", columns(i).Replace("]", "]]"), s))
                 s = ", "
             Next
 
             ' Paths are made absolute first so the default format file, the source path with a
             ' .fmt extension, is absolute too; local then keeps only the file names.
-            srcFileName = Path.GetFullPath(srcFileName)
+            If Not String.IsNullOrEmpty(srcFileName) Then srcFileName = Path.GetFullPath(srcFileName)
             fmtFileName = If(String.IsNullOrEmpty(fmtFileName), Path.ChangeExtension(srcFileName, ".fmt"), Path.GetFullPath(fmtFileName))
             If local Then
                 srcFileName = Path.GetFileName(srcFileName)
@@ -366,7 +369,7 @@ Namespace Converters.Parsers
             q.AppendLine(String.Format(CultureInfo.InvariantCulture, "            BULK '{0}',", srcFileName))
             q.AppendLine(String.Format(CultureInfo.InvariantCulture, "            FORMATFILE = '{0}',", fmtFileName))
             q.AppendLine(String.Format(CultureInfo.InvariantCulture, "            CODEPAGE = '{0}',", inputCodePage))
-            q.AppendLine("            FIRSTROW = 2) t")
+            q.AppendLine(String.Format(CultureInfo.InvariantCulture, "            FIRSTROW = {0}) t", If(firstRowHasNames, 2, 1)))
             q.AppendLine("    ) t")
             If Not String.IsNullOrEmpty(table) Then
                 If insertIdentity Then q.AppendLine(String.Format(CultureInfo.InvariantCulture, "SET IDENTITY_INSERT {0} OFF;", table))
@@ -411,7 +414,7 @@ Namespace Converters.Parsers
                 s = "( "
                 For i As Integer = 0 To columns.Count - 1
                     If skippedColumns.Contains(columns(i)) Then Continue For
-                    q.AppendLine(String.Format(CultureInfo.InvariantCulture, "    {1}[{0}]", columns(i), s))
+                    q.AppendLine(String.Format(CultureInfo.InvariantCulture, "    {1}[{0}]", columns(i).Replace("]", "]]"), s))
                     s = ", "
                 Next
                 q.AppendLine("    )")
@@ -420,7 +423,7 @@ Namespace Converters.Parsers
             s = ""
             For i As Integer = 0 To columns.Count - 1
                 If skippedColumns.Contains(columns(i)) Then Continue For
-                q.AppendLine(String.Format(CultureInfo.InvariantCulture, "    {1}t.[{0}]", columns(i), s))
+                q.AppendLine(String.Format(CultureInfo.InvariantCulture, "    {1}t.[{0}]", columns(i).Replace("]", "]]"), s))
                 s = ", "
             Next
 
@@ -430,13 +433,13 @@ Namespace Converters.Parsers
             s = ""
             For i As Integer = 0 To columns.Count - 1
                 If skippedColumns.Contains(columns(i)) Then Continue For
-                q.AppendLine(String.Format(CultureInfo.InvariantCulture, "        {1}[{0}] AS [{0}]", columns(i), s))
+                q.AppendLine(String.Format(CultureInfo.InvariantCulture, "        {1}[{0}] AS [{0}]", columns(i).Replace("]", "]]"), s))
                 s = ", "
             Next
 
             q.AppendLine("    FROM")
             q.AppendLine("        OPENROWSET('MICROSOFT.ACE.OLEDB.12.0',")
-            Dim d As String = Path.GetDirectoryName(Path.GetFullPath(srcFileName))
+            Dim d As String = If(String.IsNullOrEmpty(srcFileName), srcFileName, Path.GetDirectoryName(Path.GetFullPath(srcFileName)))
             Dim h As String = If(firstRowHasNames, "YES", "NO")
             Dim f As String
             ' Separator mapping matches MakeIni: none or NUL is fixed width, and a comma is plain
@@ -507,7 +510,7 @@ Namespace Converters.Parsers
             Dim s As String = ""
             For col As Integer = 0 To columns.Count - 1
                 If skippedColumns.Contains(columns(col)) Then Continue For
-                q.AppendLine(String.Format(CultureInfo.InvariantCulture, sTemplate, columns(col), s))
+                q.AppendLine(String.Format(CultureInfo.InvariantCulture, sTemplate, If(quoteChar = "[" OrElse quoteChar = "]", columns(col).Replace("]", "]]"), columns(col)), s))
                 s = ", "
             Next
 
