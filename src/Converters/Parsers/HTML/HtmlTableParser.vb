@@ -102,13 +102,14 @@ Namespace Converters.Parsers.HTML
         ''' row element has to be closed before opening the new node.
         ''' </returns>
         Friend Function AddRow(startIndex As Integer) As HtmlNode
-            ' At the root the row tag is dropped and the current node returned, and the same
-            ' happens while a row is open with no open cell.
+            ' At the root the row tag is dropped and the current node returned.
             Select Case Me.NodeType
                 Case HtmlNodeType.Table
                     Dim row = New HtmlNodeRow(Me, startIndex)
                     CType(Me, HtmlNodeTable).Rows.Add(row)
                     Return row
+                Case HtmlNodeType.Row
+                    Return Me.CloseRow(startIndex).AddRow(startIndex)
                 Case HtmlNodeType.Cell
                     Return Me.CloseCell(startIndex).CloseRow(startIndex).AddRow(startIndex)
             End Select
@@ -184,7 +185,7 @@ Namespace Converters.Parsers.HTML
                     CType(Me, HtmlNodeRow).Cells.Add(cell)
                     Return cell
                 Case HtmlNodeType.Cell
-                    Return Me.CloseCell(startIndex).AddCell(startIndex)
+                    Return Me.CloseCell(startIndex).AddCell(startIndex, isHeader)
             End Select
             Return Me
         End Function
@@ -330,7 +331,7 @@ Namespace Converters.Parsers.HTML
             ' &mdash; becomes "-".
             If value.IndexOf("&"c) >= 0 Then
                 value = value.Replace("&nbsp;", " ").
-                    Replace("&gt;", ">").Replace("&lt;", "<").Replace("&amp;", "&").
+                    Replace("&gt;", ">").Replace("&lt;", "<").
                     Replace("&mdash;", "-").Trim
                 ' Truncate value at chart icons rendered as un-decoded html.
                 Dim closeIndex As Integer
@@ -373,6 +374,7 @@ Namespace Converters.Parsers.HTML
                     Case """"c, "'"c
                         quoteChar = text.Chars(xIndex)
                     Case Else
+                        nameIndex = xIndex
                 End Select
                 Exit For
             Next xIndex
@@ -395,6 +397,9 @@ Namespace Converters.Parsers.HTML
                         Return text.Substring(equalIndex, xIndex - equalIndex)
                 End Select
             Next xIndex
+            If quoteChar = " "c Then
+                Return text.Substring(nameIndex)
+            End If
 
             Return Nothing
         End Function
