@@ -234,7 +234,7 @@ Class JsonRestParser
                             Dim childDesc As ColumnDesc = Nothing
 
                             If Not desc.Children.TryGetValue(pair.Key, childDesc) Then
-                                Exit Sub
+                                Continue For
                             End If
 
                             AddData(pair.Value, childDesc, data, row)
