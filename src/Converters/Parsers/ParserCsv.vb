@@ -116,7 +116,7 @@ Namespace Converters.Parsers
             ' CRLF is tested before CR and LF, so CRLF text is not reported as a bare CR.
             Dim separators() As String = New String() {vbCrLf, vbCr, vbLf}
             For Each separator As String In separators
-                If text.IndexOf(separator, StringComparison.Ordinal) > 0 Then
+                If text.IndexOf(separator, StringComparison.Ordinal) >= 0 Then
                     Return separator
                 End If
             Next
@@ -166,11 +166,18 @@ Namespace Converters.Parsers
             ' FirstRow is 1-based. FirstRow 3 skips two rows, and 1 or less skips none.
             If FirstRow IsNot Nothing Then
                 For y As Integer = 2 To FirstRow.Value Step 1
-                    Do Until state = CsvReaderState.RowEnd
+                    Do Until state = CsvReaderState.RowEnd OrElse state = CsvReaderState.FileEnd
                         state = reader.ReadNext()
                     Loop
+                    If state = CsvReaderState.FileEnd Then
+                        Exit For
+                    End If
                     state = reader.ReadNext()
                 Next
+            End If
+            If state = CsvReaderState.FileEnd Then
+                arr = Nothing
+                Return
             End If
 
             ' Find names in the first row
@@ -335,7 +342,7 @@ Namespace Converters.Parsers
                 For j As Integer = lastRow To 0 Step -1
                     arr(i, j + 1) = arr(i, j)
                 Next
-                arr(i, 0) = String.Format(Globalization.CultureInfo.InvariantCulture, "F{0}", i + 1)
+                arr(i, 0) = String.Format(Globalization.CultureInfo.InvariantCulture, "F{0}", i + 1 - i0)
             Next
             ' Column 0 is not shifted, so the new last row gets the previous row number plus 1.
             If i0 = 1 Then
