@@ -64,8 +64,8 @@ Namespace Converters.Parsers
                     Return False
                 End If
             Else
-                If text.IndexOf("<div", StringComparison.Ordinal) >= 0 AndAlso
-                    text.IndexOf("<p", StringComparison.Ordinal) >= 0 Then
+                If (text.IndexOf("<div", StringComparison.Ordinal) >= 0 OrElse text.IndexOf("<DIV", StringComparison.Ordinal) >= 0) AndAlso
+                    (text.IndexOf("<p", StringComparison.Ordinal) >= 0 OrElse text.IndexOf("<P", StringComparison.Ordinal) >= 0) Then
                 Else
                     Return False
                 End If
