@@ -92,6 +92,7 @@ Namespace Converters.Parsers
                     insertRowIndex += -1
                 ElseIf cellCount = 1 AndAlso numberOfCols > 3 AndAlso
                     insertRowIndex > 5 AndAlso IsTotalRow(arr, outputIndexOfLastCellWithText, insertRowIndex) Then
+                    arr(outputIndexOfLastCellWithText, insertRowIndex) = Nothing
 
                     insertRowIndex += -1
 
@@ -99,9 +100,9 @@ Namespace Converters.Parsers
 
             Next
 
-            ' The last kept row is dropped too when column 0 holds text above number or date
-            ' values from row 2 on.
-            If insertRowIndex > 4 AndAlso IsTotalRow(arr, 0, insertRowIndex) Then insertRowIndex += -1
+            ' The last kept row is dropped too when the first data column holds text above number
+            ' or date values from row 2 on.
+            If insertRowIndex > 4 AndAlso IsTotalRow(arr, If(addRowNum, 1, 0), insertRowIndex) Then insertRowIndex += -1
 
             'resize array
             If insertRowIndex < arr.GetLength(1) Then
@@ -179,6 +180,7 @@ Namespace Converters.Parsers
 
                         If Not hasArray Then
                             AddOutputColumns(doc, arr, table, addRowNum)
+                            hasArray = True
                         End If
 
                         TryAddTable(doc, table)
@@ -273,10 +275,11 @@ Namespace Converters.Parsers
                     table.OutputIndexes.Add(-1)
                     If Not String.IsNullOrEmpty(name) Then
                         unMatchedText += 1
-                        ' A second non-empty unmatched header stops the match, so the table is not
-                        ' marked here and OutputIndexes ends shorter than Columns. Empty headers
-                        ' never count as unmatched.
-                        If unMatchedText > 1 Then Exit Sub
+                        ' A second non-empty unmatched header stops the match unless the table is
+                        ' already marked for output, so such a table is not marked here and
+                        ' OutputIndexes ends shorter than Columns. Empty headers never count as
+                        ' unmatched.
+                        If unMatchedText > 1 AndAlso Not table.IsOutput Then Exit Sub
                     End If
                 End If
             Next
