@@ -353,12 +353,11 @@ Namespace Converters.Parsers
                 For y As Integer = 0 To lines.Length - 1
                     Dim row As Integer = y + startRow
                     If row = fixRowAt Then
-                        ' After the first line is moved down as data, firstDataRow drops by one so
-                        ' later lines keep the numbers they would have had.
-                        If FixNoHeaders(arr, AddRowNum.Value, row) Then
+                        ' Only rows 0 to row - 1 are filled yet. Row numbers follow the array row, so
+                        ' the moved first line gets RowNumBase, as the CSV parser gives it.
+                        If FixNoHeaders(arr, AddRowNum.Value, row - 1) Then
                             row += 1
                             startRow += 1
-                            firstDataRow -= 1
                             FirstRowHasNames = False
                         End If
                     End If
@@ -366,10 +365,10 @@ Namespace Converters.Parsers
                         arr(0, row) = row + firstDataRow
                     End If
 
-                    ' Each line must reach the end of every non-last column, or Substring throws.
+                    ' A line ending inside or before a non-last column gives what it has there, or an empty value.
                     For col As Integer = startCol To columns.Count - 2  '* Fill all fields but the last one, which is a special case
                         With columns(col)
-                            Dim value As String = If(.Length = 0, lines(y).Substring(.Start), lines(y).Substring(.Start, .Length))
+                            Dim value As String = If(.Start >= lines(y).Length, "", If(.Length = 0 OrElse .Start + .Length > lines(y).Length, lines(y).Substring(.Start), lines(y).Substring(.Start, .Length)))
                             arr(col + columnOffset, row) = value.Trim
                         End With
                     Next
@@ -410,14 +409,14 @@ Namespace Converters.Parsers
             '* later, after the row has been filled
             ReDim Preserve arr(arr.GetLength(0) - 1, arr.GetLength(1))
             ' Rows move down bottom first, so nothing is overwritten before it is copied. The
-            ' names use the array column position, so they start at F2 when column 0 is skipped.
+            ' names use the source column position, so they start at F1 when column 0 is skipped.
             For col As Integer = If(hasRowNum, 1, 0) To arr.GetUpperBound(0)
                 '* Move all values one line down
                 For row As Integer = lastRow To 0 Step -1
                     arr(col, row + 1) = arr(col, row)
                 Next
                 '* The new row will be a value row and the existing values will be named as Fn
-                arr(col, 0) = String.Format(CultureInfo.InvariantCulture, "F{0}", col + 1)
+                arr(col, 0) = String.Format(CultureInfo.InvariantCulture, "F{0}", col + If(hasRowNum, 0, 1))
             Next
             If hasRowNum Then
                 '* Row numbers are assigned, compute correct row number (it has been overridden)
@@ -574,7 +573,7 @@ Namespace Converters.Parsers
         End Sub
 
         Friend Shared Function IsUrl(ByVal value As String) As Boolean
-            If String.IsNullOrEmpty(value) OrElse value.Length < 15 Then Return False '"http://a.aa"
+            If String.IsNullOrEmpty(value) OrElse value.Length < 11 Then Return False '"http://a.aa"
             ' Index 6 is '/' in both prefixes, and index 4 then tells them apart.
             If value(6) <> "/"c _
                 OrElse value(0) <> "h"c _
