@@ -161,11 +161,11 @@ Namespace Converters.Parsers
 
             '' Read all info of the text and save its metadata
             Dim nextUrls As New List(Of String)
-            ' The column layout is worked out once, from the first piece. Later pieces reuse it
-            ' and only recount rows.
-            If ParserData.Metadata.Count = 0 Then
+            ' The column layout is worked out once, from the first piece that fills the array.
+            ' Later pieces reuse it and only recount rows.
+            If ParserData.Metadata.Count = 0 OrElse arr Is Nothing Then
                 ReadData(text, ParserData, Nothing, 0, nextUrls, attrColumns)
-                CalculateOutput(ParserData, Me.RootPath, Me.CollapsedNodes, Me.SkippedNodes, Me.KeptNodes, Me.IgnoredTags)
+                If ParserData.ColumnCount = 0 Then CalculateOutput(ParserData, Me.RootPath, Me.CollapsedNodes, Me.SkippedNodes, Me.KeptNodes, Me.IgnoredTags)
                 CalculateRowCount(ParserData)
 
                 '' Set arr and first row
@@ -255,6 +255,8 @@ Namespace Converters.Parsers
                         '' If the Parent Column is ValueParent, it is also ValueParent
                         If parserData.Metadata(col.ParentName).IsValueParentColumn Then
                             col.ValueParentName = col.ParentName
+                        ElseIf Not String.IsNullOrEmpty(parserData.Metadata(col.ParentName).ValueParentName) Then
+                            col.ValueParentName = parserData.Metadata(col.ParentName).ValueParentName
                         Else
                             For Each c In cc
                                 If col.ColumnName.EndsWith(c, StringComparison.OrdinalIgnoreCase) Then
@@ -554,7 +556,7 @@ Namespace Converters.Parsers
             End If
 
             Dim outputRowIndex As Integer = startRow 'Row Index
-            Dim outputColIndex As Integer = 1
+            Dim outputColIndex As Integer = Integer.MaxValue
             previousColumnData = Nothing
             nextLinks.Clear()
 
@@ -585,8 +587,7 @@ Namespace Converters.Parsers
                             Dim hasAttribute As Boolean = False
                             Dim attrName As String = Nothing
                             If attrColumns IsNot Nothing AndAlso attrColumns.TryGetValue(name, attrName) Then
-                                If xmlReader.AttributeCount > 0 Then
-                                    xmlReader.MoveToAttribute(attrName)
+                                If xmlReader.AttributeCount > 0 AndAlso xmlReader.MoveToAttribute(attrName) Then
                                     value = xmlReader.Value
                                     ' The chosen attribute's value becomes part of the column
                                     ' path. For example, with AttributedColumns "field.name",
@@ -757,7 +758,7 @@ Namespace Converters.Parsers
                     If parserMetadata.AddRowNum Then arr(0, outputRowIndex) = outputRowIndex + parserMetadata.NumOffset
 
                     '' Copy values from previous row
-                    For i = parserMetadata.FirstCol To parentData.OutputColumnIndex - 1
+                    For i = parserMetadata.FirstCol To If(outputRowIndex > 1, parentData.OutputColumnIndex - 1, parserMetadata.FirstCol - 1)
                         arr(i, outputRowIndex) = arr(i, outputRowIndex - 1)
                     Next
                 End If
