@@ -99,7 +99,7 @@ Namespace Converters
                         d.StatusCode = HttpStatusCode.OK
                         d.Message = Nothing
 
-                        Return
+                        Exit Do
                     Else
                         Return
                     End If
@@ -235,9 +235,9 @@ Namespace Converters
             Dim dotPos As Integer = fileName.LastIndexOf("."c)
             Dim format As String
 
-            ' With no dot, or a dot before the first backslash, the number is appended at the end.
-            ' For example, "out" gives "out-002".
-            If dotPos < 0 OrElse dotPos < fileName.IndexOf("\"c) Then
+            ' With no dot, or a dot before the last backslash or slash, the number is appended at
+            ' the end. For example, "out" gives "out-002".
+            If dotPos < 0 OrElse dotPos < fileName.LastIndexOfAny({"\"c, "/"c}) Then
                 'Insert on end
                 format = "{0}-{1:D" & pageNumberDigits.ToString(CultureInfo.InvariantCulture) & "}"
 
