@@ -679,7 +679,7 @@ Friend NotInheritable Class ConnectionStringBuilder
       Case DbProviderType.DB2OleDb
         ' The shared fallback credentials use ";Password=", and this provider gets the same value
         ' under Pwd.
-        credentials = credentials.Replace(";Password=", ";Pwd=")
+        credentials = credentials?.Replace(";Password=", ";Pwd=")
         AddParameter(sb, provider.ProviderID)
         AddParameter(sb, credentials)
         If Not String.IsNullOrEmpty(database) Then
@@ -920,7 +920,7 @@ Friend NotInheritable Class ConnectionStringBuilder
     If String.IsNullOrEmpty(fileName) Then
       dbq = "dBase Files"
     ElseIf fileName.EndsWith(".dbf", StringComparison.OrdinalIgnoreCase) Then
-      dbq = IO.Path.GetDirectoryName(fileName) & "\"
+      dbq = If(String.IsNullOrEmpty(IO.Path.GetDirectoryName(fileName)), ".", IO.Path.GetDirectoryName(fileName)) & "\"
     ElseIf fileName.EndsWith(".dbc", StringComparison.OrdinalIgnoreCase) Then
       dbq = fileName
     ElseIf IO.Directory.Exists(fileName) Then
@@ -930,7 +930,7 @@ Friend NotInheritable Class ConnectionStringBuilder
         dbq = fileName & "\"
       End If
     ElseIf IO.File.Exists(fileName) Then
-      dbq = IO.Path.GetDirectoryName(fileName) & "\"
+      dbq = If(String.IsNullOrEmpty(IO.Path.GetDirectoryName(fileName)), ".", IO.Path.GetDirectoryName(fileName)) & "\"
     Else
       dbq = fileName
     End If
@@ -1224,6 +1224,8 @@ Friend NotInheritable Class ConnectionStringBuilder
           cn = Nothing
           Return str
         Catch ex As Exception
+          cn?.Dispose()
+          cn = Nothing
         End Try
       Next
     Finally
