@@ -148,6 +148,8 @@ Class DataContainer
                 data.ReaderMappings.Clear()
                 data.ColumnNames.Clear()
                 data.DataTypes.Clear()
+                data.RowNumColumn = -1
+                data.EditLinkColumn = -1
             Else
                 data.DesiredColumnsLoaded = True
             End If
