@@ -2,6 +2,7 @@ Imports System.Data.Common
 Imports System.Globalization
 Imports System.Reflection
 Imports System.Text
+Imports System.Threading.Tasks
 
 Namespace DbCore
 
@@ -358,7 +359,7 @@ Namespace DbCore
 
                 Dim connectionString2 As String = PrepareConnectionStringTimeout(providerName, connectionString, connectionTimeout)
 
-                connectionString2 = DbConnectHelper.PrepareConnectionString(providerName, connectionString)
+                connectionString2 = DbConnectHelper.PrepareConnectionString(providerName, connectionString2)
 
                 ' The prepared string is tried first. If the provider rejects it, the expanded
                 ' string without the added keywords is used. If that also throws, the connection
@@ -527,7 +528,7 @@ Namespace DbCore
             ' after the SSL handshake error shown above.
             connection.ConnectionString = connection.ConnectionString.Remove(p, 8).Insert(p, "MSOLEDBSQL")
 
-            Return False
+            Return True
         End Function
 
         Friend Shared Function CorrectConnectionEncrypt(connection As DbConnection) As Boolean
@@ -1190,7 +1191,7 @@ FoundName:
         ''' </summary>
         Friend Shared Sub PrepareCommandSession(command As DbCommand, preamble As String, watch As Stopwatch)
 
-            If command Is Nothing OrElse String.IsNullOrEmpty(preamble) Then
+            If command Is Nothing OrElse String.IsNullOrWhiteSpace(preamble) Then
                 Return
             End If
 
@@ -1225,6 +1226,7 @@ FoundName:
                 ' Detaching the transaction leaves the command's transaction in place after the
                 ' preamble.
                 preambleCommand.Transaction = Nothing
+                preambleCommand.Dispose()
                 If watch IsNot Nothing Then
                     Trace.WriteLine(String.Format(CultureInfo.InvariantCulture, "{0} ms", watch.ElapsedMilliseconds))
                 End If
@@ -1250,8 +1252,10 @@ FoundName:
                 process.StartInfo = processStartInfo
                 Try
                     process.Start()
+                    Dim errorTask As Task(Of String) = process.StandardError.ReadToEndAsync()
                     result = process.StandardOutput.ReadToEnd
-                    Dim errorText As String = process.StandardError.ReadToEnd
+                    Dim errorText As String = errorTask.Result
+                    process.WaitForExit()
 
                     If process.ExitCode <> 0 Then
                         result = errorText
