@@ -424,10 +424,9 @@ Namespace DbCore
             If String.IsNullOrEmpty(connectionString) Then
                 Return Nothing
             End If
-            ' The term is passed without its "="; only a match at the very start ignores case,
-            ' while the ";term=" search uses the default culture-sensitive, case-sensitive
-            ' IndexOf.
-            Dim index As Integer = If(connectionString.StartsWith(term & "=", StringComparison.OrdinalIgnoreCase), 0, connectionString.IndexOf(";" & term & "="))
+            ' The term is passed without its "="; both the match at the very start and the
+            ' ";term=" search ignore case.
+            Dim index As Integer = If(connectionString.StartsWith(term & "=", StringComparison.OrdinalIgnoreCase), 0, connectionString.IndexOf(";" & term & "=", StringComparison.OrdinalIgnoreCase))
             If index < 0 Then
                 Return connectionString
             End If
@@ -570,7 +569,7 @@ Namespace DbCore
                 End If
                 Dim filePath As String = s
                 If Not String.IsNullOrEmpty(workbookFileName) AndAlso (s = "." OrElse String.IsNullOrEmpty(s)) Then
-                    filePath = s
+                    filePath = workbookFileName
                 End If
                 ' A bare drive such as "C:" gets a backslash so the combined path is "C:\a.mdb"
                 ' and not the drive-relative "C:a.mdb".
@@ -578,7 +577,7 @@ Namespace DbCore
                     workbookDirectory &= "\"
                 End If
                 ' Path.Combine returns the file name unchanged when it is already rooted.
-                filePath = Path.Combine(workbookDirectory, s)
+                filePath = Path.Combine(workbookDirectory, filePath)
                 If File.Exists(filePath) Then
                     connectionString = ChangeTermValue(connectionString, term, filePath, True)
                     Return True
