@@ -75,7 +75,7 @@ Namespace DbCore
 		Friend Shared Function ConvertStringToBoolean(ByVal value As Object) As Object
 
 			Dim s As String = TryCast(value, String)
-      If value IsNot Nothing Then
+      If s IsNot Nothing Then
         ' For strings, only "true" in any case or "1" gives True. Any other text gives False.
         Return String.Equals("true", s, StringComparison.OrdinalIgnoreCase) OrElse String.Equals("1", s, StringComparison.Ordinal)
       End If
@@ -293,7 +293,7 @@ Namespace DbCore
       Dim s As String = TryCast(value, String)
       If s IsNot Nothing Then
         Dim offset As DateTimeOffset
-        If DateTimeOffset.TryParse(s, CultureInfo.InvariantCulture, DateTimeStyles.None, offset) Then
+        If DateTimeOffset.TryParse(s, CultureInfo.InvariantCulture, DateTimeStyles.AssumeUniversal, offset) Then
           Return offset
         End If
 
@@ -460,9 +460,9 @@ Namespace DbCore
       ' value.Length equals 0, 3 or 5 to 7
 
       Dim data As Byte() = New Byte(7) {}
-      ' Shorter arrays fill the last positions of an 8-byte buffer, with zeros in front. An empty
+      ' Shorter arrays fill the first positions of an 8-byte buffer, with zeros after them. An empty
       ' array gives 0 and longer than 8 gives Nothing. BitConverter reads in machine byte order.
-      Array.Copy(value, 0, data, 8 - value.Length, value.Length)
+      Array.Copy(value, 0, data, 0, value.Length)
 
       Return BitConverter.ToUInt64(data, 0)
 
@@ -470,7 +470,7 @@ Namespace DbCore
 
     Friend Shared Function ConvertToULong(ByVal value As Object) As Object
 
-      Return CLng(Convert.ToInt64(value))
+      Return Convert.ToUInt64(value)
 
     End Function
 #End Region
@@ -610,8 +610,8 @@ Namespace DbCore
 
 				' Maps '0'-'9' to 0-9, 'A'-'F' to 10-15 and 'a'-'f' to 10-15. Any other character
 				' lands outside 0-15 and goes to the else branch.
-				d0 -= If(d0 < 58, 48, If(d0 < 97, 55, 87))
-				d1 -= If(d1 < 58, 48, If(d1 < 97, 55, 87))
+				d0 -= If(d0 < 58, 48, If(d0 < 65, 0, If(d0 < 97, 55, 87)))
+				d1 -= If(d1 < 58, 48, If(d1 < 65, 0, If(d1 < 97, 55, 87)))
 
 				If d0 >= 0 AndAlso d0 <= &HF AndAlso d1 >= 0 AndAlso d1 <= &HF Then
 
@@ -654,6 +654,12 @@ Namespace DbCore
 
     Private Shared ReadOnly _lookup1 As Char() = New Char(255) {}
     Private Shared ReadOnly _lookup2 As Char() = New Char(255) {}
+    Private Shared ReadOnly _lookupFilled As Boolean = FillLookupChars()
+
+    Private Shared Function FillLookupChars() As Boolean
+      CreateLookupChars()
+      Return True
+    End Function
 
     Private Shared Sub CreateLookupChars()
 
@@ -676,8 +682,8 @@ Namespace DbCore
     Friend Shared Function ConvertByteArrayToHexString(ByVal bytes As Byte(),
         ByVal length As Integer, ByVal prefix As String, ByVal suffix As String) As String
 
-      ' The tables are filled on first use. Afterwards entry 0 holds '0', so a null char there
-      ' means they are not filled yet.
+      ' The tables are filled when the class is initialized. Afterwards entry 0 holds '0', so a
+      ' null char there means they are not filled yet.
       If _lookup1(0) = ControlChars.NullChar Then CreateLookupChars()
 
       ' For an empty array only the prefix is returned and the suffix is dropped. An empty prefix
