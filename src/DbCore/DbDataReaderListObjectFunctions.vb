@@ -73,7 +73,11 @@ Friend Class DbDataReaderListObjectFunctions
     ''' </summary>
     Friend Overrides Function [GetValue](ByVal value As Single, ByVal context As IDbReaderColumnContext) As Object
         ' Excel does not have a dedicated data type for Single
-        Return CDbl(CDec(value))
+        Try
+            Return CDbl(CDec(value))
+        Catch ex As OverflowException
+            Return CDbl(value)
+        End Try
     End Function
 
     Friend Overrides Function [GetValue](ByVal value As Long, ByVal context As IDbReaderColumnContext) As Object
@@ -150,7 +154,7 @@ Friend Class DbDataReaderListObjectFunctions
                     Return Me.QuotePrefix & value.ToString(Me.Formatter.TimeSpanFormat7, Me.Formatter.Culture)
                 End If
             Else
-                Return Me.QuotePrefix & value.ToString(ExcelTimeSpanFormat7, CultureInfo.InvariantCulture)
+                Return Me.QuotePrefix & value.ToString(If(value.Days = 0, ExcelTimeSpanFormat7, ExcelTimeSpanFormat), CultureInfo.InvariantCulture)
             End If
         Else
             ' Whole-millisecond spans are added to the same base date used for DateTime values and
@@ -277,10 +281,10 @@ Friend Class DbDataReaderListObjectFunctions
         Dim dataTypeText As String = Nothing
         If TypeOf (value) Is TimeSpan Then
             Dim timeSpanValue As TimeSpan = CType(value, TimeSpan)
-            Dim hasMicroseconds As Boolean = If(context.TimeSpanChecked, context.HasMicroseconds, If(timeSpanValue.Ticks Mod 10000L > 0L, True, False))
+            Dim hasMicroseconds As Boolean = If(context.TimeSpanChecked, context.HasMicroseconds, If(timeSpanValue.Ticks Mod 10000L <> 0L, True, False))
             ' hasMilliseconds is true whenever hasMicroseconds is, so precision steps down from
             ' seven to three to zero fraction digits.
-            Dim hasMilliseconds As Boolean = If(context.TimeSpanChecked, context.HasMilliseconds, If(hasMicroseconds, True, If(timeSpanValue.Ticks Mod 10000000L > 0L, True, False)))
+            Dim hasMilliseconds As Boolean = If(context.TimeSpanChecked, context.HasMilliseconds, If(hasMicroseconds, True, If(timeSpanValue.Ticks Mod 10000000L <> 0L, True, False)))
             If hasMicroseconds Then
                 ' OriginalTimeFormat
                 dataTypeText = timeSpanValue.ToString("d' 'hh':'mm':'ss'.'fffffff", CultureInfo.InvariantCulture)
@@ -337,7 +341,7 @@ Friend Class DbDataReaderListObjectFunctions
             ' Always put a leading apostrophe in front of a cell containing a numeric (biginteger) identifier
             ' DateTime and TimeSpan values are supported as strings and quoted
 
-            If value.Chars(0) = "="c OrElse value.Chars(0) = "'"c OrElse value.Chars(0) = "@"c Then
+            If value.Chars(0) = "="c OrElse value.Chars(0) = "'"c OrElse value.Chars(0) = "@"c OrElse value.Chars(0) = "+"c OrElse value.Chars(0) = "-"c Then
                 Return quotePrefix & value
             End If
 
