@@ -132,7 +132,7 @@ Friend Class DbDataReaderWrapper
       Case "OdbcDataReader"
         ' The PropertyInfo objects are fetched once from the first OdbcDataReader and reused for
         ' all later readers. Command is not public, hence the reflection.
-        If OdbcCommandPI Is Nothing Then
+        If OdbcCommandPI Is Nothing OrElse OdbcDriverPI Is Nothing Then
           OdbcCommandPI = t.GetProperty("Command", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance Or Reflection.BindingFlags.GetProperty)
           OdbcDriverPI = OdbcCommandPI.PropertyType.GetProperty("Connection", Reflection.BindingFlags.DeclaredOnly Or Reflection.BindingFlags.Instance Or Reflection.BindingFlags.Public).PropertyType.GetProperty("Driver", Reflection.BindingFlags.DeclaredOnly Or Reflection.BindingFlags.Instance Or Reflection.BindingFlags.Public)
         End If
@@ -466,6 +466,10 @@ Friend Class DbDataReaderWrapper
       DbDataReaderSpecificFunctions.FixOdbcSchema(Reader, item.Item1, item.Item2, item.Item3, item.Item4)
     Next
 
+    For i = 0 To Reader.FieldCount - 1
+      SourceDataTypes(i) = Reader.GetFieldType(i)
+    Next
+
   End Sub
 
   ''' <summary>
@@ -610,7 +614,7 @@ Friend Class DbDataReaderWrapper
         End If
       End If
 
-      Trace.WriteLineIf(TraceDbReaderHelper.Enabled, String.Format(CultureInfo.InvariantCulture, "{0,-2} {1,-25} {2,-28} => {3,-14}{4}{5}{6}", i, ColumnNames(i), DataTypeNames(i), SourceDataTypes(i)?.Name, If(SourceDataTypes(i) Is DataTypes(i), Nothing, " => " & DataTypes(i).Name), If(SourceDataTypes(i) Is DataTypes(i), Nothing, " *"), If(ClientNetType Is Nothing OrElse ClientNetType Is DataTypes(i), Nothing, New String(" "c, 20 - If(SourceDataTypes(i) Is DataTypes(i), 0, 6 + DataTypes(i).Name.Length)) & " required: " & ClientNetType.Name)))
+      Trace.WriteLineIf(TraceDbReaderHelper.Enabled, String.Format(CultureInfo.InvariantCulture, "{0,-2} {1,-25} {2,-28} => {3,-14}{4}{5}{6}", i, ColumnNames(i), DataTypeNames(i), SourceDataTypes(i)?.Name, If(SourceDataTypes(i) Is DataTypes(i), Nothing, " => " & DataTypes(i).Name), If(SourceDataTypes(i) Is DataTypes(i), Nothing, " *"), If(ClientNetType Is Nothing OrElse ClientNetType Is DataTypes(i), Nothing, New String(" "c, Math.Max(0, 20 - If(SourceDataTypes(i) Is DataTypes(i), 0, 6 + DataTypes(i).Name.Length))) & " required: " & ClientNetType.Name)))
     Next
 
   End Sub
