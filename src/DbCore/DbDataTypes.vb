@@ -157,14 +157,16 @@ Namespace DbCore
                             AndAlso dataType.IndexOf(") TO SECOND(", StringComparison.Ordinal) > 0 Then
                             If Not DataTypeDictionary.TryGetValue("INTERVAL DAY TO SECOND", dataTypeProperties) Then _
                                 Exit Select
-                            dataTypeProperties = AddDataType(dataType, dataTypeProperties)
+                            Dim safeDataType = dataTypeProperties.SafeDataType
+                            dataTypeProperties = AddDataType(dataType, dataTypeProperties.Clone)
+                            dataTypeProperties.SafeDataType = safeDataType
                             dataTypeProperties.DataTypeNameFormat = dataType
                             Return dataTypeProperties
                         End If
                         If dataType.StartsWith("INTERVAL YEAR(", StringComparison.Ordinal) _
                             AndAlso dataType.EndsWith(") TO MONTH", StringComparison.Ordinal) _
                             AndAlso DataTypeDictionary.TryGetValue("INTERVAL YEAR TO MONTH", dataTypeProperties) Then
-                            dataTypeProperties = AddDataType(dataType, dataTypeProperties)
+                            dataTypeProperties = AddDataType(dataType, dataTypeProperties.Clone)
                             dataTypeProperties.DataTypeNameFormat = dataType
                             Return dataTypeProperties
                         End If
