@@ -2,7 +2,7 @@ Namespace DbCore
     Friend Class DbExpressionOperationNames
         Public Const Gt As String = ">"
         Public Const Ge As String = ">="
-        Public Const Lt As String = "="
+        Public Const Lt As String = "<"
         Public Const Le As String = "<="
         Public Const Between As String = "BETWEEN"
         Public Const IsNull As String = "IS NULL"
@@ -121,7 +121,7 @@ Namespace DbCore
             End If
         End Sub
 
-        Public Overloads Function ToString() As String
+        Public Overrides Function ToString() As String
             Return Me.SourceExpression
         End Function
 
@@ -167,7 +167,7 @@ Namespace DbCore
                 Case "B"c, "b"c
                     If value.StartsWith("BETWEEN ", StringComparison.OrdinalIgnoreCase) Then
                         index = value.IndexOf(" AND ", StringComparison.OrdinalIgnoreCase)
-                        If index < 0 Then Return False
+                        If index < 8 Then Return False
                         ' "BETWEEN " is 8 characters and " AND " is 5. "BETWEEN 1 AND 9" yields
                         ' "1" and "9", split at the first " AND ".
                         expression = New DbExpression(value, "BETWEEN", value.Substring(8, index - 8).Trim, value.Substring(index + 5).Trim)
@@ -261,7 +261,7 @@ Namespace DbCore
             If x.SourceExpression = y.SourceExpression AndAlso x.SourceExpression IsNot Nothing Then Return True
             ' For IN lists, two sources count as equal when the longer ends with the shorter, so
             ' "IN (1,2)" matches "(1,2)". Same-length texts that differ are never equal.
-            If x.IsArray Then
+            If x.IsArray AndAlso y.SourceExpression IsNot Nothing Then
                 If x.SourceExpression.Length > y.SourceExpression.Length Then
                     Return x.SourceExpression.EndsWith(y.SourceExpression, StringComparison.Ordinal)
                 ElseIf x.SourceExpression.Length < y.SourceExpression.Length Then
