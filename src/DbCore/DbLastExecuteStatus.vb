@@ -65,7 +65,7 @@ Namespace DbCore
                 j = k * templ.Length
             End While
             If k = 1 Then
-                Return templ
+                Return s
             End If
             Dim line2 As String = templ.TrimEnd()
             templ = String.Format(CultureInfo.InvariantCulture, "{0} ({1}){2}", line2, k, If(line2.Length < templ.Length, templ.Substring(line2.Length), ""))
