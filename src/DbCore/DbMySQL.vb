@@ -97,10 +97,13 @@ Friend NotInheritable Class DbMySQL
         End If
 
         ' ---- Get Parameter Type
-        Dim i As Integer = s.LastIndexOf(" "c)
-        ' The type is the last space-separated word. A declaration with no space at all makes
-        ' Substring(0, -1) below throw.
-        data.DATA_TYPE = s.Substring(i + 1)
+        Dim i As Integer = s.IndexOf(" "c)
+        If i > 0 AndAlso Array.IndexOf(New String() {"IN", "OUT", "INOUT"}, s.Substring(0, i).ToUpperInvariant()) >= 0 Then
+            i = s.IndexOf(" "c, s.Length - s.Substring(i).TrimStart().Length)
+        End If
+        ' The type is everything after the optional mode and the name. A declaration with no space
+        ' at all makes Substring(0, -1) below throw.
+        data.DATA_TYPE = s.Substring(i + 1).Trim()
         s = s.Substring(0, i).Trim() 'Parameter name and mode
 
         ' ---- Get Parameter Name
@@ -188,8 +191,8 @@ Friend NotInheritable Class DbMySQL
                 parameters.Add(ParseDeclaration(s.Substring(idx_start, idx_comma - idx_start).Trim(), parameters.Count + 1))
                 idx_start = idx_comma + 1
                 idx_comma = s.IndexOf(","c, idx_comma + 1)
-                idx_par_open = s.IndexOf("("c, idx_comma + 1)
-                idx_par_close = s.IndexOf(")"c, idx_comma + 1)
+                idx_par_open = s.IndexOf("("c, idx_start)
+                idx_par_close = s.IndexOf(")"c, idx_start)
             ElseIf idx_comma > idx_par_open AndAlso idx_comma < idx_par_close Then
                 ' The comma belongs to a size, so the search resumes after its ')'.
                 idx_comma = s.IndexOf(","c, idx_par_close + 1)
