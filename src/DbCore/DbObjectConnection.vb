@@ -230,7 +230,7 @@ Namespace DbCore
                 Dim dsnServer = _Provider.DsnServer
                 Dim dsnDatabase = _Provider.DsnDatabase
                 Dim dsnUserName = If(String.IsNullOrEmpty(UserName), _Provider.DsnUserName, UserName)
-                Dim dsnPassword = If(String.IsNullOrEmpty(Password), _Provider.DsnUserName, Password)
+                Dim dsnPassword = Password
                 Return ConnectionStringBuilder.DatabaseConnectionString(provider, dsnServer, dsnDatabase, FullFileName, dsnUserName, dsnPassword, Specific, Encrypt, Trust)
             End If
 
@@ -952,13 +952,13 @@ Namespace DbCore
         ''' </summary>
         Private Function GetSpecific(provider As DbProvider, specific As String) As String
 
-            Dim separator As String = If(String.IsNullOrEmpty(specific), "", ";")
-
             If Not String.IsNullOrEmpty(CodePage) Then
                 specific = DbConnectionStrings.ChangeTermValue(specific, "CodePage=", CodePage, True)
             Else
                 specific = DbConnectionStrings.RemoveTerm(specific, "CodePage=")
             End If
+
+            Dim separator As String = If(String.IsNullOrEmpty(specific), "", ";")
 
             ' AD modes prepend an Authentication term, spelled without spaces for the ODBC 13
             ' provider and with spaces otherwise.
@@ -1227,7 +1227,7 @@ Namespace DbCore
         Public ReadOnly Property ServerDisplayName As String
             Get
                 If IsSqlAzure Then
-                    Return LCase(_Server)
+                    Return LCase(ActualServer)
                 End If
                 If Not String.IsNullOrEmpty(_Server) Then
                     Return _Server
