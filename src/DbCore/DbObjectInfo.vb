@@ -917,7 +917,7 @@ Namespace DbCore
 			End Set
 		End Property
 
-		Public Shadows Function ToString() As String
+		Public Overrides Function ToString() As String
 			Return QueryObject
 		End Function
 	End Class
@@ -1064,7 +1064,7 @@ Namespace DbCore
 			Next
 			' The last item is taken the same way as inside the loop and ends before the close
 			' bracket.
-			If iNextValue = value.Length Then ' It ends and starts with commas
+			If iNextValue = value.Length - 1 Then ' It ends and starts with commas
 				values.Add(Nothing)
 			ElseIf iLastQuote < iNextValue Then
 				values.Add(value.Substring(iNextValue, value.Length - 1 - iNextValue))
@@ -1084,7 +1084,7 @@ Namespace DbCore
 			If values Is Nothing OrElse values.Count = 0 Then
 				Return Nothing
 			ElseIf values.Count = 1 Then
-				Return values(0).ToString
+				Return If(values(0) Is Nothing, Nothing, values(0).ToString)
 			End If
 			Dim sb As New StringBuilder
 			sb.Append("["c)
