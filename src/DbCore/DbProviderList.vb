@@ -32,7 +32,7 @@ Namespace DbCore
                         stringList.Add(New KeyValuePair(Of String, String)("Provider=" & item.Key & ";Extended Properties=dBASE IV", item.Value))
                     End If
                     If configureExcel Then
-                        stringList.Add(New KeyValuePair(Of String, String)("Provider=" & item.Key & ";Extended Properties=Excel 12.0", item.Value))
+                        stringList.Add(New KeyValuePair(Of String, String)("Provider=" & item.Key & ";Extended Properties=" & If(item.Key.StartsWith("Microsoft.ACE.OLEDB.", StringComparison.OrdinalIgnoreCase), "Excel 12.0", "Excel 8.0"), item.Value))
                         ' The same provider is also offered for delimited text files whose first
                         ' row is a header.
                         stringList.Add(New KeyValuePair(Of String, String)("Provider=" & item.Key & ";Extended Properties=""text;HDR=Yes;FMT=Delimited""", item.Value))
@@ -142,7 +142,7 @@ Namespace DbCore
                 Return oleDbDictionary
             End If
 
-            Dim providers As IDataReader = TryCast(getRootEnumerator.Invoke(Nothing, Nothing), IDataReader)
+            Using providers As IDataReader = TryCast(getRootEnumerator.Invoke(Nothing, Nothing), IDataReader)
             While providers.Read
                 ' Only rows of source type 1 are kept. A repeated name overwrites the earlier
                 ' description through the indexer instead of throwing.
@@ -150,6 +150,7 @@ Namespace DbCore
                     oleDbDictionary(CStr(providers("SOURCES_NAME"))) = CStr(providers("SOURCES_DESCRIPTION"))
                 End If
             End While
+            End Using
             Return oleDbDictionary
         End Function
 
@@ -209,7 +210,9 @@ Namespace DbCore
             For i As Integer = 1 To registryArray.Length - 1
                 ' Subkeys are opened one segment at a time, and the first missing one ends with an
                 ' empty list.
-                registryKey = registryKey.OpenSubKey(registryArray(i))
+                Dim subKey As Microsoft.Win32.RegistryKey = registryKey.OpenSubKey(registryArray(i))
+                If i > 1 Then registryKey.Close()
+                registryKey = subKey
                 If registryKey Is Nothing Then
                     Return regValueList
                 End If
