@@ -256,8 +256,8 @@ Namespace DbCore
         Public Property CommandParameterNameFormat As String
         Public Property StringValueFormat As String
 
-        Friend Const SqlServerParameterPattern As String = "(?:[ (,>+-/*<=\r\n\t]|^)(?<d>@(?<name>[\p{Ll}\p{Lu}_$][\p{Ll}\p{Lu}\p{Nd}_$]*))(?:[^=\w]|$)"
-        Friend Const OracleParameterPattern As String = "(?:[ (,>+-/*<=\r\n\t]|^)(?<d>:(?<name>[\p{Ll}\p{Lu}_$][\p{Ll}\p{Lu}\p{Nd}_$]*))(?:[^=\w]|$)"
+        Friend Const SqlServerParameterPattern As String = "(?:[ (,>+-/*<=\r\n\t]|^)(?<d>@(?<name>[\p{Ll}\p{Lu}_$][\p{Ll}\p{Lu}\p{Nd}_$]*))(?=[^=\w]|$)"
+        Friend Const OracleParameterPattern As String = "(?:[ (,>+-/*<=\r\n\t]|^)(?<d>:(?<name>[\p{Ll}\p{Lu}_$][\p{Ll}\p{Lu}\p{Nd}_$]*))(?=[^=\w]|$)"
         ''' <summary>
         ''' Matches {name} or {name=value}, with spaces allowed around "=". The value runs up to "}"
         ''' or a line break. Example: "{top = 10}" gives name = "top" and value = "10".
@@ -753,11 +753,11 @@ Namespace DbCore
                 name = queryObject.Substring(index + delimiter.Length)
             End If
 
-            ' A dotted number that parses as an Integer, such as "10.00", is kept whole as the
-            ' name instead of being split into schema "10" and name "00".
+            ' A dotted number, such as "10.00" or "15.62", is kept whole as the name instead of
+            ' being split into schema "10" and name "00".
             If Not String.IsNullOrEmpty(name) AndAlso "0123456789".IndexOf(name(0)) >= 0 Then
-                Dim intValue As Integer
-                If Integer.TryParse(queryObject, NumberStyles.Float, CultureInfo.InvariantCulture, intValue) Then
+                Dim decValue As Decimal
+                If Decimal.TryParse(queryObject, NumberStyles.Float, CultureInfo.InvariantCulture, decValue) Then
                     schema = Nothing
                     name = queryObject
                 End If
