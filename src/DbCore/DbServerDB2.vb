@@ -128,7 +128,7 @@ Friend Class DbServerDB2
         dataType.SafeDataType = dataType.Clone("VARCHAR(""{0}"") AS ""{0}""")
 
         Dim realDataType As DbDataTypeProperties = DataTypes.AddDataType("DECFLOAT", DbExcelType.Double, DbTypeEx.Decimal, "{0}({2})", """{0}""", True, "{0}", "G")
-        realDataType.SafeDataType = dataType.Clone("VARCHAR(""{0}"") AS ""{0}""")
+        realDataType.SafeDataType = realDataType.Clone("VARCHAR(""{0}"") AS ""{0}""")
         DataTypes.AddDataType("REAL", DbExcelType.Double, DbTypeEx.Single, "{0}", """{0}""", True, "{0}", "G")
 
         ' Date & time dataTypes
