@@ -66,7 +66,7 @@ Friend Class DbServerOracle
         SelectTopFormat = "SELECT * FROM (SELECT{0}FROM {1}{2}{3}) t WHERE ROWNUM <= {4}"
         ' Paging uses two ROWNUM filters. The inner one keeps rows up to {6} and the outer one
         ' drops the first {5}, so {5}=20 and {6}=30 return rows 21 to 30. {4} is not used here.
-        SelectTopSkipFormat = "SELECT * FROM (SELECT *, ROWNUM rnum_ FROM (SELECT{0}FROM{1}{2}{3}) t WHERE ROWNUM <= {6}) t WHERE rnum_ > {5}"
+        SelectTopSkipFormat = "SELECT * FROM (SELECT t.*, ROWNUM rnum_ FROM (SELECT{0}FROM{1}{2}{3}) t WHERE ROWNUM <= {6}) t WHERE rnum_ > {5}"
         OrderByNullFirst = " NULLS FIRST"
         ' ROWNUM is compared with a strict less-than, so {2}=100 yields at most 99 values. The
         ' outer ORDER BY sorts only the rows that survive that cut.
