@@ -155,7 +155,7 @@ Friend NotInheritable Class DbSqlConnect
                 For Each cmd In cmds
                     If Not String.IsNullOrEmpty(cmd) Then
                         If cmd.StartsWith(scriptPrintCommand, StringComparison.Ordinal) Then
-                            Dim message = cmd.Substring(scriptPrintCommand.Length + 1)
+                            Dim message = If(cmd.Length > scriptPrintCommand.Length, cmd.Substring(scriptPrintCommand.Length + 1), String.Empty)
                             If myInfoMessageHandler IsNot Nothing Then
                                 myInfoMessageHandler.InternalInfoMessageHandler(message)
                             End If
@@ -573,7 +573,7 @@ Friend NotInheritable Class DbSqlConnect
                         If cmd.IsNonQuery OrElse cmd.IsUse Then
                             recordsAffected = command.ExecuteNonQuery()
                         ElseIf processor Is Nothing Then
-                            Dim reader As IDataReader = command.ExecuteReader()
+                            Using reader As IDataReader = command.ExecuteReader()
                             If reader IsNot Nothing Then
                                 Do
                                     While reader.Read
@@ -594,6 +594,7 @@ Friend NotInheritable Class DbSqlConnect
                                     reader.Close()
                                 End If
                             End If
+                            End Using
                         Else
                             Dim refCursor As String = Nothing
                             Using reader = command.ExecuteReader()
