@@ -291,6 +291,7 @@ Namespace DbCore
                         Case 28609 'The target principal name is incorrect.
                             Return DbExecuteStatus.BadConnectionString
                         Case 25046 'Login Failed
+                            Return DbExecuteStatus.LoginNotFound
                         Case -2147467259 'Database "xxxxxxxx" could not be opened. The database either does not exist or you do not have permissions to access it.
                             Return DbExecuteStatus.DatabaseNotFound
                     End Select
@@ -565,7 +566,7 @@ Namespace DbCore
                             ' member.
                             errorNumber = CInt(CallByName(ex, "Number", CallType.Get))
                         End If
-                    Catch e As ArgumentException
+                    Catch e As Exception When TypeOf e Is ArgumentException OrElse TypeOf e Is MissingMemberException
                         Return False
                     End Try
                     If errorNumber = 2627 Then
@@ -597,7 +598,7 @@ Namespace DbCore
                     Dim errorNumber As Integer
                     Try
                         errorNumber = CInt(CallByName(ex, "Number", CallType.Get))
-                    Catch e As ArgumentException
+                    Catch e As Exception When TypeOf e Is ArgumentException OrElse TypeOf e Is MissingMemberException
                         Return False
                     End Try
                     If errorNumber = 1062 Then
@@ -623,7 +624,7 @@ Namespace DbCore
                 Case DbServerType.PostgreSQL
                     If exName = "NpgsqlException" Then
                         ' Npgsql exposes the SQLSTATE through Code as a string.
-                        Dim sqlstate As String = CType(CallByName(ex, "Code", CallType.Get), String)
+                        Dim sqlstate As String = If(ex.GetType().GetProperty("Code") IsNot Nothing, CType(CallByName(ex, "Code", CallType.Get), String), Nothing)
                         If sqlstate = "23505" Then ' postgres
                             Return True
                         End If
