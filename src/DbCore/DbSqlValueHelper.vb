@@ -121,6 +121,14 @@ Namespace DbCore
                     ' Avoid falling on the line break
                     length -= 1
                 End If
+                Dim quoteCount As Integer = 0
+                Do While quoteCount < length AndAlso value(position + length - 1 - quoteCount) = "'"c
+                    quoteCount += 1
+                Loop
+                If position + length < value.Length AndAlso quoteCount Mod 2 = 1 Then
+                    ' Keep a doubled quote within one chunk
+                    length -= 1
+                End If
                 If text.Length > 0 Then
                     ' Each chunk is formatted as its own literal and the literals are joined with
                     ' the SQL concatenation operator.
