@@ -26,7 +26,7 @@ Namespace DbCore
         Private Shared ReadOnly Home As String = AppDomain.CurrentDomain.BaseDirectory
         ''' <summary>Deploy dll files</summary>
         Private Shared AssemblyFiles As IDictionary(Of String, String)
-        ''' <summary>Loaded assemblies. It isn't thread-safe - only required by AssemblyResolve.</summary>
+        ''' <summary>Loaded assemblies. Only required by AssemblyResolve, whose handlers lock it.</summary>
         Private Shared ReadOnly LoadedAssemblies As IDictionary(Of String, Assembly) _
                                     = New Dictionary(Of String, Assembly)
         ''' <summary>Loaded and registered, or dynamically created instances of <see
@@ -80,7 +80,9 @@ Namespace DbCore
             End Try
             If factory IsNot Nothing Then
                 ConfigureFactory(factory)
-                LoadedFactories(providerName) = factory
+                SyncLock GetFactoryLock
+                    LoadedFactories(providerName) = factory
+                End SyncLock
                 Return factory
             End If
             ' Find binary in binary path or in machine or web config file,
@@ -245,6 +247,8 @@ Namespace DbCore
         Friend Shared Function FindInstalledSqlServerTypesVersion() As String
             ' The GAC folders exist only on Windows, so other platforms return Nothing.
             If Not RuntimeInformation.IsOSPlatform(OSPlatform.Windows) Then Return Nothing
+            Dim bestVersion As Version = Nothing
+            Dim bestName As String = Nothing
             For Each pathSuffix In New String() _
                 {
                     "\Microsoft.NET\assembly\GAC_MSIL\Microsoft.SqlServer.Types", "\assembly\GAC_MSIL\Microsoft.SqlServer.Types"
@@ -258,19 +262,29 @@ Namespace DbCore
                             If index > 0 Then
                                 folderName = folderName.Substring(index + 1)
                             End If
-                            Return folderName
+                            Dim folderVersion As Version = Nothing
+                            If Version.TryParse(folderName, folderVersion) Then
+                                If bestVersion Is Nothing OrElse folderVersion.CompareTo(bestVersion) > 0 Then
+                                    bestVersion = folderVersion
+                                    bestName = folderName
+                                End If
+                            ElseIf bestName Is Nothing Then
+                                bestName = folderName
+                            End If
                         End If
                     Next
                 End If
             Next
-            Return Nothing
+            Return bestName
         End Function
 
         Private Shared Function AssemblyResolve(
                                                   sender As Object,
                                                   args As ResolveEventArgs) _
                                                   As Assembly
-            Return AssemblyResolve(args.Name, Nothing)
+            SyncLock LoadedAssemblies
+                Return AssemblyResolve(args.Name, Nothing)
+            End SyncLock
         End Function
 
         Private Shared Function AssemblyResolve _
@@ -288,7 +302,7 @@ Namespace DbCore
             End If
             Dim filePath As String = Nothing
             ' Home DLLs are keyed both with and without ".dll", so a simple assembly name matches
-            ' them. Files from the runtimes folders are keyed only by their full file name.
+            ' them. DLLs from the runtimes folders are keyed the same way; other files only by full name.
             If AssemblyFiles.TryGetValue(name, filePath) Then
                 Try
                     resolved = Assembly.LoadFile(filePath)
@@ -342,7 +356,9 @@ Namespace DbCore
                                                   As Assembly
             If TraceDynamicAssemblyLoader.Enabled Then _
                 Trace.WriteLine($"AssemblyResolve   {name.FullName}")
-            Return AssemblyResolve(name.FullName, name.Name)
+            SyncLock LoadedAssemblies
+                Return AssemblyResolve(name.FullName, name.Name)
+            End SyncLock
         End Function
 
         Private Shared Function ResolvingUnmanagedDll _
@@ -395,8 +411,8 @@ Namespace DbCore
         ''' </summary>
         Private Shared Function GetApplicableRuntimeFolders() As ISet(Of String)
             Dim runtimeFolders = New HashSet(Of String)()
-            ' This is the operating system architecture, not the process architecture.
-            Dim arch As Architecture = RuntimeInformation.OSArchitecture
+            ' This is the process architecture, not the operating system architecture.
+            Dim arch As Architecture = RuntimeInformation.ProcessArchitecture
             If RuntimeInformation.IsOSPlatform(OSPlatform.Windows) Then
                 ' For example, a 64-bit Linux machine allows "unix", "unix-x64", "linux" and
                 ' "linux-x64". Other subfolders of "runtimes" are ignored.
@@ -419,10 +435,12 @@ Namespace DbCore
                 LoadRuntimesCore(item)
             Next item
             For Each filePath In Directory.GetFiles(folder)
-                ' Files are keyed by file name with extension. They overwrite home entries of the
+                ' Files are keyed by file name with extension, and DLLs also without it. They overwrite home entries of the
                 ' same name because the home scan runs first. When the same name exists in several
                 ' applicable folders, the one enumerated last wins.
                 AssemblyFiles(Path.GetFileName(filePath)) = filePath
+                If filePath.EndsWith(".dll", StringComparison.OrdinalIgnoreCase) Then _
+                    AssemblyFiles(Path.GetFileNameWithoutExtension(filePath)) = filePath
             Next filePath
         End Sub
 
@@ -455,12 +473,14 @@ Namespace DbCore
         Friend Shared Sub SetResolvers()
             ' Runs once per process. The handlers are added only after AssemblyFiles is filled,
             ' because all three of them read it.
-            If ResolversEnabled Then Return
-            ResolversEnabled = True
-            LoadRuntimes()
-            AddHandler AppDomain.CurrentDomain.AssemblyResolve, AddressOf AssemblyResolve
-            AddHandler AssemblyLoadContext.Default.Resolving, AddressOf AssemblyResolving
-            AddHandler AssemblyLoadContext.Default.ResolvingUnmanagedDll, AddressOf ResolvingUnmanagedDll
+            SyncLock GetFactoryLock
+                If ResolversEnabled Then Return
+                ResolversEnabled = True
+                LoadRuntimes()
+                AddHandler AppDomain.CurrentDomain.AssemblyResolve, AddressOf AssemblyResolve
+                AddHandler AssemblyLoadContext.Default.Resolving, AddressOf AssemblyResolving
+                AddHandler AssemblyLoadContext.Default.ResolvingUnmanagedDll, AddressOf ResolvingUnmanagedDll
+            End SyncLock
         End Sub
 
         ''' <summary>
@@ -471,16 +491,24 @@ Namespace DbCore
             ' Home.
             If FactoriesRegistered Then Return
             FactoriesRegistered = True
-            RegisterKnownFactory("System.Data.Odbc", "System.Data.Odbc.dll")
-            RegisterKnownFactory("System.Data.SqlClient", "System.Data.SqlClient.dll")
-            RegisterKnownFactory("Microsoft.Data.SqlClient", "Microsoft.Data.SqlClient.dll")
-            RegisterKnownFactory("System.Data.SQLite", "System.Data.SQLite.dll")
-            RegisterKnownFactory("Npgsql", "Npgsql.dll")
-            RegisterKnownFactory("MySql.Data.MySqlClient", "MySql.Data.dll")
-            RegisterKnownFactory("MySqlConnector", "MySqlConnector.dll")
-            RegisterKnownFactory("Oracle.ManagedDataAccess.Client", "Oracle.ManagedDataAccess.dll")
-            RegisterKnownFactory("IBM.Data.DB2.Core", "IBM.Data.DB2.Core.dll")
-            RegisterKnownFactory("NuoDb.Data.Client", "NuoDb.Data.ClientCore.dll")
+            TryRegisterKnownFactory("System.Data.Odbc", "System.Data.Odbc.dll")
+            TryRegisterKnownFactory("System.Data.SqlClient", "System.Data.SqlClient.dll")
+            TryRegisterKnownFactory("Microsoft.Data.SqlClient", "Microsoft.Data.SqlClient.dll")
+            TryRegisterKnownFactory("System.Data.SQLite", "System.Data.SQLite.dll")
+            TryRegisterKnownFactory("Npgsql", "Npgsql.dll")
+            TryRegisterKnownFactory("MySql.Data.MySqlClient", "MySql.Data.dll")
+            TryRegisterKnownFactory("MySqlConnector", "MySqlConnector.dll")
+            TryRegisterKnownFactory("Oracle.ManagedDataAccess.Client", "Oracle.ManagedDataAccess.dll")
+            TryRegisterKnownFactory("IBM.Data.DB2.Core", "IBM.Data.DB2.Core.dll")
+            TryRegisterKnownFactory("NuoDb.Data.Client", "NuoDb.Data.ClientCore.dll")
+        End Sub
+
+        Private Shared Sub TryRegisterKnownFactory(providerName As String, fileName As String)
+            Try
+                RegisterKnownFactory(providerName, fileName)
+            Catch ex As Exception
+                Trace.WriteLine($"RegisterFactory   {providerName}: {ex.Message}")
+            End Try
         End Sub
 
         ''' <summary>
