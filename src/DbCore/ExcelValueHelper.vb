@@ -854,10 +854,10 @@ Friend NotInheritable Class ExcelValueHelper
                 ' Strips the outer quotes and turns doubled quotes back into single ones, so
                 ' 'it''s' gives it's. An N'...' literal loses its prefix too. A value that ends
                 ' with a quote but starts with neither form stays unquoted.
-                If value(0) = "'"c Then
+                If value.Length > 1 AndAlso value(0) = "'"c Then
                     value = value.Substring(1, value.Length - 2).Replace("''", "'")
                     IsQuoteChar = True
-                ElseIf value.StartsWith("N'", StringComparison.Ordinal) Then
+                ElseIf value.Length > 2 AndAlso value.StartsWith("N'", StringComparison.Ordinal) Then
                     value = value.Substring(2, value.Length - 3).Replace("''", "'")
                     IsQuoteChar = True
                 End If
@@ -958,7 +958,7 @@ Friend NotInheritable Class ExcelValueHelper
                     Return DateValue
                 End If
             End If
-        ElseIf excelType = DbExcelType.Time OrElse excelType = DbExcelType.Object Then
+        ElseIf excelType = DbExcelType.Time Then
             Dim TimeValue As TimeSpan
             If TimeSpan.TryParseExact(value, SqlTimeSpanFormats, CultureInfo.InvariantCulture, TimeValue) Then
                 If convertToExcelValue Then
