@@ -172,10 +172,10 @@ Namespace DbCore
 
         Public Function Format(ts As TimeSpan) As String
             Dim ticks = ts.Ticks
-            Dim IsFraction = ticks Mod TimeSpan.TicksPerSecond > 0L
+            Dim IsFraction = ticks Mod TimeSpan.TicksPerSecond <> 0L
             ' One millisecond is 10,000 ticks. So 1.5 s (15,000,000 ticks) has a fraction but no
             ' remainder and gets three digits, while 1.0000001 s needs all seven.
-            Dim IsPrecision = IsFraction AndAlso ticks Mod 10000L > 0L
+            Dim IsPrecision = IsFraction AndAlso ticks Mod 10000L <> 0L
             If ts < TimeSpan.Zero Then 'negative string
                 If ts.Days < 0 Then 'one day or more
                     If IsPrecision Then
