@@ -1,3 +1,4 @@
+Imports System.Globalization
 Imports System.Text
 Imports System.Xml
 
@@ -19,9 +20,9 @@ Namespace DbCore
     End Property
 
     ''' <summary>
-    ''' Only these six characters are escaped.
+    ''' Backslash, double quote and every control character below U+0020 are escaped.
     ''' </summary>
-    Private Shared ReadOnly QuotedChars() As Char = {"\"c, """"c, ControlChars.Cr, ControlChars.Lf, ControlChars.Tab, ControlChars.FormFeed}
+    Private Shared ReadOnly QuotedChars() As Char = Enumerable.Range(0, 32).Select(Function(i) ChrW(i)).Concat({"\"c, """"c}).ToArray
     Friend Shared Function JsonEncode(value As String) As String
       If value Is Nothing Then
         Return "null"
@@ -45,6 +46,11 @@ Namespace DbCore
             builder.Chars(index) = "t"c
           Case ControlChars.FormFeed
             builder.Chars(index) = "f"c
+          Case "\"c, """"c
+          Case Else
+            Dim code = AscW(builder.Chars(index))
+            builder.Remove(index, 1)
+            builder.Insert(index, "u" & code.ToString("x4", CultureInfo.InvariantCulture))
         End Select
         builder.Insert(index, "\"c)
         ' At position 0 nothing is left, and a start index of -1 would throw.
@@ -91,9 +97,12 @@ Namespace DbCore
       If value Is Nothing Then
         Return NullValue
       End If
-      Dim s = value.ToString
+      Dim s = Convert.ToString(value, CultureInfo.InvariantCulture)
+      If s = "NaN" OrElse s.EndsWith("Infinity") Then
+        Return NullValue
+      End If
       ' A trailing .0 keeps a float from reading as an integer: 42 gives 42.0.
-      If s.IndexOf("."c) < 0 Then
+      If s.IndexOfAny({"."c, "E"c}) < 0 Then
         Return s & ".0"
       End If
       Return s
