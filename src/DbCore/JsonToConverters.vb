@@ -41,6 +41,9 @@ Namespace DbCore
         If Double.TryParse(s, NumberStyles.AllowLeadingSign Or NumberStyles.AllowDecimalPoint, CultureInfo.InvariantCulture, v) Then
           Return v
         End If
+        If s.IndexOf("-"c) > 0 AndAlso ValueParser.TryParseJsonDate(s, d) Then
+          Return d
+        End If
       ElseIf s.IndexOf("-"c) > 0 Then
         If ValueParser.TryParseJsonDate(s, d) Then
           Return d
