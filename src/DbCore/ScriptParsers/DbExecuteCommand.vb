@@ -87,7 +87,7 @@ Namespace DbCore.ScriptParsers
 				Dim currentChar = input(current)
 				Do While currentChar = vbCr OrElse currentChar = vbLf OrElse currentChar = " "c OrElse currentChar = vbTab
 					current += 1
-					If current = last Then Return False
+					If current > last Then Return String.IsNullOrWhiteSpace(input.Substring(current))
 					currentChar = input(current)
 				Loop
 				' Only "-- " with its trailing space counts. "--x" or block comments make this
