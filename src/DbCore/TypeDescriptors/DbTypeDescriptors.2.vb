@@ -335,7 +335,7 @@ Partial Friend Class DbTypeDescriptors
         SQLite("uint") = Standard(DbType.UInt32)            'Non standard
         SQLite("uint8") = Standard(DbType.Byte)             'Non standard
         SQLite("uint16") = Standard(DbType.UInt16)          'Non standard
-        SQLite("uint62") = Standard(DbType.UInt32)          'Non standard
+        SQLite("uint32") = Standard(DbType.UInt32)          'Non standard
         SQLite("uint64") = Standard(DbType.UInt64)          'Non standard
         SQLite("unsignedinteger") = Standard(DbType.UInt32)         'DAO
         SQLite("unsignedinteger8") = Standard(DbType.Byte)          'DAO
@@ -481,7 +481,7 @@ Partial Friend Class DbTypeDescriptors
         Db2("long vargraphic") = StandardString
         Db2("vargraphic") = StandardString
         Db2("clob") = ClobDb2
-        Db2("dbclob") = ClobDb2
+        Db2("dbclob") = DbclobDb2
         Access("string") = StandardString
         SQLite("clob") = StandardString                     'Non standard
         SQLite("longchar") = StandardString                 'Actually MEMO type under MsAccess
