@@ -303,9 +303,12 @@ Namespace DbCore
             ElseIf value.EndsWith(")\/", StringComparison.Ordinal) AndAlso
                    value.StartsWith("\/Date(", StringComparison.OrdinalIgnoreCase) Then
                 ' The text between "\/Date(" (7 characters) and ")\/" (3 characters) must be a
-                ' whole number of milliseconds; Long.Parse throws rather than returning False when
-                ' it is not. "\/Date(86400000)\/" gives 1970-01-02.
-                Dim l As Long = Long.Parse(value.Substring(7, value.Length - 10), NumberStyles.Integer, CultureInfo.InvariantCulture)
+                ' whole number of milliseconds, otherwise False is returned.
+                ' "\/Date(86400000)\/" gives 1970-01-02.
+                Dim l As Long
+                If Not Long.TryParse(value.Substring(7, value.Length - 10), NumberStyles.Integer, CultureInfo.InvariantCulture, l) Then
+                    Return False
+                End If
                 ' 621355968000000000 ticks is 1970-01-01 00:00, the Unix epoch; the result has
                 ' Kind Unspecified.
                 dt = New Date(621355968000000000L).AddMilliseconds(l)
@@ -447,7 +450,7 @@ Namespace DbCore
                 ' ... and which is assumed to be a Microsoft byte order (little endian)
                 Return value.Substring(8, 2) & value.Substring(6, 2) & value.Substring(4, 2) & value.Substring(2, 2) & "-" &
                     value.Substring(12, 2) & value.Substring(10, 2) & "-" & value.Substring(16, 2) & value.Substring(14, 2) & "-" &
-                    value.Substring(18, 4) & "-" & value.Substring(22)
+                    value.Substring(18, 4) & "-" & value.Substring(22, 12)
             Else
                 Return value
             End If
@@ -466,17 +469,28 @@ Namespace DbCore
                 Case NameOf([Byte]), NameOf([SByte]),
                      NameOf(Int16), NameOf(Int32), NameOf(Int64),
                      NameOf(UInt16), NameOf(UInt32), NameOf(UInt64)
+                    If CDec(value) > Int64.MaxValue Then
+                        Return False
+                    End If
                     [int] = CLng(value)
                     Return True
                 Case NameOf([String])
                     Return TryParse(CStr(value), culture, [int])
                 Case NameOf([Double]), NameOf([Single])
-                    ' no need to check for infinite since the Cint will be beyond Int64.MinMax anyway
-                    [int] = CLng(Math.Round(CDbl(value), 0))
+                    ' NaN, infinity and values beyond the Int64 range return False
+                    Dim rounded As Double = Math.Round(CDbl(value), 0)
+                    If Not (rounded >= Int64.MinValue AndAlso rounded < Int64.MaxValue) Then
+                        Return False
+                    End If
+                    [int] = CLng(rounded)
                     Return True
                 Case NameOf([Decimal])
-                    ' no need to check for infinite since the Cint will be beyond Int64.MinMax anyway
-                    [int] = CLng(Math.Round(CDec(value), 0))
+                    ' values beyond the Int64 range return False
+                    Dim roundedDecimal As Decimal = Math.Round(CDec(value), 0)
+                    If roundedDecimal < Int64.MinValue OrElse roundedDecimal > Int64.MaxValue Then
+                        Return False
+                    End If
+                    [int] = CLng(roundedDecimal)
                     Return True
                 Case NameOf([Boolean])
                     [int] = If(CBool(value), 1L, 0L)
@@ -492,7 +506,7 @@ Namespace DbCore
                     End If
             End Select
 
-            ' no need to check range - cint will result in out of range exception
+            ' values that cannot be converted or are out of range return False
             Return False
         End Function
 
