@@ -1095,18 +1095,22 @@ Namespace DbCore
 
 		Friend Overrides Function GetValue(value As TimeSpan, context As IDbReaderColumnContext) As Object
 
+			' A negative span is written as a leading minus sign followed by its length.
+			Dim sign As String = If(value < TimeSpan.Zero, "-", "")
+			value = value.Duration()
+
 			' Spans of a day or more are written with total hours instead of days. For example,
 			' 1.02:03:04 has TotalHours 26.05, which prints as "26:03:04".
 			If value.TotalHours >= 24 Then
 
 				' Truncate drops the partial hour, and the minutes and seconds come from the
 				' span's own components.
-				Return String.Format(CultureInfo.InvariantCulture, "{0}:{1:mm}:{1:ss}", CInt(Math.Truncate(value.TotalHours)), value)
+				Return String.Format(CultureInfo.InvariantCulture, "{0}{1}:{2:mm}:{2:ss}", sign, CInt(Math.Truncate(value.TotalHours)), value)
 			Else
 
 				' Shorter spans use two-digit fields. For example, 5 h 7 min 9 s prints as
 				' "05:07:09". Fractional seconds are dropped in both branches.
-				Return value.ToString("hh':'mm':'ss", CultureInfo.InvariantCulture)
+				Return sign & value.ToString("hh':'mm':'ss", CultureInfo.InvariantCulture)
 
 			End If
 
