@@ -383,7 +383,7 @@ Friend Class CommandLine
 
                         Else
                             ' can handle just one value for single valued properties
-                            opti.SetValue(Me, jarray(jarray.Count - 1)?.ToString(), Nothing)
+                            Me.SetOptionValue(opti, jarray(jarray.Count - 1)?.ToString())
                             Exit Sub
                         End If
 
@@ -1021,12 +1021,14 @@ Friend Class CommandLine
 
         If value(0) = &HEF AndAlso value(1) = &HBB AndAlso value(2) = &HBF Then
             Return Encoding.UTF8
+        ElseIf value(0) = 0 AndAlso value(1) = 0 AndAlso value(2) = &HFE AndAlso value(3) = &HFF Then
+            Return New UTF32Encoding(True, True)
+        ElseIf value(0) = &HFF AndAlso value(1) = &HFE AndAlso value(2) = 0 AndAlso value(3) = 0 Then
+            Return Encoding.UTF32
         ElseIf value(0) = &HFF AndAlso value(1) = &HFE Then
             Return Encoding.Unicode
         ElseIf value(0) = &HFE AndAlso value(1) = &HFF Then
-            Return Encoding.Unicode
-        ElseIf value(0) = 0 AndAlso value(1) = 0 AndAlso value(2) = &HFE AndAlso value(3) = &HFF Then
-            Return Encoding.UTF32
+            Return Encoding.BigEndianUnicode
         Else
             ' Without a byte order mark, the sample is decoded as UTF-8 only to look for an XML or
             ' HTML encoding declaration.
@@ -1081,8 +1083,8 @@ Friend Class CommandLine
         If String.IsNullOrEmpty(text) Then Return Nothing
 
         ' The charset value runs up to the next quote, which fits content="text/html;
-        ' charset=utf-8" and yields "utf-8".
-        Dim htmlHeadStartRx As New Regex("<meta [^<]*?charset=([^""']+)")
+        ' charset=utf-8" and charset="utf-8", and yields "utf-8".
+        Dim htmlHeadStartRx As New Regex("<meta [^<]*?charset=[""']?([^""']+)")
         Dim m As Match = htmlHeadStartRx.Match(text.Substring(0, If(text.Length > 1000, 1000, text.Length)))
         Try
             If m.Success Then Return Encoding.GetEncoding(m.Groups(1).Value)
