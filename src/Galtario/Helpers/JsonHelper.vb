@@ -371,7 +371,7 @@ case1:              result.Remove(c - 1, 1)
         Return rep
     End Function
 
-    Private Shared ReadOnly UnicodeChars As New Regex("\\u(?<Value>[a-zA-Z0-9]{4})")
+    Private Shared ReadOnly UnicodeChars As New Regex("\\u(?<Value>[a-fA-F0-9]{4})")
 
     Private Shared Function DecodeSingleChar(ByVal m As Match) As String
         Return ChrW(Integer.Parse(m.Groups("Value").Value, NumberStyles.HexNumber, CultureInfo.InvariantCulture)).ToString()
@@ -394,10 +394,16 @@ case1:              result.Remove(c - 1, 1)
                 s = s.Substring(1, s.Length - 2)
                 If s.EndsWith(")/", StringComparison.Ordinal) AndAlso s.StartsWith("/Date(", StringComparison.OrdinalIgnoreCase) Then
                     ' Strips "/Date(" (6) and ")/" (2), so "/Date(1000)/" gives one second after
-                    ' the epoch with Kind Unspecified. NumberStyles.None allows digits only, so a
-                    ' sign or zone offset makes Long.Parse throw.
-                    Dim ticks As Long = Long.Parse(s.Substring(6, s.Length - 8), NumberStyles.None, CultureInfo.InvariantCulture)
-                    Return EpochZero.AddMilliseconds(ticks)
+                    ' the epoch with Kind Unspecified. A leading sign is allowed, a trailing zone
+                    ' offset is ignored, and text that does not parse is returned as is.
+                    Dim body As String = s.Substring(6, s.Length - 8)
+                    Dim zone As Integer = If(body.Length > 1, body.IndexOfAny(New Char() {"+"c, "-"c}, 1), -1)
+                    If zone > 0 Then body = body.Substring(0, zone)
+                    Dim ticks As Long
+                    If Long.TryParse(body, NumberStyles.AllowLeadingSign, CultureInfo.InvariantCulture, ticks) Then
+                        Return EpochZero.AddMilliseconds(ticks)
+                    End If
+                    Return s
                 Else
                     Return s
                 End If
