@@ -28,10 +28,10 @@ Friend NotInheritable Class JsonValueFormatter
     Friend Const DateTimeOffsetFormat3 As String = "'""'yyyy'-'MM'-'dd'T'HH':'mm':'ss'.'fffzzz'""'" 'Round trip date time offset [yyyy-MM-ddTHH:mm:ss.fffZ]
     Friend Const DateTimeOffsetFormat7 As String = "'""'yyyy'-'MM'-'dd'T'HH':'mm':'ss'.'fffffffzzz'""'" 'Round trip date time offset [yyyy-MM-ddTHH:mm:ss.fffffffZ]
     ''' <summary>
-    ''' Backslash, double quote, CR, LF, tab and form feed: the only characters escaped by
-    ''' JsonEncode and Formatter.
+    ''' Backslash, double quote and every control character below U+0020: the characters escaped
+    ''' by JsonEncode and Formatter.
     ''' </summary>
-    Friend Shared ReadOnly QuotedChars() As Char = New Char() {ChrW(92), ChrW(34), ChrW(13), ChrW(10), ChrW(9), ChrW(12)}
+    Friend Shared ReadOnly QuotedChars() As Char = Enumerable.Range(0, 32).Select(Function(i) ChrW(i)).Concat({ChrW(92), ChrW(34)}).ToArray
 
     ''' <summary>
     ''' Lookup is by exact runtime type, so subclasses and other closed generics such as
@@ -93,6 +93,10 @@ Friend NotInheritable Class JsonValueFormatter
                     sb(index) = "t"c
                 Case ChrW(12)
                     sb(index) = "f"c
+                Case ChrW(92), ChrW(34)
+                Case Else
+                    sb(index) = "u"c
+                    sb.Insert(index + 1, AscW(value(index)).ToString("x4", CultureInfo.InvariantCulture))
             End Select
             sb.Insert(index, "\"c)
             ' Nothing is left to search, and a start index of -1 would be out of range.
@@ -238,9 +242,14 @@ Friend NotInheritable Class JsonValueFormatter
                         ' Whole values keep a decimal point: Double 5 prints 5 and is written 5.0,
                         ' so the parser, which sends text with a dot to TryGetDouble, reads it
                         ' back as a floating value.
-                        Dim text As String = value.ToString()
+                        Dim text As String = CType(value, IFormattable).ToString(Nothing, CultureInfo.InvariantCulture)
+                        ' NaN and infinities have no JSON number form and are written as null.
+                        If Not Char.IsDigit(text(text.Length - 1)) Then
+                            Me.Sb.Append("null")
+                            Return
+                        End If
                         Me.Sb.Append(text)
-                        If text.IndexOf("."c) < 0 Then
+                        If text.IndexOfAny(".E".ToCharArray()) < 0 Then
                             Me.Sb.Append(".0")
                         End If
                         Return
@@ -272,6 +281,11 @@ Friend NotInheritable Class JsonValueFormatter
             End If
             ' Dictionaries are also enumerable, so this check must come first or they would be
             ' written as arrays of entries.
+            Dim genericDictionary As IDictionary(Of String, Object) = TryCast(value, IDictionary(Of String, Object))
+            If genericDictionary IsNot Nothing Then
+                Me.Add(genericDictionary)
+                Return
+            End If
             Dim dictionary As IDictionary = TryCast(value, IDictionary)
             If dictionary IsNot Nothing Then
                 Me.Add(dictionary)
@@ -320,8 +334,13 @@ Friend NotInheritable Class JsonValueFormatter
             For Each key As Object In obj.Keys
                 Dim value As Object = obj(key)
                 If value IsNot Nothing OrElse Me.IgnoreNulls = False Then
-                    ' Keys go through the general Add, so only string keys come out quoted.
+                    ' Keys go through the general Add; any key written unquoted is then quoted.
+                    Dim keyStart As Integer = Me.Sb.Length
                     Me.Add(key)
+                    If Me.Sb(keyStart) <> """"c Then
+                        Me.Sb.Insert(keyStart, """"c)
+                        Me.Sb.Append(""""c)
+                    End If
                     Me.Sb.Append(":"c)
                     Me.Add(value)
                     Me.Sb.Append(","c)
@@ -404,6 +423,10 @@ Friend NotInheritable Class JsonValueFormatter
                         Me.Sb(num + length) = "t"c
                     Case ChrW(12)
                         Me.Sb(num + length) = "f"c
+                    Case ChrW(92), ChrW(34)
+                    Case Else
+                        Me.Sb(num + length) = "u"c
+                        Me.Sb.Insert(num + length + 1, AscW(value(num)).ToString("x4", CultureInfo.InvariantCulture))
                 End Select
                 Me.Sb.Insert(num + length, "\"c)
                 If num = 0 Then
