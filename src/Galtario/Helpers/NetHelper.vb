@@ -86,7 +86,7 @@ Friend NotInheritable Class NetHelper
     End Function
 
     Friend Shared Function IsUrl(value As String) As Boolean
-        If String.IsNullOrEmpty(value) OrElse value.Length < 15 Then Return False
+        If String.IsNullOrEmpty(value) OrElse value.Length < 11 Then Return False
         If value(6) <> "/"c OrElse value(0) <> "h"c OrElse value(1) <> "t"c OrElse value(2) <> "t"c OrElse value(3) <> "p"c Then Return False
         Return If(value(4) = "s"c, value(5) = ":"c AndAlso value(7) = "/"c, value(4) = ":"c AndAlso value(5) = "/"c)
     End Function
@@ -333,7 +333,7 @@ Friend NotInheritable Class NetHelper
                         End Using
 
                         If p.KeepTimestamp Then
-                            File.SetLastWriteTime(p.FileName, p.LastModified)
+                            If Not String.IsNullOrEmpty(p.FileName) Then File.SetLastWriteTime(p.FileName, p.LastModified)
                         Else
                             If Not String.IsNullOrEmpty(p.FileName) Then
                                 Dim dtNow As Date = Date.Now
@@ -350,6 +350,8 @@ Friend NotInheritable Class NetHelper
                 If ms IsNot Nothing Then ms.Close()
                 If response IsNot Nothing Then response.Close()
             End Try
+        Catch ex As WebException When p.ThrowExceptions
+            Throw
         Catch ex As Exception
             p.Message = ex.Message
         End Try
@@ -421,7 +423,7 @@ Friend NotInheritable Class NetHelper
                 If IsUrl(p.Location) Then
                     p.Url = New Uri(p.Location)
                 Else
-                    p.Url = New Uri(New Uri(p.Url.GetComponents(UriComponents.SchemeAndServer, UriFormat.Unescaped)), p.Location)
+                    p.Url = New Uri(p.Url, p.Location)
                 End If
 
                 p.Content = Nothing
