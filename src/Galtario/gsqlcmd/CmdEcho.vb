@@ -24,10 +24,10 @@ Namespace Global.Galtario.gsqlcmd
         Select Case p.StatusCode
           Case 301, 302, 307
             Dim location As String = p.Location
-            ' A Location starting with "/" is made absolute with the request's scheme, host and
-            ' port.
+            ' A Location starting with "/" is made absolute by resolving it against the request's
+            ' address.
             If Not String.IsNullOrEmpty(location) AndAlso location.StartsWith("/") Then
-              location = New Uri(p.Url.GetLeftPart(UriPartial.Authority) + location).ToString()
+              location = New Uri(p.Url, location).ToString()
             End If
             ct = String.Format(CultureInfo.InvariantCulture, "{0} {1} {2}{3}",
                               p.Url, p.StatusCode, location, Environment.NewLine)
