@@ -94,6 +94,8 @@ Public NotInheritable Class MakeCreate
                         dbType = "datetime"
                     Case "System.Int32"
                         dbType = "integer"
+                    Case "System.Int64"
+                        dbType = "integer"
                     Case "System.Double"
                         dbType = "float"
                     Case Else
@@ -122,6 +124,7 @@ Public NotInheritable Class MakeCreate
         Dim firstValue = True
         Dim firstInteger = False
         Dim allIntegers = True
+        Dim allInt32 = True
 
         field.SystemType = GetType(String)
         Dim value As Object
@@ -159,6 +162,8 @@ Public NotInheritable Class MakeCreate
                             ' CLng throw an OverflowException, which ends the whole run.
                             If CLng(value) <> CDbl(value) Then
                                 allIntegers = False
+                            ElseIf CLng(value) > Integer.MaxValue OrElse CLng(value) < Integer.MinValue Then
+                                allInt32 = False
                             End If
                         End If
                     End If
@@ -192,7 +197,7 @@ Public NotInheritable Class MakeCreate
 
         If field.SystemType Is GetType(Double) Then
             If allIntegers Then
-                field.SystemType = GetType(Integer)
+                field.SystemType = If(allInt32, GetType(Integer), GetType(Long))
                 If field.IsPrimaryKey Then
                     ' Identity is set only for a single-column key. In automatic mode every unique
                     ' whole-number column qualifies here, and GetFields later keeps only the
