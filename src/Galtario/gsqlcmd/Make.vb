@@ -89,7 +89,7 @@ Namespace Global.Galtario.gsqlcmd
                                                                          ' assignment goes to the variables captured from
                                                                          ' MakeCommands, so it also applies to every later
                                                                          ' task.
-                                                                         If (String.IsNullOrEmpty(connectionName) AndAlso String.IsNullOrEmpty(t.Url) AndAlso input.StartsWith("SELECT", StringComparison.Ordinal) AndAlso String.IsNullOrEmpty(t.InputFileName) = False AndAlso IO.File.Exists(t.InputFileName) = False) Then
+                                                                         If (String.IsNullOrEmpty(connectionName) AndAlso String.IsNullOrEmpty(t.Url) AndAlso String.IsNullOrEmpty(input) = False AndAlso input.StartsWith("SELECT", StringComparison.Ordinal) AndAlso String.IsNullOrEmpty(t.InputFileName) = False AndAlso IO.File.Exists(t.InputFileName) = False) Then
                                                                              connectionName = p.ConnectionName
                                                                              query = input
                                                                          End If
