@@ -69,6 +69,7 @@ Public NotInheritable Class gsqlcmd
             Next
         Catch ex As Exception
             Console.WriteLine(ex.Message)
+            Environment.ExitCode = 3
         End Try
     End Sub
 
