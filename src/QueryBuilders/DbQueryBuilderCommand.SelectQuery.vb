@@ -360,7 +360,7 @@ Namespace QueryBuilders
          Dim fieldsql As String = String.Format(CultureInfo.InvariantCulture,
                                                 "SELECT {0} FROM {1} WHERE {2}",
                                                 server.GetCanonicColumnName(selectField.Name),
-                                                queryObject,
+                                                server.GetCanonicObject(queryObject),
                                                 where.ToString())
 
          Return fieldsql
