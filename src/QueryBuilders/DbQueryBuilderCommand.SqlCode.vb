@@ -28,7 +28,7 @@ Namespace QueryBuilders
          If command.EndsWith(";", StringComparison.Ordinal) Then
             Return command & vbCrLf
          End If
-         If command.EndsWith("GO", StringComparison.OrdinalIgnoreCase) Then
+         If EndsWithGo(command) Then
             Return command & vbCrLf
          End If
          Return command & ";" & vbCrLf
@@ -40,13 +40,20 @@ Namespace QueryBuilders
       Public Shared Function FormatExcelSqlCommandEnd(command As String) As String
          If String.IsNullOrEmpty(command) Then Return command
          command = command.TrimEnd()
-         If command.EndsWith("GO", StringComparison.OrdinalIgnoreCase) Then
+         If EndsWithGo(command) Then
             command = command.Substring(0, command.Length - 2).TrimEnd()
          End If
          If command.EndsWith(";", StringComparison.Ordinal) Then
             command = command.Substring(0, command.Length - 1).TrimEnd()
          End If
          Return command
+      End Function
+
+      Private Shared Function EndsWithGo(command As String) As Boolean
+         If Not command.EndsWith("GO", StringComparison.OrdinalIgnoreCase) Then Return False
+         If command.Length = 2 Then Return True
+         Dim prev As Char = command(command.Length - 3)
+         Return Char.IsWhiteSpace(prev) OrElse prev = ";"c
       End Function
 
       Public Function Query(values As IDictionary(Of String, Object)) As String Implements IDbQueryBuilderCommand.Query
