@@ -117,7 +117,8 @@ Namespace QueryBuilders
       End Select
 
       command = command.TrimEnd
-      If command.EndsWith("GO", StringComparison.OrdinalIgnoreCase) Then
+      If command.EndsWith("GO", StringComparison.OrdinalIgnoreCase) AndAlso
+         (command.Length = 2 OrElse Not (Char.IsLetterOrDigit(command(command.Length - 3)) OrElse command(command.Length - 3) = "_"c)) Then
         command = command.Substring(0, command.Length - 2).TrimEnd
       End If
       If command.EndsWith(";", StringComparison.Ordinal) Then
