@@ -327,7 +327,11 @@ Namespace QueryBuilders
                                     sb.Append(","c)
                                 End If
                             Next
-                            sb.Remove(sb.Length - 1, 1)
+                            If sb(sb.Length - 1) = ","c Then
+                                sb.Remove(sb.Length - 1, 1)
+                            Else
+                                sb.Append("NULL")
+                            End If
                             sb.Append(")"c)
                     End Select
                 Else
