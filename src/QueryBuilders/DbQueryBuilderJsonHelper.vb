@@ -10,9 +10,9 @@ Friend NotInheritable Class DbQueryBuilderJsonHelper
 
     ''' <summary>
     ''' These characters get a backslash escape in JsonEncode; CR, LF, tab and form feed are written
-    ''' as r, n, t and f.
+    ''' as r, n, t and f, other control characters as u and four hex digits.
     ''' </summary>
-    Private Shared ReadOnly QuotedChars As Char() = {"\"c, "/"c, """"c, ControlChars.Cr, ControlChars.Lf, ControlChars.Tab, ControlChars.FormFeed}
+    Private Shared ReadOnly QuotedChars As Char() = Enumerable.Range(0, 32).Select(Function(i) ChrW(i)).Concat({"\"c, "/"c, """"c}).ToArray
 
     ''' <summary>
     ''' Each encoded name is cached in SqlName, so the parameters are changed. Length &gt; 1 means
@@ -99,7 +99,7 @@ Friend NotInheritable Class DbQueryBuilderJsonHelper
         End If
         Select Case type
             Case DbExcelType.Double, DbExcelType.Integer
-                Return val.ToString
+                Return Convert.ToString(val, CultureInfo.InvariantCulture)
             Case DbExcelType.Date
                 Return CDate(val).ToString("'""'yyyy'-'MM'-'dd'""'", CultureInfo.InvariantCulture)
             Case DbExcelType.DateTime
@@ -169,6 +169,10 @@ Friend NotInheritable Class DbQueryBuilderJsonHelper
                     builder(index) = "t"c
                 Case ControlChars.FormFeed
                     builder(index) = "f"c
+                Case "\"c, "/"c, """"c
+                Case Else
+                    builder(index) = "u"c
+                    builder.Insert(index + 1, AscW(value(index)).ToString("x4", CultureInfo.InvariantCulture))
             End Select
             builder.Insert(index, "\"c)
             ' Nothing is left to scan before index 0.
