@@ -11,7 +11,7 @@ Friend Class DbQueryBuilderParameter
     Friend Sub New(ByVal server As DbServer,
             ByVal parameterNameFormat As String,
             ByVal parameter As IDbQueryBuilderField)
-        Me.New(server, parameter.SourceName, parameter.Name)
+        Me.New(server, parameter.Name, parameter.SourceName)
         Me.SqlName = String.Format(CultureInfo.InvariantCulture,
                                    parameterNameFormat,
                                    parameter.Name)
@@ -294,7 +294,7 @@ Friend Class DbQueryBuilderParameter
                                   ByVal culture As CultureInfo) As String
         Dim typedValue As Object = Me.GetTypedValue(value, culture)
         Dim jsonValue As Object
-        jsonValue = Me.BodyConvertFunction.Invoke(value)
+        jsonValue = Me.BodyConvertFunction.Invoke(typedValue)
         If jsonValue Is Nothing Then Return Nothing
         Return jsonValue.ToString
     End Function
