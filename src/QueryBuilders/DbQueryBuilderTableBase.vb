@@ -170,7 +170,10 @@ Namespace QueryBuilders
                 ElseIf OutputStream IsNot Nothing Then
                     ' In file mode this is the size of the underlying file, not a character count
                     ' as in memory mode.
+                    OutputStream.Flush()
                     Return OutputStream.BaseStream.Length
+                ElseIf Not String.IsNullOrEmpty(FileName) AndAlso IO.File.Exists(FileName) Then
+                    Return New IO.FileInfo(FileName).Length
                 End If
                 Return 0
             End Get
@@ -428,12 +431,17 @@ Namespace QueryBuilders
             'Se il totale dei risultati depositati nel buffer temporaneo è uguale a Group...
             If Me.GroupSize <> 0 Then
                 ' With GroupSize 1 every command after the first is preceded by the terminator. In
-                ' command mode Append already splits on it, so it is not added.
+                ' command mode on a multi-command server the buffer becomes one command instead.
                 If Me.GroupSize = 1 AndAlso Me.TotalCount > 1 Then
-                    If Not BuildCommands Then Me.Append(Me.ScriptGroupTerminator)
+                    If BuildCommands AndAlso Me.Server.IsMultiCommandsSupported AndAlso TotalQuery IsNot Nothing Then
+                        Commands(0).Add(TotalQuery.ToString)
+                        TotalQuery.Clear()
+                    ElseIf Not BuildCommands Then
+                        Me.Append(Me.ScriptGroupTerminator)
+                    End If
                 ElseIf Me.GroupSize > 0 AndAlso Me.TotalCount Mod Me.GroupSize = 1 AndAlso Me.TotalCount > 1 Then
                     'deve cominciare un nuovo gruppo; svuota il buffer temporaneo
-                    If BuildCommands AndAlso Me.Server.IsMultiCommandsSupported Then
+                    If BuildCommands AndAlso Me.Server.IsMultiCommandsSupported AndAlso TotalQuery IsNot Nothing Then
                         ' In command mode on a multi-command server, everything buffered so far
                         ' becomes one command and the buffer restarts for the new group.
                         Commands(0).Add(TotalQuery.ToString)
@@ -456,7 +464,9 @@ Namespace QueryBuilders
                         Commands(0).Add(value)
                     ElseIf value.StartsWith("--", StringComparison.Ordinal) Then
                         ' syntax
-                        Commands(0).Add(TotalQuery.ToString)
+                        If TotalQuery.Length > 0 Then
+                            Commands(0).Add(TotalQuery.ToString)
+                        End If
                         Commands(0).Add(value)
                         TotalQuery.Clear()
                     ElseIf value.StartsWith("GO", StringComparison.Ordinal) Then
