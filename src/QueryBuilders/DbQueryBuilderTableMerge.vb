@@ -117,6 +117,8 @@ Partial Friend Class DbQueryBuilderTableMerge
     Public Property TotalCount As Integer Implements IDbQueryBuilderBase.TotalCount
         Get
             ' The setter throws, because the count belongs to the two inner builders.
+            ' After Close the update builder already includes the insert count.
+            If Closed AndAlso UpdateBuilder IsNot Nothing Then Return UpdateBuilder.TotalCount
             Return (If(InsertBuilder?.TotalCount, 0) + If(UpdateBuilder?.TotalCount, 0))
         End Get
         Set
