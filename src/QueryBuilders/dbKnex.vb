@@ -194,7 +194,7 @@ Namespace QueryBuilders
                     Next col
 
                     If x > 0 Then sbBefore.AppendLine(" },")
-                    If pkCount > 1 AndAlso whereCount > 1 Then sbAfter.AppendLine(" })")
+                    If pkCount > 1 AndAlso whereCount > 0 Then sbAfter.AppendLine(" })")
                 Next y
             Else
                 ' In the normal layout, rows run along dimension 0. The first row is skipped as
@@ -236,7 +236,7 @@ Namespace QueryBuilders
                     Next col
 
                     If y > 0 Then sbBefore.AppendLine(" },")
-                    If pkCount > 1 AndAlso whereCount > 1 Then sbAfter.AppendLine(" })")
+                    If pkCount > 1 AndAlso whereCount > 0 Then sbAfter.AppendLine(" })")
                 Next x
             End If
 
@@ -379,9 +379,9 @@ Namespace QueryBuilders
             If t.StartsWith("X'", StringComparison.Ordinal) Then Return "knex.raw(`" & t & "`)"
             If t.EndsWith(")", StringComparison.Ordinal) AndAlso t.IndexOf("("c) > 0 Then Return "knex.raw(`" & t & "`)"
             ' Long literals are quoted, because JavaScript numbers are doubles that are exact only
-            ' up to 2^53. More than 16 characters, or exactly 15 with no dot, is quoted. For
-            ' example, 123456789012345 becomes "123456789012345".
-            If t.Length > 16 OrElse t.Length = 15 AndAlso t.IndexOf("."c) < 0 Then Return """" & t & """"
+            ' up to 2^53. More than 16 characters, or exactly 16 with no dot, is quoted. For
+            ' example, 1234567890123456 becomes "1234567890123456".
+            If t.Length > 16 OrElse t.Length = 16 AndAlso t.IndexOf("."c) < 0 Then Return """" & t & """"
 
             Return t
         End Function
