@@ -108,10 +108,10 @@ Friend Class CommandTextTokenizer
                                 Last = c.IndexOfAny(SearchChars, Last + 1)
                             End If
                         Else
-                            ' When the pending text is the single letter N, or begins with n, it
-                            ' is not split off, so a prefix such as N'abc' stays at the front of
-                            ' the string token.
-                            If (Start <> Last - 1 OrElse c(Start) <> "N"c) AndAlso c(Start) <> "n"c Then
+                            ' When the pending text is the single letter N or n, it is not split
+                            ' off, so a prefix such as N'abc' stays at the front of the string
+                            ' token.
+                            If Start <> Last - 1 OrElse (c(Start) <> "N"c AndAlso c(Start) <> "n"c) Then
                                 AddToken()
                             End If
                             inString = True
@@ -147,10 +147,10 @@ Friend Class CommandTextTokenizer
                                 AddToken()
                                 inDelimiter = True
                                 Last = c.IndexOf(c(Last), Last + 1)
-                                ' While the field is unset, DelimitedChar yields the double quote,
-                                ' so both " and ` names store a double quote here.
+                                ' Start is at the opening delimiter, so " and ` names each store
+                                ' the character actually used.
                                 If (_DelimiterChar = Nothing) Then
-                                    _DelimiterChar = DelimitedChar()
+                                    _DelimiterChar = c(Start)
                                 End If
                             End If
                         End If
