@@ -21,14 +21,14 @@ Namespace SqlHelper.Core
         ''' in the curly pattern only, value group 3. The code reads groups by these numbers.
         ''' </summary>
         Friend Const AtParameterPattern As String =
-        "(?:[ (,>+-/*<=\r\n\t]|^)(?<d>@(?<name>[\p{Ll}\p{Lu}_$][\p{Ll}\p{Lu}\p{Nd}_$]*))(?:[^=\w]|$)"
+        "(?:[ (,>+-/*<=\r\n\t]|^)(?<d>@(?<name>[\p{Ll}\p{Lu}_$][\p{Ll}\p{Lu}\p{Nd}_$]*))(?=[^=\w]|$)"
         ' blank、(、(,)、(>)、(+)、(-)、(/)、(*)、(<)、(=)、(CR)、(LF)、(TAB)、(行頭)
         ' @1はparameter-name
         ' after @1 ( = は=で始る場合、判定を抑止するため)
         ' after @1 ( [^=\w] )、@1はparameter-nameなので英数字、(_)が続く場合は不一致。名前が部分一致している場合、短い名前は一致が失敗する場合があることに注意。
 
         Friend Const ColonParameterPattern As String =
-        "(?:[ (,>+-/*<=\r\n\t]|^)(?<d>:(?<name>[\p{Ll}\p{Lu}_$][\p{Ll}\p{Lu}\p{Nd}_$]*))(?:[^=\w]|$)"
+        "(?:[ (,>+-/*<=\r\n\t]|^)(?<d>:(?<name>[\p{Ll}\p{Lu}_$][\p{Ll}\p{Lu}\p{Nd}_$]*))(?=[^=\w]|$)"
         ' blank、(、(,)、(>)、(+)、(-)、(/)、(*)、(<)、(=)、(CR)、(LF)、(TAB)、(行頭)
         ' :1はparameter-name
         ' after :1 ( = は=で始る場合、判定を抑止するため)
@@ -347,7 +347,7 @@ Namespace SqlHelper.Core
                         If idx >= 0 Then
                             pix0 = idx + snipt.Length
                             idx0 = CoreParser.FindFragmentLength(commandText, 0, pix0)
-                            beg0 = di
+                            beg0 = di + 1
                             sip0 = di
                             Exit For
                         End If
@@ -475,7 +475,7 @@ Namespace SqlHelper.Core
 
             ' The trailing blank lets the format's last fragment, which also ends in a blank,
             ' match at the end of the text.
-            If Not Char.IsWhiteSpace(sb(sb.Length - 1)) Then
+            If sb.Length = 0 OrElse Not Char.IsWhiteSpace(sb(sb.Length - 1)) Then
                 sb.Append(" "c)
             End If
 
