@@ -226,7 +226,7 @@ Namespace SqlHelper
 				While name(start) = " "c
 					start -= 1
 				End While
-			ElseIf "+-*%&|^=><".IndexOf(name(start)) >= 0 Then
+			ElseIf "+-*/%&|^=><.".IndexOf(name(start)) >= 0 Then
 				fieldName = name
 				Return
 			End If
