@@ -55,7 +55,7 @@ Namespace SqlHelper
 							Exit While
 						End If
 					End If
-					urlStart = value.IndexOf("http", urlStart + 5, StringComparison.Ordinal)
+					urlStart = value.IndexOf("http", urlStart + 4, StringComparison.Ordinal)
 				End While
 				If urlStart > 0 Then
 					Return True
@@ -216,7 +216,7 @@ Namespace SqlHelper
 			' the space, "H", "/", "." and a final "1" are checked.
 			If IsHttpVersion(value, endIndex) Then
 				endIndex -= 9
-				While Char.IsWhiteSpace(value(endIndex))
+				While Char.IsWhiteSpace(value(endIndex - 1))
 					endIndex -= 1
 				End While
 			End If
@@ -271,10 +271,10 @@ Namespace SqlHelper
 			Return Me.GetHeader("Accept")
 		End Function
 		Public Function GetReferrer() As String
-			Return Me.GetHeader("Referrer")
+			Return Me.GetHeader("Referer")
 		End Function
 		Public Function GetUserAgent() As String
-			Return Me.GetHeader("UserAgent")
+			Return Me.GetHeader("User-Agent")
 		End Function
 
 			'PARAMETER
