@@ -369,7 +369,7 @@ Namespace SqlHelper
                 name_index = url.IndexOf(name, parser_index, StringComparison.OrdinalIgnoreCase)
                 ' A match counts only when a ';' comes before it and a '=' follows it, so a name
                 ' inside another key or value is not taken.
-                If name_index > 0 AndAlso url.Chars(name_index - 1) = ";"c AndAlso url.Chars(name_index + name.Length) = "="c Then
+                If name_index > 0 AndAlso url.Chars(name_index - 1) = ";"c AndAlso name_index + name.Length < url.Length AndAlso url.Chars(name_index + name.Length) = "="c Then
                     If Not overwrite Then Return url
 
                     Dim value_end_index As Integer = url.IndexOfAny(New Char() {";"c, " "c}, name_index)
@@ -430,7 +430,7 @@ Namespace SqlHelper
                         builder.Append(";"c)
                         builder.Append(name)
                         builder.Append("="c)
-                        If overwrite Then
+                        If overwrite OrElse values.Length < 2 Then
                             builder.Append(value)
                         Else
                             builder.Append(values(1).Trim())
