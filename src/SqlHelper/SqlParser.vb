@@ -187,6 +187,7 @@ Friend NotInheritable Class SqlParser
                         ' This is the last token from a valid command text.
                         parsedResult = tokens(sourceIndex).Value
                         If parsedResult.Chars(parsedResult.Length - 1) <> delimitedChar Then
+                            If state = 0 Then state = 1
                             Exit For
                         Else
                             Return parsedResult
@@ -818,6 +819,9 @@ Friend NotInheritable Class SqlParser
                         fields.Clear()
                         Return
                     End If
+                    If index >= tokens.Count Then
+                        Exit While
+                    End If
 
                     If String.Equals(tokens(index).Value, "/", StringComparison.Ordinal) AndAlso
                         String.Equals(tokens(index + 1).Value, "86400", StringComparison.Ordinal) Then
@@ -983,7 +987,7 @@ Friend NotInheritable Class SqlParser
                     End If
                 End If
                 procedure = CommandTextTokenizer.GetObject(tokens, index, index)
-                If tokens(index).Value <> "(" Then
+                If index >= tokens.Count OrElse tokens(index).Value <> "(" Then
                     procedure = Nothing
                     Return False
                 End If
