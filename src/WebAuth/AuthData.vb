@@ -144,8 +144,8 @@ Namespace WebAuth
 			For Each part As String In parts
 				Dim keyvalue As String() = part.Split(New Char() {"="c}, 2)
 				Dim key As String = keyvalue(0).Trim()
-				Dim value As String = keyvalue(1).Trim()
-				If value(0) = "["c AndAlso value(value.Length - 1) = "]"c Then
+				Dim value As String = If(keyvalue.Length > 1, keyvalue(1).Trim(), String.Empty)
+				If value.Length > 0 AndAlso value(0) = "["c AndAlso value(value.Length - 1) = "]"c Then
 					values(key) = New List(Of String)(value.Substring(1, value.Length - 2).Split(New Char() {","c}))
 				Else
 					values(key) = value
@@ -386,7 +386,7 @@ Namespace WebAuth
 			For Each part As String In parts
 				If String.IsNullOrEmpty(part) Then Continue For
 				Dim keyvalue As String() = part.Split(New Char() {"="c}, 2)
-				values(keyvalue(0)) = keyvalue(1)
+				values(keyvalue(0)) = If(keyvalue.Length > 1, keyvalue(1), Nothing)
 			Next
 		End Sub
 
@@ -461,7 +461,7 @@ Namespace WebAuth
 						' as absent.
 						If value IsNot Nothing Then
 							Dim vdata As String = BuildRequest(value.ToString(), values, absentNames, level + 1)
-							If encode >= 0 AndAlso startPosition > encode Then
+							If encode >= 0 AndAlso startPosition > encode AndAlso vdata IsNot Nothing Then
 								vdata = Uri.EscapeDataString(vdata)
 							End If
 							o = o.Insert(startPosition, vdata)
