@@ -164,7 +164,7 @@ Namespace WebAuth
             ' no '=', ".ASPXFORMSAUTH" is used.
             Dim cookieName = If(Me.Cookie?.IndexOf("="c) > 0, Me.Cookie.Substring(0, Me.Cookie.IndexOf("="c)), ".ASPXFORMSAUTH")
 
-            If cookie.IndexOf(cookieName) > 0 Then
+            If cookie.IndexOf(cookieName) >= 0 Then
                 SetCookie(cookie)
             End If
 
