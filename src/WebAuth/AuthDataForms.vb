@@ -144,7 +144,7 @@ Namespace WebAuth
 
             Dim authCookieName = If(Me.Cookie?.IndexOf("="c) > 0, Me.Cookie.Substring(0, Me.Cookie.IndexOf("="c)), ".ASPXFORMSAUTH")
 
-            If cookie.IndexOf(authCookieName) > 0 Then
+            If cookie.IndexOf(authCookieName) >= 0 Then
                 SetCookie(cookie)
             End If
 
