@@ -151,10 +151,21 @@ Namespace WebAuth
 			Else
 				If Not CoreOAuth2.RefreshToken(Me.Parameters, True, message) Then Return True
 			End If
+			Me.UpdateProtectedTokens()
 			SaveJsonToken()
 			Me.LastUpdate = DateTime.Now
 			Return True
 		End Function
+
+		Private Sub UpdateProtectedTokens()
+			Dim value As Object = Nothing
+			If Me.IsOAuth1 Then
+				If AuthParams.TryGetValue(Parameters, CoreOAuth1.Field.oauth_token_secret, value) AndAlso value IsNot Nothing Then Me.AccessTokenEncrypted = AuthSecurity.GetUserProtectedValue(CStr(value))
+			Else
+				If AuthParams.TryGetValue(Parameters, CoreOAuth2.Field.access_token, value) AndAlso value IsNot Nothing Then Me.AccessTokenEncrypted = AuthSecurity.GetUserProtectedValue(CStr(value))
+				If AuthParams.TryGetValue(Parameters, CoreOAuth2.Field.refresh_token, value) AndAlso value IsNot Nothing Then Me.RefreshTokenEncrypted = AuthSecurity.GetUserProtectedValue(CStr(value))
+			End If
+		End Sub
 
 		Friend Overrides Function SetRequestAuth(ByVal request As HttpWebRequest, ByRef message As String) As Boolean
 			If Me.IsOAuth1 Then
