@@ -112,6 +112,7 @@ Namespace WebAuth
 		Private Shared Function GetAppServiceUrl(ByVal url As String, ByVal location As String) As String
 			If String.IsNullOrEmpty(location) Then Return Nothing
 			Dim uri As New Uri(url)
+			If location.StartsWith("//", StringComparison.Ordinal) Then location = New Uri(uri, location).ToString()
 			If NetHelper.IsUrl(location) Then ' если получен формат URI
 				Dim uriLocation As New Uri(location)
 				' A login form on another host makes the command URL itself the service base.
@@ -129,7 +130,7 @@ Namespace WebAuth
 					Return s.Substring(0, s.IndexOf(path, StringComparison.Ordinal) + path.Length)
 				End If
 			Next
-			Return uri.AbsoluteUri.ToString.Substring(0, url.IndexOf(uri.AbsolutePath, StringComparison.Ordinal))
+			Return uri.GetLeftPart(UriPartial.Authority)
 		End Function
 
 	End Class
