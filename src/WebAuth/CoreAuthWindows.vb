@@ -18,7 +18,7 @@ Namespace WebAuth
 			If useBasic Then
 				If Not String.IsNullOrEmpty(username) OrElse Not String.IsNullOrEmpty(password) Then
 					request.Headers(HttpRequestHeader.Authorization) =
-						"Basic " + Convert.ToBase64String(Encoding.ASCII.GetBytes(username + ":" + password))
+						"Basic " + Convert.ToBase64String(Encoding.UTF8.GetBytes(username + ":" + password))
 				End If
 			Else
 				' Both empty means the current Windows identity is sent.
