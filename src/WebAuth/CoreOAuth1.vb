@@ -227,14 +227,14 @@ Namespace WebAuth
 				tokens.Add(kvp.Key)
 				values(kvp.Key) = kvp.Value
 			Next
-			' token_fields lists every response key, then valid_to, then keys from the previous
-			' list that are not in this response, so GetTokenJson keeps serializing them.
-			tokens.Add(Field.valid_to.ToString)
+			' token_fields lists every response key, then valid_to unless the response holds it,
+			' then keys from the previous list not listed yet, so GetTokenJson keeps serializing them.
+			If Not response.ContainsKey(Field.valid_to.ToString) Then tokens.Add(Field.valid_to.ToString)
 
 			'Добавление полей из существующего списка полей
 			If AuthParams.TryGetValue(Of Field)(values, Field.token_fields, list) AndAlso list IsNot Nothing AndAlso TypeOf list Is IList(Of String) Then
 				For Each key As String In DirectCast(list, IList(Of String))
-					If Not response.ContainsKey(key) Then tokens.Add(key)
+					If Not response.ContainsKey(key) AndAlso Not tokens.Contains(key) Then tokens.Add(key)
 				Next
 			End If
 			AuthParams.SetValue(Of Field)(values, Field.token_fields, tokens)
