@@ -312,7 +312,7 @@ Namespace WebAuth
         Dim listTokenFields As IList(Of String) = CType(tmp, IList(Of String))
         For Each item In listTokenFields
           ' Previously listed token fields that the response did not return stay in the list.
-          If Not AuthParams.ContainsKey(Of String)(result, item) AndAlso Not String.Equals(item, "code", StringComparison.OrdinalIgnoreCase) Then tokenFields.Add(item)
+          If Not AuthParams.ContainsKey(Of String)(result, item) AndAlso Not String.Equals(item, "code", StringComparison.OrdinalIgnoreCase) AndAlso Not tokenFields.Contains(item) Then tokenFields.Add(item)
         Next
       End If
 
