@@ -225,7 +225,7 @@ Namespace WebAuth
                             Exit For
                         End If
                         'an XML result after an OData Atom result: exit and use it
-                        If If(odataResult Is Nothing, False, tempResult.ResponseContentType?.IndexOf("application/xml") >= 0) AndAlso odataResult.ResponseContentType.IndexOf("application/atom+xml") >= 0 Then
+                        If If(odataResult Is Nothing, False, tempResult.ResponseContentType?.IndexOf("application/xml") >= 0) AndAlso odataResult.ResponseContentType?.IndexOf("application/atom+xml") >= 0 Then
                             odataResult = tempResult
                             result = tempResult
                             Exit For
@@ -233,7 +233,7 @@ Namespace WebAuth
                         'keep JSON or XML result; if an html result arrives after it, exit and use the JSON or XML result
                         If tempResult.ResponseContentType?.IndexOf("json") > 0 OrElse tempResult.ResponseContentType?.IndexOf("xml") > 0 Then
                             jsonXmlResult = tempResult
-                        ElseIf tempResult.ResponseContentType?.IndexOf("text/html") > 0 AndAlso jsonXmlResult IsNot Nothing Then
+                        ElseIf tempResult.ResponseContentType?.IndexOf("text/html") >= 0 AndAlso jsonXmlResult IsNot Nothing Then
                             result = jsonXmlResult
                             Exit For
                         End If
