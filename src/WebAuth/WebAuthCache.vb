@@ -28,7 +28,7 @@ Namespace WebAuth
             Dim v As IDictionary(Of String, IAuthData) = Nothing
             If Not Cache.TryGetValue(serviceUrl, v) Then Return result
             For Each kvp In v
-                If kvp.Key <> kvp.Value?.Name Then result.Add(kvp.Value)
+                If kvp.Value IsNot Nothing AndAlso String.Equals(kvp.Key, kvp.Value.Name, StringComparison.Ordinal) Then result.Add(kvp.Value)
             Next
             Return result
         End Function
