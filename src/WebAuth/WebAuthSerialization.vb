@@ -94,6 +94,7 @@ Namespace WebAuth
                 Return Nothing
             End If
             Dim authData As IAuthData = CreateAuthData(CStr(am))
+            If authData Is Nothing Then Return Nothing
             authData.SetParams(args)
             Return authData
         End Function
