@@ -970,10 +970,15 @@ Friend NotInheritable Class ParserJson
             End If
             s = s.Substring(1, s.Length - 2)
             If s.EndsWith(")\/", StringComparison.Ordinal) AndAlso s.StartsWith("\/Date(", StringComparison.OrdinalIgnoreCase) Then
-                ' Only plain digits are accepted here; a sign or offset inside the parentheses
-                ' makes Long.Parse throw. Example: "\/Date(1000)\/" is one second after EpochZero.
-                Dim value As Long = Long.Parse(s.Substring(7, s.Length - 10), NumberStyles.None, CultureInfo.InvariantCulture)
-                Return EpochZero.AddMilliseconds(value)
+                ' A leading sign is allowed, a trailing zone offset is ignored, and text that does
+                ' not parse stays text. Example: "\/Date(1000)\/" is one second after EpochZero.
+                Dim body As String = s.Substring(7, s.Length - 10)
+                Dim zone As Integer = If(body.Length > 1, body.IndexOfAny(New Char() {"+"c, "-"c}, 1), -1)
+                If zone > 0 Then body = body.Substring(0, zone)
+                Dim value As Long
+                If Long.TryParse(body, NumberStyles.AllowLeadingSign, CultureInfo.InvariantCulture, value) Then
+                    Return EpochZero.AddMilliseconds(value)
+                End If
             End If
             s = JsonHelper.UnquoteValue(s)
         ElseIf String.Equals(s, "null", StringComparison.Ordinal) OrElse
