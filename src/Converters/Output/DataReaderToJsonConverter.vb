@@ -9,7 +9,7 @@ Namespace Converters.Output
 Friend Class DataReaderToJsonConverter
     Inherits DataReaderConverterBase
 
-    Private Shared ReadOnly QuotedChars As Char() = { "\"c, "/"c, """"c, ChrW( &HD), ChrW( &HA), ChrW( &H9), ChrW( &HC) }
+    Private Shared ReadOnly QuotedChars As Char() = Enumerable.Range(0, 32).Select(Function(i) ChrW(i)).Concat({"\"c, "/"c, """"c}).ToArray
 
 
     Friend Sub New()
@@ -162,13 +162,15 @@ Friend Class DataReaderToJsonConverter
         While pos >= 0
 
             ' Control characters are replaced by their escape letter before the backslash goes in,
-            ' so CR becomes \r. Backslash, slash and quote simply get a backslash in front: a"b
-            ' becomes "a\"b".
+            ' so CR becomes \r, and other control characters by u and four hex digits. Backslash,
+            ' slash and quote simply get a backslash in front: a"b becomes "a\"b".
             Select Case sb(pos)
                 Case ChrW( &HD) : sb(pos) = "r"c
                 Case ChrW( &HA) : sb(pos) = "n"c
                 Case ChrW( &H9) : sb(pos) = "t"c
                 Case ChrW( &HC) : sb(pos) = "f"c
+                Case "\"c, "/"c, """"c
+                Case Else : sb(pos) = "u"c : sb.Insert(pos + 1, AscW(value(pos)).ToString("x4", Globalization.CultureInfo.InvariantCulture))
             End Select
 
             sb.Insert( pos, "\"c)
