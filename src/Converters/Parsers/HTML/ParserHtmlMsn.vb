@@ -80,6 +80,7 @@ Namespace Converters.Parsers.HTML
         End Sub
 
         Private Shared Function FormatName(s As String) As String
+            If s Is Nothing Then Return Nothing
             ' The two space replacements collapse runs of up to four spaces to one.
             Return s.Replace("&#39;", "").Replace("(", "").Replace(")", "").Replace("/", "").Replace("-", "").Replace(":", "").
                         Replace(vbCr, "").Replace(vbLf, "").Replace("  ", " ").Replace("  ", " ")
@@ -118,7 +119,7 @@ Namespace Converters.Parsers.HTML
 
         Private Shared Sub ParseText(text As String, table As IList(Of IList(Of Object)))
             Dim openIndex = text.IndexOf("<ul", StringComparison.Ordinal)
-            While openIndex > 0
+            While openIndex >= 0
                 Dim closeIndex = text.IndexOf("</ul>", openIndex, StringComparison.Ordinal)
                 Dim values = GetRowValues(text.Substring(openIndex, closeIndex - openIndex))
                 If values.Count > 0 Then
