@@ -84,8 +84,9 @@ Namespace Converters.Output
         End Function
 
         Friend Sub SetOutputColumnsFromFile(fileName As String, fileEncoding As Encoding, separator As String, quoteChar As String, escapeChar As String)
-            ' A missing or zero-length file clears the columns. The next file that exists is then
-            ' read again, even if it has the same name as before.
+            ' A missing or zero-length file clears the columns but keeps its name, so the file this
+            ' run then writes under that name is not read back: Convert records the columns of its
+            ' first write instead.
             If Not File.Exists(fileName) OrElse New FileInfo(fileName).Length <= 0 Then
                 CurrentOutputColumns.Clear()
             ElseIf Not String.Equals(fileName, CurrentFileName, StringComparison.OrdinalIgnoreCase) Then
