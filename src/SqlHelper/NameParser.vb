@@ -67,9 +67,9 @@ Namespace SqlHelper
                 name = queryObject.Substring(index + splitString.Length)
             End If
 
-            ' Text that reads as an integer under invariant float rules, such as "1.0", is kept
-            ' whole as the name and not split at its decimal point.
-            If Not String.IsNullOrEmpty(name) AndAlso "0123456789".IndexOf(name.Chars(0)) >= 0 AndAlso Integer.TryParse(queryObject, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, 0) Then
+            ' Text that reads as a number under invariant float rules, such as "1.0" or "15.62", is
+            ' kept whole as the name and not split at its decimal point.
+            If Not String.IsNullOrEmpty(name) AndAlso "0123456789".IndexOf(name.Chars(0)) >= 0 AndAlso Decimal.TryParse(queryObject, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, 0D) Then
                 schema = Nothing
                 name = queryObject
             End If
