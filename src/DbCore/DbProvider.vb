@@ -164,7 +164,7 @@ Namespace DbCore
 			_DefaultConnectionString = providerID & ";Extended Properties=dBase IV"
 
 		Case DbProviderType.ExcelJetOleDb, DbProviderType.ExcelAceOleDb
-			_DefaultConnectionString = providerID & ";Extended Properties=Excel 12.0"
+			_DefaultConnectionString = providerID & ";Extended Properties=" & If(providerType = DbProviderType.ExcelJetOleDb, "Excel 8.0", "Excel 12.0")
 
 		Case DbProviderType.CsvJetOleDb, DbProviderType.CsvAceOleDb
 			_DefaultConnectionString = providerID & ";Extended Properties=""Text;HDR=Yes;FMT=Delimited"""
