@@ -143,6 +143,13 @@ Public Class ConnectionTests
         Assert.Contains("Npgsql", providers)
         Assert.Contains("System.Data.SQLite", providers)
         Assert.Equal({"Npgsql"}, Lines(Program.Run(Nothing, "show-providers", "-PgSql").Output))
+
+        ' A provider DLL that fails to load is skipped; the others are still listed.
+        Dim copy = ProgramCopy(ConfigXml())
+        File.WriteAllText(Path.Combine(copy, "MySql.Data.dll"), "garbage")
+        r = RunCopy(copy, Program.NewFolder(), "show-providers")
+        Assert.Equal(0, r.ExitCode)
+        Assert.Contains("Npgsql", Lines(r.Output))
     End Sub
 
     <Fact>

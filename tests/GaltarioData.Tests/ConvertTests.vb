@@ -134,6 +134,35 @@ Public Class ConvertTests
         Assert.Equal("c,a,""b""" & vbLf & "out,1,""x""" & vbLf, File.ReadAllText(Path.Combine(folder, "out.csv")).Replace(vbCrLf, vbLf))
     End Sub
 
+    <Theory>
+    <InlineData("d.csv", "a,b" & vbLf & "1E+29,x" & vbLf & "1E-30,y" & vbLf, "o.csv", Nothing, "a,""b""" & vbLf & "1E+29,""x""" & vbLf & "1E-30,""y""" & vbLf)>
+    <InlineData("q.csv", "a,b" & vbLf & "1,""" & vbLf, "o.csv", Nothing, "a,""b""" & vbLf & "1,""""""""" & vbLf)>
+    <InlineData("j.csv", "a,b" & vbLf & "1,x" & vbBack & "y" & vbLf, "o.json", Nothing, "[{""a"":1,""b"":""x\u0008y""}" & vbLf & "]" & vbLf)>
+    <InlineData("u.json", "[{""id"":1,""note"":""\u0041 C:\\users""}]", "o.csv", Nothing, "id,""note""" & vbLf & "1,""A C:\users""" & vbLf)>
+    <InlineData("dt.json", "[{""id"":1,""d"":""\/Date(-86400000)\/""},{""id"":2,""d"":""\/Date(86400000+0100)\/""}]", "o.csv", Nothing, "id,d" & vbLf & "1,1969-12-31" & vbLf & "2,1970-01-02" & vbLf)>
+    <InlineData("s.txt", "code name        price" & vbLf & "A1   Smith, John  10.5" & vbLf & "B22" & vbLf & "C3   Jo" & vbLf, "o.csv", Nothing, """code"",""name"",price" & vbLf & """A1"",""Smith, John"",10.5" & vbLf & """B22"",""""," & vbLf & """C3"",""Jo""," & vbLf)>
+    <InlineData("m.xml", "<rows><row><id/><name>Ann</name></row><row><id>2</id><name>Bob</name></row><row><id>3</id><name>Cy</name></row></rows>", "o.csv", Nothing, "id,""name""" & vbLf & ",""Ann""" & vbLf & "2,""Bob""" & vbLf & "3,""Cy""" & vbLf)>
+    <InlineData("t.htm", "<html><body><table><tr><th>a</th><th>b</th></tr><tr><td>1</td><td>2</td><tr><td>3</td><td>4</td></tr></table></body></html>", "o.csv", Nothing, "a,b" & vbLf & "1,2" & vbLf & "3,4" & vbLf)>
+    <InlineData("data-20240315-142536.csv", "a" & vbLf & "1" & vbLf, "o.csv", "-Add=dt=FileNameDateTime()", "dt,a" & vbLf & "2024-03-15 14:25:36,1" & vbLf)>
+    Public Sub ConvertKeepsRareValuesShortLinesAndMissingTags(inputName As String, content As String, outputName As String, options As String, expected As String)
+        Dim folder = Program.NewFolder()
+        File.WriteAllText(Path.Combine(folder, inputName), content)
+        Dim r = If(options Is Nothing, Program.Run(folder, "convert", inputName, outputName), Program.Run(folder, "convert", inputName, outputName, options))
+        Assert.True(r.ExitCode = 0 AndAlso r.Output = "", r.Output)
+        Assert.Equal(expected, File.ReadAllText(Path.Combine(folder, outputName)).Replace(vbCrLf, vbLf))
+    End Sub
+
+    <Fact>
+    Public Sub ConvertEndsWhenFirstRowIsPastTheEndAndReadsATableNamedLikeAUrl()
+        Dim folder = Program.NewFolder()
+        File.WriteAllText(Path.Combine(folder, "log_http"), "a,b" & vbLf & "1,2" & vbLf)
+        Dim r = Program.Run(folder, "convert", "SELECT * FROM log_http", "-csv")
+        Assert.Equal(0, r.ExitCode)
+        Assert.Equal("a,b" & vbLf & "1,2", r.Output.Replace(vbCrLf, vbLf).Trim())
+        ' Skipping more rows than the file holds leaves no data instead of waiting for a row.
+        Assert.Contains("no required columns", Program.Run(folder, "convert", "log_http", "o.csv", "-FirstRow=5").Output)
+    End Sub
+
     <Fact>
     Public Sub MissingInputFileFails()
         Dim folder = Program.NewFolder()

@@ -119,6 +119,11 @@ Public Class DownloadTests
             Assert.Equal(0, r.ExitCode)
             Assert.Equal(DataCsv, File.ReadAllText(Path.Combine(folder, "data.csv")))
             Assert.Equal(DataModified, File.GetLastWriteTimeUtc(Path.Combine(folder, "data.csv")))
+
+            ' With no output file the page goes to the console, and there is no time to keep.
+            r = Program.Run(folder, "download", server.Url & "data.csv", "-KeepTimestamp")
+            Assert.Equal(0, r.ExitCode)
+            Assert.Equal(DataCsv, r.Output)
         End Using
     End Sub
 

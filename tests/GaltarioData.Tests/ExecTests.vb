@@ -30,6 +30,10 @@ Public Class ExecTests
         Assert.Equal(0, r.ExitCode)
         Assert.Equal({"a b", "1 x;y"}, Rows(r.Output))
         Assert.Equal({"a b", "1 x;y"}, Rows(Program.Run(folder, "exec", "t.db", "select * from exec_s").Output))
+
+        ' A table named as a decimal number is one name, not a schema and a name.
+        Program.Run(folder, "exec", "t.db", "create table ""15.62""(a int); insert into ""15.62"" values(1)")
+        Assert.Equal({"a", "1"}, Rows(Program.Run(folder, "exec", "t.db", "15.62").Output))
     End Sub
 
     <Fact>
@@ -133,6 +137,9 @@ Public Class ExecTests
         Assert.Equal("select * from exec_t where id = 2 and name = 'it''s'", r.Output.Trim())
         Dim pg = Program.Run(folder, "exec", Program.PostgreSql, "select :a as a", "-Set=a=x", "-Prepare")
         Assert.Equal("select 'x' as a", pg.Output.Trim())
+        ' Parameters parted by a comma alone are each replaced.
+        Assert.Equal("select 1,2", Program.Run(folder, "exec", "t.db", "select @a,@b", "-Set=a=1;b=2", "-Prepare").Output.Trim())
+        Assert.Equal("select 1,2", Program.Run(folder, "exec", Program.PostgreSql, "select :a,:b", "-Set=a=1;b=2", "-Prepare").Output.Trim())
     End Sub
 
     <Fact>

@@ -109,6 +109,23 @@ Public Class MakeTests
     End Sub
 
     <Fact>
+    Public Sub KnexClosesEachKeyFilterAndReadsLongTypeNames()
+        Dim folder = Program.NewFolder()
+        Dim db = Program.Connection("sqlite", folder)
+        Exec(folder, db, "CREATE TABLE make_kc (a INT NOT NULL, b INT NOT NULL DEFAULT 0, name TEXT, PRIMARY KEY (a, b))")
+        Csv(folder, "make_kc.csv", "a,b,name", "1,0,x", "2,5,y")
+        Dim r = Program.Run(folder, "make", db, "make_kc.csv", "-Knex")
+        Assert.Contains("    .orWhere({ a: 1 })" & Environment.NewLine & "    .orWhere({ a: 2, b: 5 });", r.Output)
+
+        ' A driver type name longer than the trace column is read as any other.
+        Dim pg = Program.PostgreSql
+        Exec(folder, pg, "DROP TABLE IF EXISTS make_lsn; CREATE TABLE make_lsn (id INT NOT NULL PRIMARY KEY, l TEXT)")
+        r = Program.Run(folder, "make", pg, pg & "::SELECT 1 AS id, '0/16B3748'::pg_lsn AS l", "-Table=make_lsn", "-Knex")
+        Assert.True(r.ExitCode = 0, r.Output)
+        Assert.Contains("{ id: 1, l: ""0\/16B3748"" }", r.Output)
+    End Sub
+
+    <Fact>
     Public Sub AQueryOnTheTargetConnectionIsTheSource()
         Dim folder = Program.NewFolder()
         Dim db = Program.Connection("sqlite", folder)
@@ -120,6 +137,8 @@ Public Class MakeTests
         Assert.Equal(0, plain.ExitCode)
         Assert.Contains("UPDATE ""make_src"" SET ""name"" = 'a' WHERE ""id"" = 1;", plain.Output)
         Assert.Contains("UPDATE ""make_src"" SET ""name"" = NULL WHERE ""id"" = 2;", plain.Output)
+        ' A function in the field list does not hide the table.
+        Assert.Contains("INSERT INTO ""make_src"" (""id"") VALUES (2);", Program.Run(folder, "make", db, "SELECT MAX(id) AS id FROM make_src").Output)
 
         ' A rownum column with no source column numbers the rows from zero.
         Dim r = Program.Run(folder, "make", db, "test.db::SELECT name FROM make_src ORDER BY id", "-Table=make_dst")
@@ -160,6 +179,11 @@ Public Class MakeTests
         Assert.Equal(0, r.ExitCode)
         Assert.Contains("INSERT INTO make_code (id, name) VALUES (7, 'O''Neil');", r.Output)
         Assert.Contains("INSERT INTO make_code (id, name) VALUES (8, NULL);", r.Output)
+
+        ' A name ending in "go" is no batch separator: the command keeps its terminator.
+        Csv(folder, "go.csv", "codigo,price", "A1,5")
+        r = Program.Run(folder, "make", db, "go.csv", $"-Table=UPDATE make_code SET price = {prefix}price WHERE codigo = {prefix}codigo")
+        Assert.Contains("UPDATE make_code SET price = 5 WHERE codigo = 'A1';", r.Output)
     End Sub
 
     <Fact>
@@ -169,6 +193,11 @@ Public Class MakeTests
         Dim r = Program.Run(folder, "make", db, "SELECT 1 AS id")
         Assert.Equal(3, r.ExitCode)
         Assert.Equal(Galtario.Data.My.Resources.TableRequired, r.Output.Trim())
+
+        ' With no input at all there is nothing to make, and no error.
+        Exec(folder, db, "CREATE TABLE make_none (id INT)")
+        r = Program.Run(folder, "make", db, "-Table=make_none")
+        Assert.True(r.ExitCode = 0 AndAlso r.Output = "", r.Output)
     End Sub
 
     <Theory>
