@@ -250,15 +250,15 @@ Partial Friend Class DbTypeDescriptors
         ' indexer assignment overwrites, so when a key is set twice in one table the last line
         ' wins: SQLite "number" is first Double and ends as DecimalSQLite.
         Dim Common As IDictionary(Of String, DbTypeDescriptor) = TypeDescriptors(0)
-        Dim SqlServer As IDictionary(Of String, DbTypeDescriptor) = TypeDescriptors(2)
-        Dim SqlServerCE As IDictionary(Of String, DbTypeDescriptor) = TypeDescriptors(9)
-        Dim PostgreSql As IDictionary(Of String, DbTypeDescriptor) = TypeDescriptors(3)
-        Dim MySql As IDictionary(Of String, DbTypeDescriptor) = TypeDescriptors(4)
-        Dim Oracle As IDictionary(Of String, DbTypeDescriptor) = TypeDescriptors(5)
-        Dim Db2 As IDictionary(Of String, DbTypeDescriptor) = TypeDescriptors(6)
-        Dim Access As IDictionary(Of String, DbTypeDescriptor) = TypeDescriptors(7)
-        Dim SQLite As IDictionary(Of String, DbTypeDescriptor) = TypeDescriptors(10)
-        Dim Snowflake As IDictionary(Of String, DbTypeDescriptor) = TypeDescriptors(8)
+        Dim SqlServer As IDictionary(Of String, DbTypeDescriptor) = TypeDescriptors(DbServerType.SqlServer)
+        Dim SqlServerCE As IDictionary(Of String, DbTypeDescriptor) = TypeDescriptors(DbServerType.SqlServerCE)
+        Dim PostgreSql As IDictionary(Of String, DbTypeDescriptor) = TypeDescriptors(DbServerType.PostgreSQL)
+        Dim MySql As IDictionary(Of String, DbTypeDescriptor) = TypeDescriptors(DbServerType.MySQL)
+        Dim Oracle As IDictionary(Of String, DbTypeDescriptor) = TypeDescriptors(DbServerType.Oracle)
+        Dim Db2 As IDictionary(Of String, DbTypeDescriptor) = TypeDescriptors(DbServerType.DB2)
+        Dim NuoDB As IDictionary(Of String, DbTypeDescriptor) = TypeDescriptors(DbServerType.NuoDB)
+        Dim SQLite As IDictionary(Of String, DbTypeDescriptor) = TypeDescriptors(DbServerType.SQLite)
+        Dim Snowflake As IDictionary(Of String, DbTypeDescriptor) = TypeDescriptors(DbServerType.Snowflake)
 
         ' A server entry hides the common one of the same name, since the server's table is
         ' searched first. "bit" has no common entry, so on a server not listed here it falls to
@@ -310,7 +310,7 @@ Partial Friend Class DbTypeDescriptors
         MySql("tinyint") = TinyIntMySql 'May be a Boolean type by forcing
         MySql("mediumint") = Standard(DbType.Int32)
         MySql("year") = Standard(DbType.Int32)
-        Access("smallint") = Standard(DbType.Int32)
+        NuoDB("smallint") = Standard(DbType.Int32)
         ' SQLite "integer" reads as Int64 here but as Int32 through slot 0 elsewhere. The tables
         ' are separate, so one name may differ by server: SQLite "int8" is SByte while PostgreSql
         ' "int8" is Int64.
@@ -367,9 +367,9 @@ Partial Friend Class DbTypeDescriptors
         Oracle("number") = NumberOracle
         Db2("decimal") = DecimalDb2  'Forces double until sure about the original int value.
         Db2("decfloat") = DecfloatDb2  'Forces double until sure about the original int value.
-        Access("decimal") = Standard(DbType.Decimal)
-        Access("numeric") = Standard(DbType.Decimal)
-        Access("number") = Standard(DbType.Decimal)
+        NuoDB("decimal") = Standard(DbType.Decimal)
+        NuoDB("numeric") = Standard(DbType.Decimal)
+        NuoDB("number") = Standard(DbType.Decimal)
         SQLite("decimal") = DecimalSQLite
         SQLite("numeric") = DecimalSQLite
         SQLite("number") = DecimalSQLite
@@ -434,7 +434,7 @@ Partial Friend Class DbTypeDescriptors
         PostgreSql("timetz") = TimeTzPgSql
         MySql("time") = TimeMySql
         Db2("time") = Standard(DbType.Time)
-        Access("time") = TimeNuoDB
+        NuoDB("time") = TimeNuoDB
         SQLite("time") = Standard(DbType.DateTime)  'see: https://www.sqlite.org/lang_datefunc.html
         Snowflake("time") = TimeSnowflake
         Snowflake("type_time") = TimeSnowflake
@@ -453,7 +453,7 @@ Partial Friend Class DbTypeDescriptors
         PostgreSql("bpchar") = CharPgSql       'Short name
         Db2("character") = Standard(DbType.StringFixedLength)
         Db2("graphic") = Standard(DbType.StringFixedLength)  'Fixed-length ustring
-        Access("character") = Standard(DbType.StringFixedLength) 'As Referenced wide and NonWide strings
+        NuoDB("character") = Standard(DbType.StringFixedLength) 'As Referenced wide and NonWide strings
         SQLite("char") = Standard(DbType.AnsiStringFixedLength)
         SQLite("nchar") = Standard(DbType.StringFixedLength)
         SQLite("longchar") = StandardString  'Actually MEMO type under MsAccess
@@ -482,7 +482,7 @@ Partial Friend Class DbTypeDescriptors
         Db2("vargraphic") = StandardString
         Db2("clob") = ClobDb2
         Db2("dbclob") = DbclobDb2
-        Access("string") = StandardString
+        NuoDB("string") = StandardString
         SQLite("clob") = StandardString                     'Non standard
         SQLite("longchar") = StandardString                 'Actually MEMO type under MsAccess
         SQLite("longvarchar") = StandardString              'Readon in Vs/Firebird,  and MsAccess json files
@@ -527,9 +527,9 @@ Partial Friend Class DbTypeDescriptors
         Oracle("raw") = Binary
         Oracle("long raw") = LongRawOracle
         Db2("blob") = BlobDb2
-        Access("binary") = BinaryNuoDB
-        Access("blob") = BinaryNuoDB
-        Access("binary varying") = BinaryNuoDB
+        NuoDB("binary") = BinaryNuoDB
+        NuoDB("blob") = BinaryNuoDB
+        NuoDB("binary varying") = BinaryNuoDB
         SQLite("blob") = BinarySQLite             'DAO
         SQLite("image") = BinarySQLite        'Non standard
         SQLite("general") = BinarySQLite      'DAO
