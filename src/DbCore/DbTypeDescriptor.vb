@@ -11,7 +11,7 @@ Namespace DbCore
         Friend Shared Function GetTypeDescriptor(ByVal typeName As String, ByVal maxLength As Long?, ByVal precision As Integer?, ByVal scale As Integer?, ByVal serverType As DbServerType) As DbTypeDescriptor
             ' Arguments are passed as precision then scale. Swapping them here would not be
             ' caught, because both are Integer?.
-            Return Instance.GeTypeDescriptor(typeName, maxLength, precision, scale, serverType)
+            Return Instance.GetTypeDescriptor(typeName, maxLength, precision, scale, serverType)
         End Function
 
         Public Property DatabaseType As DbTypeEx

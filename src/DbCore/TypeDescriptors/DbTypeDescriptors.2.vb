@@ -25,7 +25,7 @@ Partial Friend Class DbTypeDescriptors
     ''' Resolution order is: exact name in the server's table, exact name in slot 0, base name in
     ''' the server's table, base name in slot 0, then DefaultAsString.
     ''' </summary>
-    Friend Function GeTypeDescriptor(typeName As String, maxLength As Long?, precision As Integer?, scale As Integer?, serverType As DbServerType) As DbTypeDescriptor
+    Friend Function GetTypeDescriptor(typeName As String, maxLength As Long?, precision As Integer?, scale As Integer?, serverType As DbServerType) As DbTypeDescriptor
         ' A missing name yields the Object descriptor, while a present but unknown name yields the
         ' String one.
         If String.IsNullOrEmpty(typeName) Then
@@ -539,7 +539,7 @@ Partial Friend Class DbTypeDescriptors
         SQLite("varbinary") = BinarySQLite        'DAO
 
         ' These two keys are also what names ending in ".sys.geography" or ".sys.geometry" reduce
-        ' to in GeTypeDescriptor.
+        ' to in GetTypeDescriptor.
         SqlServer("geography") = GeoSqlServer
         SqlServer("geometry") = GeoSqlServer
         PostgreSql("box") = GeoPgSqlBox

@@ -4,7 +4,7 @@ Partial Friend Class DbTypeDescriptors
     ''' Eleven tables, one per CInt(DbServerType) value from 0 to 10; a larger value throws on
     ''' lookup. Slot 0 holds names that apply to any server and is searched after the server's own
     ''' slot. Slot 1 gets no entries, so that server resolves through slot 0 alone. The tables keep
-    ''' growing after construction, because GeTypeDescriptor stores each name it resolved through
+    ''' growing after construction, because GetTypeDescriptor stores each name it resolved through
     ''' its base name, such as "varchar(50)", in the server's slot.
     ''' </summary>
     Friend ReadOnly Property TypeDescriptors() As IDictionary(Of String, DbTypeDescriptor)() = New IDictionary(Of String, DbTypeDescriptor)(10) {}
@@ -27,7 +27,7 @@ Partial Friend Class DbTypeDescriptors
 
     ''' <summary>
     ''' StandardString and DefaultAsString are one object, the String entry of _Standard.
-    ''' GeTypeDescriptor returns DefaultAsString for a name it cannot resolve and DefaultAsObject
+    ''' GetTypeDescriptor returns DefaultAsString for a name it cannot resolve and DefaultAsObject
     ''' for a null or empty name.
     ''' </summary>
     Friend ReadOnly Property StandardString As DbTypeDescriptor
