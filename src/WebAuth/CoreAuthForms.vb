@@ -54,8 +54,8 @@ Namespace WebAuth
 			' Only Nothing is replaced by the fixed placeholders; an empty string makes the first
 			' call return False before any prompt.
 			Dim auth_username As String = If(username, "user")
-			Dim auth_fail As String = If(password, "pass")
-			If Not GetAuthCookieByService(appServiceUrl, auth_username, auth_fail, cookie) Then Return False
+			Dim auth_password As String = If(password, "pass")
+			If Not GetAuthCookieByService(appServiceUrl, auth_username, auth_password, cookie) Then Return False
 			If Not String.IsNullOrEmpty(cookie) Then Return True
 			Dim targetName As String = NetHelper.GetTargetName(appServiceUrl)
 			For i As Integer = 3 To 1 Step -1
