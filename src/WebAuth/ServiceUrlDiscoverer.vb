@@ -152,8 +152,8 @@ Namespace WebAuth
             Dim jsonXmlResult As DownloadParameters = Nothing
             Dim odataResult As DownloadParameters = Nothing
             Dim dbgateResult As DownloadParameters = Nothing
-            Dim odata404Culture As DownloadParameters = Nothing
-            Dim dbgate404Culture As DownloadParameters = Nothing
+            Dim odataCultureResult As DownloadParameters = Nothing
+            Dim dbgateCultureResult As DownloadParameters = Nothing
             Dim tempResult As DownloadParameters = Nothing
             authMethod = HttpAuthenticationMethod.None
             Dim userAgent As String = Nothing
@@ -250,12 +250,12 @@ Namespace WebAuth
                     ' the end. For example, ".../svc/en/" then ".../svc/" both answering as OData
                     ' gives ".../svc/en/".
                     If EndsWithCulture(odataResult) Then
-                        odata404Culture = odataResult
+                        odataCultureResult = odataResult
                     End If
                     odataResult = tempResult
                 ElseIf Not String.IsNullOrEmpty(tempResult.ResponseDBGateVersion) Then
                     If EndsWithCulture(dbgateResult) Then
-                        dbgate404Culture = dbgateResult
+                        dbgateCultureResult = dbgateResult
                     End If
                     dbgateResult = tempResult
                     If String.IsNullOrEmpty(tempResult.UserAgent) Then
@@ -270,12 +270,12 @@ Namespace WebAuth
             ' 404, plain 200, last probe. A 404 outranks a plain 200.
             If result Is Nothing Then
                 If odataResult IsNot Nothing Then
-                    result = odata404Culture
+                    result = odataCultureResult
                     If result Is Nothing Then
                         result = odataResult
                     End If
                 ElseIf dbgateResult IsNot Nothing Then
-                    result = dbgate404Culture
+                    result = dbgateCultureResult
                     If result Is Nothing Then
                         result = dbgateResult
                     End If
