@@ -66,26 +66,26 @@ Partial Friend Class DbQueryBuilderTableMerge
                 End If
             Next
         End If
-        ' whereCount stays Nothing when there are no where fields. It becomes True on the first
+        ' hasUsableKey stays Nothing when there are no where fields. It becomes True on the first
         ' where field. Any skipped where field, or a primary key that is not a where field, sets
         ' it to False, and nothing sets it back to True.
         Dim hasUpdateColumn As Boolean = False
-        Dim whereCount As Boolean? = Nothing
+        Dim hasUsableKey As Boolean? = Nothing
         For Each field As DbQueryBuilderField In Fields
             If field.IsWhereField Then
-                If whereCount Is Nothing Then whereCount = True
-                If field.IsSkipField Then whereCount = False
+                If hasUsableKey Is Nothing Then hasUsableKey = True
+                If field.IsSkipField Then hasUsableKey = False
             ElseIf field.IsPrimaryKey Then
-                whereCount = False
+                hasUsableKey = False
             End If
             If field.IsUpdateField Then
                 hasUpdateColumn = True
             End If
         Next
-        ' From here whereCount is never Nothing. False means there is no usable key, so rows are
+        ' From here hasUsableKey is never Nothing. False means there is no usable key, so rows are
         ' only inserted.
-        If whereCount Is Nothing Then whereCount = False
-        If Not whereCount Then
+        If hasUsableKey Is Nothing Then hasUsableKey = False
+        If Not hasUsableKey Then
             For Each field As DbQueryBuilderField In Fields
                 If field.IsInsertField Then field.IsWhereField = True
             Next
@@ -95,22 +95,22 @@ Partial Friend Class DbQueryBuilderTableMerge
                 .HasInsertIdentity = hasInsertIdentity
         }
 
-        If whereCount Is Nothing OrElse whereCount Then
+        If hasUsableKey Is Nothing OrElse hasUsableKey Then
             ' An update builder is needed only with a full key and at least one column to update.
             ' Close appends the insert script to the update script, so only the update script
             ' keeps the preamble.
-            If hasUpdateColumn AndAlso whereCount IsNot Nothing Then
+            If hasUpdateColumn AndAlso hasUsableKey IsNot Nothing Then
                 UpdateBuilder = New DbQueryBuilderTableBase(server, QueryObject, 1000, culture)
                 InsertBuilder.QueryPreamble = Nothing
             End If
         End If
-        If Not whereCount Then
+        If Not hasUsableKey Then
             InsertCommandFormat = DbServer.FormatBatchCommand(server.InsertRowFormat)
             PureInsert = True
         Else
             ' Fills both command formats ByRef. With a key but no update columns, UpdateBuilder is
             ' Nothing even on this path.
-            DbQueryBuilderRowTable.GenerateSqlMergeTemplates(server, QueryObject, Fields, whereCount.Value, InsertCommandFormat, UpdateCommandFormat)
+            DbQueryBuilderRowTable.GenerateSqlMergeTemplates(server, QueryObject, Fields, hasUsableKey.Value, InsertCommandFormat, UpdateCommandFormat)
         End If
     End Sub
 
