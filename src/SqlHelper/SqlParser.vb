@@ -1008,19 +1008,19 @@ Friend NotInheritable Class SqlParser
         paramNum = 0
         While index > 0
             paramNum += 1
-            Dim parameterName As Char
+            Dim firstChar As Char
             If index + 2 < tokens.Count AndAlso (tokens(index + 1).Value = "=" OrElse tokens(index + 1).Value = "=>") Then
                 ' In MSSQL exec: it is of the form @param=value, 
                 ' in MYSQL exec it is @param=>value
-                parameterName = tokens(index + 2).Value.Chars(0)
-                If parameterName = ":"c OrElse parameterName = "@"c Then
+                firstChar = tokens(index + 2).Value.Chars(0)
+                If firstChar = ":"c OrElse firstChar = "@"c Then
                     mappings(tokens(index + 2).Value) = GetParameterName(tokens(index).Value)
                 End If
                 index += 3
             Else
                 ' Inline parameter
-                parameterName = tokens(index).Value.Chars(0)
-                If parameterName = """"c OrElse parameterName = ":"c OrElse parameterName = "@"c Then
+                firstChar = tokens(index).Value.Chars(0)
+                If firstChar = """"c OrElse firstChar = ":"c OrElse firstChar = "@"c Then
                     ' EXEC [dbo].[put] @p0, @p1
                     '                  ^    ^
                     mappings(tokens(index).Value) = paramNum
@@ -1088,8 +1088,8 @@ Friend NotInheritable Class SqlParser
 
         If statement = "UPDATE" OrElse statement = "DELETE" Then
             While index < tokens.Count
-                Dim level As Char = tokens(index).Value.Chars(0)
-                If level = ":"c OrElse level = "@"c Then
+                Dim firstChar As Char = tokens(index).Value.Chars(0)
+                If firstChar = ":"c OrElse firstChar = "@"c Then
                     ' Check if it is named o positional parameter: positional must
                     ' be preceded by ':=' and not ':='
                     If tokens(index - 1).Value = "=" AndAlso tokens(index - 2).Value <> ")" Then
@@ -1102,8 +1102,8 @@ Friend NotInheritable Class SqlParser
             End While
         Else
             While index < tokens.Count
-                Dim level As Char = tokens(index).Value.Chars(0)
-                If level = ":"c OrElse level = "@"c Then
+                Dim firstChar As Char = tokens(index).Value.Chars(0)
+                If firstChar = ":"c OrElse firstChar = "@"c Then
                     mappings(tokens(index).Value) = tokens(index).Value.Substring(1)
                 End If
                 index += 1
@@ -1150,10 +1150,10 @@ Friend NotInheritable Class SqlParser
     End Function
 
     Private Shared Sub ExtractSqlCodePairParameters(ByVal tokens As IList(Of CommandTextToken), ByRef index As Integer, ByVal mappings As IDictionary(Of String, Object))
-        Dim level As Char
+        Dim firstChar As Char
         While index < tokens.Count
-            level = tokens(index).Value.Chars(0)
-            If level = ":"c OrElse level = "@"c Then
+            firstChar = tokens(index).Value.Chars(0)
+            If firstChar = ":"c OrElse firstChar = "@"c Then
                 ' Check if it is named o positional parameter: positional must
                 ' be preceded by ':=' and not ':='
                 If tokens(index - 1).Value = "=" AndAlso tokens(index - 2).Value <> ")" Then
