@@ -1425,9 +1425,9 @@ Friend NotInheritable Class SqlParser
 
         'here, the WHERE clause
         If idx = command.Length Then
-            command = ReplaceSqlIsNull2(command)
+            command = ReplaceEqualsNullWithIsNull(command)
         Else
-            command = command.Substring(0, idx) & ReplaceSqlIsNull2(command.Substring(idx))
+            command = command.Substring(0, idx) & ReplaceEqualsNullWithIsNull(command.Substring(idx))
         End If
 
         ' For SQL & PostgreSQL Select commands:
@@ -1445,7 +1445,7 @@ Friend NotInheritable Class SqlParser
         Return command
     End Function
 
-    Friend Shared Function ReplaceSqlIsNull2(ByVal command As String) As String
+    Friend Shared Function ReplaceEqualsNullWithIsNull(ByVal command As String) As String
         If String.IsNullOrEmpty(command) Then
             Return command
         End If
