@@ -1404,7 +1404,7 @@ Friend NotInheritable Class SqlParser
         If String.IsNullOrEmpty(command) Then
             Return command
         End If
-        ' Issue 117: SELECT COALESCE(:fieldName, 'NULL') as fieldName FROM DUAL
+        ' SELECT COALESCE(:fieldName, 'NULL') as fieldName FROM DUAL
         If command.StartsWith("EXEC", StringComparison.OrdinalIgnoreCase) Then
             Return command
         End If
