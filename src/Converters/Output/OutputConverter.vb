@@ -39,31 +39,31 @@ Friend Class OutputConverter
         Dim c As IDataReaderConverter
         Select Case params.OutputDataFormat
             Case OutputDataFormat.Auto, OutputDataFormat.TXT
-                Dim c3 As New DataReaderToTxtConverter()
-                SetConverterParameters(c3, outputFileName, params, newLine)
-                c = c3
+                Dim txtConverter As New DataReaderToTxtConverter()
+                SetConverterParameters(txtConverter, outputFileName, params, newLine)
+                c = txtConverter
             Case OutputDataFormat.CSV
-                Dim c4 As New DataReaderToCsvConverter() With
+                Dim csvConverter As New DataReaderToCsvConverter() With
                          {
                              .Separator = params.OutputSeparator,
                              .QuoteChar = params.QuoteChar,
                              .EscapeChar = params.EscapeChar,
                              .QuotedColumns = params.QuotedColumns
                          }
-                SetConverterParameters(c4, outputFileName, params, newLine)
-                c = c4
+                SetConverterParameters(csvConverter, outputFileName, params, newLine)
+                c = csvConverter
             Case OutputDataFormat.HTM, OutputDataFormat.XML
-                Dim c2 As New DataReaderToXmlConverter(params.OutputDataFormat = OutputDataFormat.HTM) With
+                Dim xmlConverter As New DataReaderToXmlConverter(params.OutputDataFormat = OutputDataFormat.HTM) With
                          {
                              .XmlRoot = params.XmlRoot,
                              .XmlRow = params.XmlRow
                          }
-                SetConverterParameters(c2, outputFileName, params, newLine)
-                c = c2
+                SetConverterParameters(xmlConverter, outputFileName, params, newLine)
+                c = xmlConverter
             Case OutputDataFormat.JSON
-                Dim c1 As New DataReaderToJsonConverter()
-                SetConverterParameters(c1, outputFileName, params, newLine)
-                c = c1
+                Dim jsonConverter As New DataReaderToJsonConverter()
+                SetConverterParameters(jsonConverter, outputFileName, params, newLine)
+                c = jsonConverter
             Case OutputDataFormat.ToFiles
                 ' The output path is split into directory, file-name field and extension, e.g.
                 ' "out\Name.txt" gives "out", "Name" and ".txt". ToFiles without a file name
