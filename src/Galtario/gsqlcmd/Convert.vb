@@ -297,21 +297,21 @@ Namespace Global.Galtario.gsqlcmd
             If c.CurrentOutputColumns.Count > 0 AndAlso
                 s IsNot Nothing AndAlso s.Columns.Count > 0 Then
 
-                Dim d1 As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+                Dim sourceByAlias As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
                 For n As Integer = 0 To s.Columns.Count - 1
-                    d1(s.Aliases(n)) = s.Columns(n)
+                    sourceByAlias(s.Aliases(n)) = s.Columns(n)
                 Next
 
-                Dim l1 As New List(Of String)
+                Dim sourceColumns As New List(Of String)
                 Dim original As String = Nothing
                 For Each name In c.CurrentOutputColumns
-                    If Not d1.TryGetValue(name, original) Then
+                    If Not sourceByAlias.TryGetValue(name, original) Then
                         original = name
                     End If
-                    l1.Add(original)
+                    sourceColumns.Add(original)
                 Next
 
-                d.SetOutputColumns(l1, c.CurrentOutputColumns)
+                d.SetOutputColumns(sourceColumns, c.CurrentOutputColumns)
 
             ElseIf c.CurrentOutputColumns.Count > 0 Then
                 d.SetOutputColumns(c.CurrentOutputColumns, c.CurrentOutputColumns)
