@@ -254,21 +254,21 @@ Class DataContainer
 
         ' ro starts one before the first data row, so data lands at row 1 when there are headers
         ' and at row 0 otherwise. The array gets list.Count + 1 rows in the first case.
-        Dim rowCol As Boolean = data.RowColArray, ro As Integer = If(data.HasHeaders, 0, -1), rn As Integer = data.RowNumColumn
-        Dim hasNumber As Boolean = rn >= 0
+        Dim rowCol As Boolean = data.RowColArray, ro As Integer = If(data.HasHeaders, 0, -1), rowNumColumn As Integer = data.RowNumColumn
+        Dim hasNumber As Boolean = rowNumColumn >= 0
         Dim mappings As IList(Of Tuple(Of Integer, Integer)) = data.ReaderMappings
-        Dim el As Integer = data.EditLinkColumn, hasEditLinks As Boolean = data.AddEditLink AndAlso el >= 0
-        Dim editLinkFormat As String = data.EditLinkFormat, kk As IList(Of String) = data.Keys, kf As IList(Of Func(Of Object, Object)) = data.KeyFunctions
-        Dim ki As Integer(), ak As Object(), ni As Integer
+        Dim editLinkColumn As Integer = data.EditLinkColumn, hasEditLinks As Boolean = data.AddEditLink AndAlso editLinkColumn >= 0
+        Dim editLinkFormat As String = data.EditLinkFormat, keyNames As IList(Of String) = data.Keys, keyFunctions As IList(Of Func(Of Object, Object)) = data.KeyFunctions
+        Dim keyColumns As Integer(), keyValues As Object(), columnIndex As Integer
         Dim arr As Object(,) = Nothing
 
         ' If any key column is not among the output columns, edit links are skipped for every row.
         If hasEditLinks Then
-            ki = New Integer(kk.Count - 1) {}
-            ak = New Object(kk.Count - 1) {}
-            For i = 0 To kk.Count - 1
-                If data.ColumnIndexes.TryGetValue(kk(i), ni) Then
-                    ki(i) = ni
+            keyColumns = New Integer(keyNames.Count - 1) {}
+            keyValues = New Object(keyNames.Count - 1) {}
+            For i = 0 To keyNames.Count - 1
+                If data.ColumnIndexes.TryGetValue(keyNames(i), columnIndex) Then
+                    keyColumns(i) = columnIndex
                 Else
                     hasEditLinks = False
                     Exit For
@@ -295,7 +295,7 @@ Class DataContainer
         End If
 
         Dim dv As DbReaderColumnContext() = data.DataReaderColumnContexts
-        Dim ub1 As Integer = If(ak Is Nothing, 0, ak.GetUpperBound(0))
+        Dim lastKeyIndex As Integer = If(keyValues Is Nothing, 0, keyValues.GetUpperBound(0))
 
         For i = 0 To list.Count - 1
 
@@ -305,7 +305,7 @@ Class DataContainer
 
                 If hasNumber Then
                     ' The row number is the zero-based position in the list.
-                    arr(ro, rn) = i
+                    arr(ro, rowNumColumn) = i
                 End If
 
                 For Each kvp In mappings
@@ -324,19 +324,19 @@ Class DataContainer
 
                 ' Key values are read from the already converted output cells, in Keys order, to
                 ' fill the format placeholders {0}, {1} and so on.
-                If hasEditLinks AndAlso arr(ro, el) Is Nothing Then
-                    For j = 0 To ub1
-                        ak(j) = kf(j)(arr(ro, ki(j)))
+                If hasEditLinks AndAlso arr(ro, editLinkColumn) Is Nothing Then
+                    For j = 0 To lastKeyIndex
+                        keyValues(j) = keyFunctions(j)(arr(ro, keyColumns(j)))
                     Next
                     ' Invariant culture keeps numbers and dates in the link independent of the
                     ' current locale.
-                    arr(ro, el) = String.Format(CultureInfo.InvariantCulture, editLinkFormat, ak)
+                    arr(ro, editLinkColumn) = String.Format(CultureInfo.InvariantCulture, editLinkFormat, keyValues)
                 End If
 
             Else
 
                 If hasNumber Then
-                    arr(rn, ro) = i
+                    arr(rowNumColumn, ro) = i
                 End If
 
                 For Each kvp In mappings
@@ -352,11 +352,11 @@ Class DataContainer
 
                 Next
 
-                If hasEditLinks AndAlso arr(el, ro) Is Nothing Then
-                    For j = 0 To ub1
-                        ak(j) = kf(j)(arr(ki(j), ro))
+                If hasEditLinks AndAlso arr(editLinkColumn, ro) Is Nothing Then
+                    For j = 0 To lastKeyIndex
+                        keyValues(j) = keyFunctions(j)(arr(keyColumns(j), ro))
                     Next
-                    arr(el, ro) = String.Format(CultureInfo.InvariantCulture, editLinkFormat, ak)
+                    arr(editLinkColumn, ro) = String.Format(CultureInfo.InvariantCulture, editLinkFormat, keyValues)
                 End If
 
             End If
