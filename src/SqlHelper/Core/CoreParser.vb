@@ -247,18 +247,18 @@ Namespace SqlHelper.Core
 
             ' foreach parameter(2nd) take before paremeter(1st) start position in commandText.
 
-            Dim f0 As String
-            Dim m0 As MatchCollection
-            Dim t0 As String
-            Dim k0 As List(Of String)
+            Dim normalizedFormat As String
+            Dim parameterMatches As MatchCollection
+            Dim normalizedText As String
+            Dim parameterNames As List(Of String)
 
-            Dim g0 As List(Of String)
-            Dim i0 As Integer
+            Dim fragments As List(Of String)
+            Dim fragmentEnd As Integer
 
-            Dim beg0 As Integer
-            Dim pix0 As Integer
-            Dim idx0 As Integer
-            Dim sip0 As Integer
+            Dim firstFragment As Integer
+            Dim valueStart As Integer
+            Dim commandValueStart As Integer
+            Dim currentParameter As Integer
 
             If String.IsNullOrEmpty(commandFormat) OrElse
                String.IsNullOrEmpty(commandText) Then
@@ -266,89 +266,89 @@ Namespace SqlHelper.Core
                 Return
             End If
 
-            f0 = CoreParser.GetNormalizedText(commandFormat)
+            normalizedFormat = CoreParser.GetNormalizedText(commandFormat)
 
-            m0 = parameterRegex.Matches(f0)
-            If m0.Count = 0 Then
+            parameterMatches = parameterRegex.Matches(normalizedFormat)
+            If parameterMatches.Count = 0 Then
                 Return
             End If
 
-            t0 = CoreParser.GetNormalizedText(commandText)
+            normalizedText = CoreParser.GetNormalizedText(commandText)
 
-            ' k0(i) is the name of the i-th token and g0(i) the literal text before it; g0 may
-            ' hold one extra trailing fragment.
-            k0 = New List(Of String)() ' parameter name
-            g0 = New List(Of String)() ' text
+            ' parameterNames(i) is the name of the i-th token and fragments(i) the literal text
+            ' before it; fragments may hold one extra trailing fragment.
+            parameterNames = New List(Of String)() ' parameter name
+            fragments = New List(Of String)() ' text
 
-            i0 = 0
-            For Each m As Match In m0
+            fragmentEnd = 0
+            For Each m As Match In parameterMatches
 
-                k0.Add(m.Groups(2).Value)
-                g0.Add(f0.Substring(i0, m.Groups(1).Index - i0))
+                parameterNames.Add(m.Groups(2).Value)
+                fragments.Add(normalizedFormat.Substring(fragmentEnd, m.Groups(1).Index - fragmentEnd))
 
-                i0 = m.Groups(1).Index + m.Groups(1).Value.Length '  = m.Index + m.Length
+                fragmentEnd = m.Groups(1).Index + m.Groups(1).Value.Length '  = m.Index + m.Length
             Next
 
             ' The normalized text always ends in one blank, so a remainder of one character is
             ' only that blank and is not kept as a fragment.
-            If i0 + 1 < f0.Length Then
-                g0.Add(f0.Substring(i0))
+            If fragmentEnd + 1 < normalizedFormat.Length Then
+                fragments.Add(normalizedFormat.Substring(fragmentEnd))
             End If
 
-            ' pix0 is where the current value starts in t0 and idx0 the same place in commandText.
-            ' sip0 is the parameter whose value starts there, and beg0 the first fragment the loop
-            ' looks for.
-            beg0 = 0
-            idx0 = 0
-            pix0 = 0
-            sip0 = 0
+            ' valueStart is where the current value starts in normalizedText and commandValueStart
+            ' the same place in commandText. currentParameter is the parameter whose value starts
+            ' there, and firstFragment the first fragment the loop looks for.
+            firstFragment = 0
+            commandValueStart = 0
+            valueStart = 0
+            currentParameter = 0
 
             ' A fragment ending in '=' may have been rendered as 'IS', e.g. 'where p1 = ' against
             ' 'where p1 IS NULL'. The value then starts after 'IS' and the character after it,
-            ' which is why pix0 is the fragment length plus one (11 + 1 = 12).
-            If g0(0).Length > 0 AndAlso
-               Not t0.StartsWith(g0(0)) Then
+            ' which is why valueStart is the fragment length plus one (11 + 1 = 12).
+            If fragments(0).Length > 0 AndAlso
+               Not normalizedText.StartsWith(fragments(0)) Then
 
-                Dim snipt As String = g0(0)
+                Dim snipt As String = fragments(0)
                 If CoreParser.GetRemovedEqualSign(snipt) AndAlso
-                   t0.StartsWith(snipt) AndAlso
-                   snipt.Length + 2 < t0.Length AndAlso
-                   String.Equals(t0.Substring(snipt.Length, 2), "IS", StringComparison.OrdinalIgnoreCase) Then
+                   normalizedText.StartsWith(snipt) AndAlso
+                   snipt.Length + 2 < normalizedText.Length AndAlso
+                   String.Equals(normalizedText.Substring(snipt.Length, 2), "IS", StringComparison.OrdinalIgnoreCase) Then
 
-                    beg0 = 1
-                    pix0 = g0(0).Length + 1
+                    firstFragment = 1
+                    valueStart = fragments(0).Length + 1
                     ' FindFragmentLength turns a length in normalized text into the matching
                     ' length in commandText.
-                    idx0 = CoreParser.FindFragmentLength(commandText, 0, pix0)
+                    commandValueStart = CoreParser.FindFragmentLength(commandText, 0, valueStart)
                 End If
             End If
 
             ' When the text does not start with the first fragment, the leading parameters are
-            ' absent. The first later fragment found in t0 sets where reading resumes, and its
+            ' absent. The first later fragment found in normalizedText sets where reading resumes, and its
             ' parameter becomes the current one. If none is found, nothing is extracted.
-            If idx0 <= 0 Then
-                If g0(0).Length > 0 AndAlso
-                   Not t0.StartsWith(g0(0)) Then
+            If commandValueStart <= 0 Then
+                If fragments(0).Length > 0 AndAlso
+                   Not normalizedText.StartsWith(fragments(0)) Then
 
                     Dim idx As Integer = -1
 
-                    For di As Integer = 1 To g0.Count - 1
-                        Dim snipt As String = g0(di)
+                    For di As Integer = 1 To fragments.Count - 1
+                        Dim snipt As String = fragments(di)
 
-                        idx = t0.IndexOf(snipt, pix0, StringComparison.Ordinal)
+                        idx = normalizedText.IndexOf(snipt, valueStart, StringComparison.Ordinal)
                         ' A fragment starting with ',' or '&' is retried without that separator,
                         ' e.g. ', p2 = ' as ' p2 = '.
                         If idx < 0 AndAlso
                            CoreParser.GetRemovedCommaFragment(snipt) Then
 
-                            idx = t0.IndexOf(snipt, pix0, StringComparison.Ordinal)
+                            idx = normalizedText.IndexOf(snipt, valueStart, StringComparison.Ordinal)
                         End If
 
                         If idx >= 0 Then
-                            pix0 = idx + snipt.Length
-                            idx0 = CoreParser.FindFragmentLength(commandText, 0, pix0)
-                            beg0 = di + 1
-                            sip0 = di
+                            valueStart = idx + snipt.Length
+                            commandValueStart = CoreParser.FindFragmentLength(commandText, 0, valueStart)
+                            firstFragment = di + 1
+                            currentParameter = di
                             Exit For
                         End If
                     Next
@@ -357,24 +357,24 @@ Namespace SqlHelper.Core
                         Return
                     End If
 
-                ElseIf g0(0).Length > 0 Then
-                    beg0 = 1
-                    pix0 = g0(0).Length
-                    idx0 = CoreParser.FindFragmentLength(commandText, 0, pix0)
+                ElseIf fragments(0).Length > 0 Then
+                    firstFragment = 1
+                    valueStart = fragments(0).Length
+                    commandValueStart = CoreParser.FindFragmentLength(commandText, 0, valueStart)
                 End If
             End If
 
-            For i As Integer = beg0 To g0.Count - 1
+            For i As Integer = firstFragment To fragments.Count - 1
 
                 Dim snipt As String
                 Dim j As Integer
 
-                snipt = g0(i)
+                snipt = fragments(i)
                 If snipt.Length = 0 Then
                     Continue For ' maybe last parameter
                 End If
 
-                j = t0.IndexOf(snipt, pix0, StringComparison.Ordinal)
+                j = normalizedText.IndexOf(snipt, valueStart, StringComparison.Ordinal)
                 ' The fragment may appear with 'IS' in place of its trailing '='; see the example
                 ' below.
                 If j < 0 Then
@@ -386,18 +386,18 @@ Namespace SqlHelper.Core
 
                     If snipt2.Length = 0 Then
                         ' A fragment that was only '=' is matched at the current position.
-                        j = pix0 ' end of snipt2
+                        j = valueStart ' end of snipt2
 
                     Else
-                        j = t0.IndexOf(snipt2, pix0, StringComparison.Ordinal)
+                        j = normalizedText.IndexOf(snipt2, valueStart, StringComparison.Ordinal)
                     End If
 
-                    If j < 0 OrElse Not CoreParser.StartsWithIs(t0, j + snipt2.Length) Then
+                    If j < 0 OrElse Not CoreParser.StartsWithIs(normalizedText, j + snipt2.Length) Then
                         Continue For
                     End If
 
                     snipt = snipt.Remove(snipt2.Length, 1).
-                                         Insert(snipt2.Length, t0.Substring(j + snipt2.Length, 2))
+                                         Insert(snipt2.Length, normalizedText.Substring(j + snipt2.Length, 2))
                     ' base:   {p1 =} and p2 = ~
                     ' remove: {p1 } and p2 = ~
                     ' insert: {p1 IS} and p2 = ~
@@ -408,10 +408,10 @@ Namespace SqlHelper.Core
                 ' A value that opens with a quote, optionally as N', and is still open at j may
                 ' contain the fragment text. The fragment is then searched again after the closing
                 ' quote.
-                If CoreParser.IsOpenedQuote(t0, pix0, quoBegIdx) AndAlso
+                If CoreParser.IsOpenedQuote(normalizedText, valueStart, quoBegIdx) AndAlso
                    quoBegIdx >= 0 Then
 
-                    j = t0.IndexOf(snipt, quoBegIdx, StringComparison.Ordinal)
+                    j = normalizedText.IndexOf(snipt, quoBegIdx, StringComparison.Ordinal)
                     If j < 0 Then Continue For
                 End If
 
@@ -420,31 +420,31 @@ Namespace SqlHelper.Core
                 Dim ix As Integer
 
                 ' val is measured in normalized text only to get its original length jc.
-                val = t0.Substring(pix0, j - pix0)
-                jc = CoreParser.FindFragmentLength(commandText, idx0, val.Length)
-                '  = FindFragmentLength(commandText, idx0, j - pix0)
+                val = normalizedText.Substring(valueStart, j - valueStart)
+                jc = CoreParser.FindFragmentLength(commandText, commandValueStart, val.Length)
+                '  = FindFragmentLength(commandText, commandValueStart, j - valueStart)
 
                 If i > 0 Then
                     ' The value ends where this fragment starts and belongs to the current
                     ' parameter; the next value belongs to parameter i. A fragment that is not
                     ' found is skipped, so the current value runs on to the next fragment found.
-                    values(k0(sip0)) = valueConverter.Invoke(commandText.Substring(idx0, jc))
-                    sip0 = i
+                    values(parameterNames(currentParameter)) = valueConverter.Invoke(commandText.Substring(commandValueStart, jc))
+                    currentParameter = i
                 End If
 
-                ' Move idx0 past the value and the fragment in original text, keeping it in step
-                ' with pix0.
-                idx0 += jc
-                ix = CoreParser.FindFragmentLength(commandText, idx0, snipt.Length)
-                idx0 += ix
+                ' Move commandValueStart past the value and the fragment in original text, keeping it in step
+                ' with valueStart.
+                commandValueStart += jc
+                ix = CoreParser.FindFragmentLength(commandText, commandValueStart, snipt.Length)
+                commandValueStart += ix
 
-                pix0 = j + snipt.Length
+                valueStart = j + snipt.Length
             Next
 
             ' The current parameter takes the rest of the original text, but only when at least
             ' two characters are left.
-            If idx0 + 1 < commandText.Length Then
-                values(k0(sip0)) = valueConverter.Invoke(commandText.Substring(idx0))
+            If commandValueStart + 1 < commandText.Length Then
+                values(parameterNames(currentParameter)) = valueConverter.Invoke(commandText.Substring(commandValueStart))
             End If
 
             Return
