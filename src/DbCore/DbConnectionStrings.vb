@@ -447,7 +447,7 @@ Namespace DbCore
             End If
         End Function
 
-        Friend Shared Function IntergatedSecurity(connectionString As String) As Boolean
+        Friend Shared Function IntegratedSecurity(connectionString As String) As Boolean
             ' No connection string at all is taken as integrated security. A string without either
             ' term is not.
             If String.IsNullOrEmpty(connectionString) Then

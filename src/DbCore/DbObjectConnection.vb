@@ -533,7 +533,7 @@ Namespace DbCore
             ' Nothing under Windows authentication, which the reset left in place.
             If Not authSet Then
                 If _Provider.Server.IsIntegratedSecuritySupported Then
-                    If DbConnectionStrings.IntergatedSecurity(connectionString) OrElse (_Provider.Server.IsIntegratedSecurityByDefault AndAlso String.IsNullOrEmpty(_UserName) AndAlso String.IsNullOrEmpty(_Password)) Then
+                    If DbConnectionStrings.IntegratedSecurity(connectionString) OrElse (_Provider.Server.IsIntegratedSecurityByDefault AndAlso String.IsNullOrEmpty(_UserName) AndAlso String.IsNullOrEmpty(_Password)) Then
                         Authentication = AuthenticationType.WindowsAuthentication
                     Else
                         Authentication = AuthenticationType.SqlPassword

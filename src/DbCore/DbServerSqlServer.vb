@@ -260,12 +260,12 @@ Namespace DbCore
             If isExcelPlatform Then rowVersionType.ExcelDataType = rowVersionType.Clone("CONVERT(char(18),CONVERT(binary(8),[{0}]),1) AS [{0}]")
 
             DataTypes.AddDataType("hierarchyid", DbExcelType.String, DbTypeEx.Binary, "{0}", "CAST([{0}] AS varchar(892)) AS [{0}]", False, "'{0}'", Nothing)
-            Dim geoType = DataTypes.AddDataType("geography", DbExcelType.String, DbTypeEx.Binary, "{0}", "[{0}].STAsText() AS [{0}]", False, "'{0}'", Nothing)
-            Dim geoTypeddd = DataTypes.AddDataType("geometry", DbExcelType.String, DbTypeEx.Binary, "{0}", "[{0}].STAsText() AS [{0}]", False, "'{0}'", Nothing)
+            Dim geographyType = DataTypes.AddDataType("geography", DbExcelType.String, DbTypeEx.Binary, "{0}", "[{0}].STAsText() AS [{0}]", False, "'{0}'", Nothing)
+            Dim geometryType = DataTypes.AddDataType("geometry", DbExcelType.String, DbTypeEx.Binary, "{0}", "[{0}].STAsText() AS [{0}]", False, "'{0}'", Nothing)
             ' The safe forms keep the STAsText output but return it as ntext. They are set on
             ' every platform.
-            geoType.SafeDataType = geoType.Clone("CAST([{0}].STAsText() AS ntext) AS [{0}]")
-            geoTypeddd.SafeDataType = geoTypeddd.Clone("CAST([{0}].STAsText() AS ntext) AS [{0}]")
+            geographyType.SafeDataType = geographyType.Clone("CAST([{0}].STAsText() AS ntext) AS [{0}]")
+            geometryType.SafeDataType = geometryType.Clone("CAST([{0}].STAsText() AS ntext) AS [{0}]")
 
             Dim imageType = DataTypes.AddDataType("image", DbExcelType.Image, DbTypeEx.Image, "{0}", "[{0}]", False, "0x{0}", Nothing)
             Dim binaryType = DataTypes.AddDataType("binary", DbExcelType.Binary, DbTypeEx.Binary, "{0}({1})", "[{0}]", False, "0x{0}", Nothing)

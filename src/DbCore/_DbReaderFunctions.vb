@@ -38,7 +38,7 @@ Namespace DbCore
 		''' through the protected properties.
 		''' </summary>
 		Friend Sub New()
-			InitializeFunctionDictinaries()
+			InitializeFunctionDictionaries()
 
 		End Sub
 
@@ -64,7 +64,7 @@ Namespace DbCore
 		''' <summary>
 		''' Initialization of the dictionaries with the binding of the data types with Value functions for reading DataReader
 		''' </summary>
-		Private Sub InitializeFunctionDictinaries()
+		Private Sub InitializeFunctionDictionaries()
 
 			ValueFunctions(GetType(String)) = AddressOf GetString
 			ValueFunctions(GetType(Date)) = AddressOf GetDateTime

@@ -146,7 +146,7 @@ Partial Friend NotInheritable Class DataCleaner
     End Function
 
     '''<exclude/>
-    Friend Shared Function GetEmptyValues2() As ISet(Of String)
+    Friend Shared Function GetEmptyValues() As ISet(Of String)
         ' Returns a new set with the same entries as EmptyValues, so the caller can change it
         ' without touching the shared set.
         Return New HashSet(Of String) From {"--", "-", "N/A", "null", "n.a."}
@@ -578,10 +578,10 @@ Partial Friend NotInheritable Class DataCleaner
                 ' Only the first character of the preferred format is compared, ignoring case.
                 ' "dd/MM/yyyy" picks the first surviving custom format that starts with "d"; the
                 ' one-letter standard formats ("d" is en-US month first) are names, not patterns.
-                Dim mostConveniendeFormat As String = preferredDateFormat.Substring(0, 1)
+                Dim preferredFormatLetter As String = preferredDateFormat.Substring(0, 1)
                 dateFormat = dateFormats(0)
                 For Each kvp In dateFormats
-                    If kvp.Item2.Length > 1 AndAlso String.Equals(kvp.Item2.Substring(0, 1), mostConveniendeFormat, StringComparison.OrdinalIgnoreCase) Then
+                    If kvp.Item2.Length > 1 AndAlso String.Equals(kvp.Item2.Substring(0, 1), preferredFormatLetter, StringComparison.OrdinalIgnoreCase) Then
                         dateFormat = kvp
                         Exit For
                     End If

@@ -52,8 +52,8 @@ Namespace Converters.Parsers
             End If
 
             If parserParameters IsNot Nothing Then
-                Dim delemiter As Object = Nothing
-                If parserParameters.TryGetValue("InputSeparator", delemiter) AndAlso delemiter IsNot Nothing Then
+                Dim delimiter As Object = Nothing
+                If parserParameters.TryGetValue("InputSeparator", delimiter) AndAlso delimiter IsNot Nothing Then
                     Return True
                 End If
             End If

@@ -482,15 +482,15 @@ Public NotInheritable Class gsqlcmd
             Next
         End If
 
-        For Each unknowOption As String In parameters.UnknownOptions
+        For Each unknownOption As String In parameters.UnknownOptions
             ' A help option returns at once and sets exit code 1, even if an earlier unknown
             ' option had set 2.
-            If unknowOption = "?" OrElse String.Equals(unknowOption, "help", StringComparison.OrdinalIgnoreCase) Then
+            If unknownOption = "?" OrElse String.Equals(unknownOption, "help", StringComparison.OrdinalIgnoreCase) Then
                 gsqlcmd.ShowHelp(1)
                 Environment.ExitCode = 1
                 Return False
             Else
-                Console.WriteLine(My.Resources.UnknownOption, unknowOption)
+                Console.WriteLine(My.Resources.UnknownOption, unknownOption)
                 Environment.ExitCode = 2
             End If
         Next
