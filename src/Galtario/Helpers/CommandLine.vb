@@ -873,7 +873,7 @@ Friend Class CommandLine
         End If
 
         ' It it is a regular file. If we lost encoding, take it from file
-        ' If it is not possible to find encoding, System.Text.Default (ANSI) is the fallback
+        ' If it is not possible to find encoding, Encoding.Default (UTF-8 on .NET) is the fallback
 
         If fileEncoding Is Nothing Then
 
