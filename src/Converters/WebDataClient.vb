@@ -116,8 +116,7 @@ Namespace Converters
                 ' Only HTML content is cleaned. If cleaning throws, the original content is kept.
                 If d.CleanHtml AndAlso hasCrossTab Then
                     Try
-                        Dim adjContent As String = Galtario.Data.Converters.Parsers.HtmlCleaner.GetPageHtml(d.Content)
-                        d.Content = adjContent
+                        d.Content = Galtario.Data.Converters.Parsers.HtmlCleaner.GetPageHtml(d.Content)
                     Catch ex As Exception
                     End Try
                 End If

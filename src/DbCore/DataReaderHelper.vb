@@ -114,8 +114,7 @@ Friend NotInheritable Class DataReaderHelper
 
         Dim readerValue As Object = reader.GetValue(ordinal)
         If TypeOf (readerValue) Is TimeSpan Then
-            Dim timeSpanValue As TimeSpan = CType(readerValue, TimeSpan)
-            Return timeSpanValue
+            Return CType(readerValue, TimeSpan)
 
         Else
             Dim dateTimeValue As DateTime

@@ -489,8 +489,7 @@ Namespace DbCore
                     End If
                 Next
                 If specificBuilder.Length > 0 Then
-                    Dim specificOptions = specificBuilder.ToString()
-                    Specific = specificOptions
+                    Specific = specificBuilder.ToString()
                 End If
 
                 ' Encrypt and Trust are re-read from the raw string, overriding whatever the loop

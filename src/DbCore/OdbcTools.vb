@@ -78,8 +78,7 @@ Namespace DbCore
         End Function
 
         Friend Shared Function DsnUserName(dsnName As String) As String
-            Dim val As String = DsnProperty(dsnName, New String() {"UID", "User ID", "UserID", "UserName", "LastUser", "User"})
-            Return val
+            Return DsnProperty(dsnName, New String() {"UID", "User ID", "UserID", "UserName", "LastUser", "User"})
         End Function
 
         ''' <summary>

@@ -271,7 +271,7 @@ Namespace QueryBuilders
                 ' not Nothing here. Its contents are moved into the new file.
                 If OutputStream Is Nothing Then
                     CreateOutputStream()
-                    OutputStream.Write(CType(TotalQuery.ToString(), String))
+                    OutputStream.Write(TotalQuery.ToString())
                     'Delete the Total Query (open without a file)
                     TotalQuery = Nothing
                 End If

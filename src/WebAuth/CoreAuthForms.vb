@@ -120,7 +120,7 @@ Namespace WebAuth
 				location = uriLocation.LocalPath
 			End If
 
-			Dim parts() As String = uri.LocalPath.ToString.Substring(1).Split("/"c)
+			Dim parts() As String = uri.LocalPath.Substring(1).Split("/"c)
 			Dim partsLocation() As String = location.Substring(1).Split("/"c)
 			For i As Integer = 0 To (If(parts.Length < partsLocation.Length, parts.Length, partsLocation.Length) - 1)
 				If Not String.Equals(parts(i), partsLocation(i), StringComparison.OrdinalIgnoreCase) Then

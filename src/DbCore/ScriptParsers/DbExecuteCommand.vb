@@ -24,8 +24,8 @@ Namespace DbCore.ScriptParsers
 		''' </summary>
 		Friend Shared Sub FixCommandText(ByRef commandText As String)
 			Dim sql = commandText
-			If String.IsNullOrEmpty(sql) OrElse sql.Length < (CStr("SELECT").Length + 2) Then Return
-			Dim endOfSelect = CStr("SELECT").Length
+			If String.IsNullOrEmpty(sql) OrElse sql.Length < ("SELECT".Length + 2) Then Return
+			Dim endOfSelect = "SELECT".Length
 			If (sql(endOfSelect) = Chr(13) OrElse sql(endOfSelect) = Chr(10)) AndAlso sql.StartsWith("SELECT", StringComparison.OrdinalIgnoreCase) Then commandText = sql.Insert(endOfSelect, " ")
 		End Sub
 

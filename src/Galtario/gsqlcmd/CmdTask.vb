@@ -268,7 +268,7 @@ Class CmdTask
             ' Every column, recognized or not, goes into CommandValues under its own name so it
             ' can fill placeholders; DBNull becomes Nothing.
             For index = 0 To reader.FieldCount - 1
-                item.CommandValues(DirectCast(reader.GetName(index), String)) = If(reader.IsDBNull(index), Nothing, reader.Item(index))
+                item.CommandValues(reader.GetName(index)) = If(reader.IsDBNull(index), Nothing, reader.Item(index))
             Next
 
             result.Add(item)
