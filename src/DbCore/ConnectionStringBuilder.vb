@@ -69,7 +69,7 @@ Friend NotInheritable Class ConnectionStringBuilder
     fileName As String, userName As String, password As String, specific As String, encrypt As Boolean, trust As Boolean) As String
 
     ' A zero or Unknown class type yields Nothing, and callers pass that result straight through.
-    If provider Is Nothing OrElse provider.ProviderClassType = 0 OrElse provider.ProviderClassType = DbProviderClassType.Unknown Then
+    If provider Is Nothing OrElse provider.ProviderClassType = DbProviderClassType.NotInitialized OrElse provider.ProviderClassType = DbProviderClassType.Unknown Then
       Return Nothing
     End If
 

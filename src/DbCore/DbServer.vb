@@ -456,7 +456,7 @@ Namespace DbCore
             Get
                 ' Both Unknown and the zero value, named NotInitialized in ServerTypeNames, count
                 ' as not savable.
-                Return _ServerType <> DbServerType.Unknown AndAlso CInt(_ServerType) <> 0
+                Return _ServerType <> DbServerType.Unknown AndAlso _ServerType <> DbServerType.NotInitialized
             End Get
         End Property
 
