@@ -1,8 +1,6 @@
 Option Strict On
 Imports System.Globalization
-Imports System.Xml
 Imports System.Linq
-Imports System.IO
 
 Namespace Converters.Parsers
 
