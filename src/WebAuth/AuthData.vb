@@ -203,7 +203,7 @@ Namespace WebAuth
 
 		''' <summary>
 		''' A present key holding Nothing becomes null. Everything else is written between quotes as
-		''' its text, with no escaping.
+		''' its text, escaped as JSON.
 		''' </summary>
 		Friend Shared Function SerializeToJson(Of T)(ByVal values As IDictionary(Of String, Object), ByVal fields As IList(Of T)) As String
 			Dim result As New StringBuilder()
@@ -221,9 +221,8 @@ Namespace WebAuth
 					ElseIf TypeOf value Is IList(Of String) Then
 						result.Append("["c)
 						For Each data As String In DirectCast(value, IList(Of String))
-							result.Append(""""c)
-							result.Append(data)
-							result.Append(""",")
+							result.Append(JsonValueFormatter.JsonEncode(data))
+							result.Append(","c)
 						Next
 						' Drops the comma after the last item. An empty list ends in "[" and
 						' becomes [].
@@ -232,9 +231,7 @@ Namespace WebAuth
 						End If
 						result.Append("]"c)
 					Else
-						result.Append(""""c)
-						result.Append(value)
-						result.Append(""""c)
+						result.Append(JsonValueFormatter.JsonEncode(value.ToString()))
 					End If
 					separator = ","c
 				End If
@@ -295,8 +292,13 @@ Namespace WebAuth
 						Continue Do
 					Case """"c
 						n2 = contents.IndexOf(""""c, index + 1)
+						' A quote after an odd run of backslashes is escaped and belongs to the value.
+						Do While n2 >= 0 AndAlso contents.Substring(index + 1, n2 - index - 1).Replace("\\", "").EndsWith("\", StringComparison.Ordinal)
+							n2 = contents.IndexOf(""""c, n2 + 1)
+						Loop
 						If n2 < 0 Then Exit Do
-						values(name) = GetJsonValue(contents.Substring(index + 1, n2 - index - 1))
+						' The value is stored unescaped; an empty one is stored as Nothing.
+						values(name) = If(n2 = index + 1, Nothing, JsonHelper.UnquoteValue(contents.Substring(index + 1, n2 - index - 1)))
 						s = contents.IndexOfAny(New Char() {","c, "}"c}, n2)
 						If s < 0 Then Exit Do
 						If contents(s) = "}"c Then

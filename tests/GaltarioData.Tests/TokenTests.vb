@@ -84,6 +84,10 @@ Public Class TokenTests
         Assert.Equal(0, toFile.ExitCode)
         Assert.Equal("", toFile.Output.Trim())
         Assert.NotEqual(Field(r.Output, "access_token"), Field(File.ReadAllText(Path.Combine(folder, "token.json")), "access_token"))
+
+        ' A scope with a quote and a backslash comes back as it was asked for.
+        Dim scoped = Program.Run(folder, "get-token", OAuth2Auth() & ";get_token_body_format=grant_type=client_credentials&client_id={client_id}&client_secret={client_secret}&scope=a%22b%5Cc")
+        Assert.Equal("a""b\c", Field(scoped.Output, "scope"))
     End Sub
 
     <Fact>
