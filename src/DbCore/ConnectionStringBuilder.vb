@@ -44,7 +44,7 @@ Friend NotInheritable Class ConnectionStringBuilder
     ' Detection is by substring, and this test runs first. A string containing both "Provider="
     ' and "Driver=" therefore gets the OLEDB prefix.
     If result.IndexOf("Provider=", StringComparison.OrdinalIgnoreCase) >= 0 Then
-      If result.IndexOf("", StringComparison.OrdinalIgnoreCase) < 0 Then
+      If result.IndexOf("Persist Security Info", StringComparison.OrdinalIgnoreCase) < 0 Then
         Return "OLEDB;" & result & ";Persist Security Info=True"
       Else
         Return "OLEDB;" & result
