@@ -278,6 +278,7 @@ Namespace QueryBuilders
 
             For Each field As DbQueryBuilderField In fields
                 If field.IsSkipField Then Continue For
+                Dim isLongText As Boolean = False
                 If field.TableColumn < 0 Then
                     If field.TableColumn = -2 Then
                         value = DbSqlValueHelper.FormatSqlValue(tableRow - 1, field.DataTypeProperties, True)
@@ -290,10 +291,10 @@ Namespace QueryBuilders
                     Else
                         cellData = tableData(tableRow, field.TableColumn)
                     End If
-                    If IsLongTextValue(cellData) Then
-                        ' Ignore long text
-                        Continue For
-                    End If
+                    ' Long text is selected as NULL, as the template lists every column, and is
+                    ' not updated.
+                    isLongText = IsLongTextValue(cellData)
+                    If isLongText Then cellData = Nothing
                     If cellData Is Nothing AndAlso field.IsInsertGuid Then
                         ' Only empty cells get a fresh GUID; supplied keys are kept.
                         cellData = Guid.NewGuid
@@ -308,8 +309,8 @@ Namespace QueryBuilders
                 Dim isNull As Boolean = String.Equals(value, "NULL", StringComparison.Ordinal)
                 If field.IsRequired AndAlso isNull Then Return
                 ' Without the outer SELECT every insert column is listed. With it, NULLs of
-                ' non-nullable columns are dropped so their defaults apply.
-                If field.IsInsertField AndAlso (Not generateSource OrElse Not isNull OrElse field.IsNullable) Then
+                ' non-nullable columns and long text are dropped so their defaults apply.
+                If field.IsInsertField AndAlso (Not generateSource OrElse Not isNull OrElse field.IsNullable AndAlso Not isLongText) Then
                     If sbInsertFields.Length > 0 Then sbInsertFields.Append(", ")
                     sbInsertFields.Append(field.SqlName)
                     If sbInsertValues.Length > 0 Then sbInsertValues.Append(", ")
@@ -331,14 +332,16 @@ Namespace QueryBuilders
                     If sbUpdateWhere.Length > 0 Then sbUpdateWhere.Append(" AND ")
                     If isNull Then
                         sbUpdateWhere.AppendFormat("t.{0} IS NULL AND s.{0} IS NULL", field.SqlName)
+                        ' No target row holds a NULL identity, so it serves as the key as well.
+                        If tableKey Is Nothing AndAlso field.IsIdentity Then tableKey = field.SqlName
                     Else
                         sbUpdateWhere.AppendFormat("t.{0} = s.{0}", field.SqlName)
-                        ' The anti-join key is the first key with a non-NULL value, so t.{4} IS
-                        ' NULL tests a column the join actually compared.
+                        ' The anti-join key is the first key with a non-NULL value or a NULL
+                        ' identity, so t.{4} IS NULL tests a column the join actually compared.
                         If tableKey Is Nothing Then tableKey = field.SqlName
                     End If
                 End If
-                If field.IsUpdateField Then
+                If field.IsUpdateField AndAlso Not isLongText Then
                     ' NULL is never assigned to a non-nullable column.
                     If field.IsNullable OrElse Not isNull Then
                         If sbSet.Length > 0 Then sbSet.Append(", ")

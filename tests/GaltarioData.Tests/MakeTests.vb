@@ -72,8 +72,9 @@ Public Class MakeTests
         Exec(folder, db, "DROP TABLE IF EXISTS make_mrg")
         Exec(folder, db, "CREATE TABLE make_mrg (id INT NOT NULL PRIMARY KEY, qty INT NOT NULL DEFAULT 0)")
         Exec(folder, db, "INSERT INTO make_mrg (id, qty) VALUES (1, 1)")
-        ' Row 3 has nothing to update: its one update column is NULL and not nullable.
-        Csv(folder, "make_mrg.csv", "id,qty", "1,7", "3,")
+        ' Row 3 has nothing to update: its one update column is NULL and not nullable. Row 4
+        ' holds the long text marker, so its column keeps the default.
+        Csv(folder, "make_mrg.csv", "id,qty", "1,7", "3,", "4,<...>")
 
         Dim make = Program.Run(folder, "make", db, "make_mrg.csv", "-Merge")
         Assert.Equal(0, make.ExitCode)
@@ -83,7 +84,7 @@ Public Class MakeTests
         Dim import = Program.Run(folder, "import", db, "make_mrg.csv", "-Merge")
         Assert.True(import.ExitCode = 0, import.Output)
         Dim rows = Program.Run(folder, "exec", db, "SELECT id, qty FROM make_mrg ORDER BY id", "-csv").Output
-        Assert.Contains("1,7" & Environment.NewLine & "3,0", rows)
+        Assert.Contains("1,7" & Environment.NewLine & "3,0" & Environment.NewLine & "4,0", rows)
     End Sub
 
     <Fact>
