@@ -199,6 +199,7 @@ Namespace QueryBuilders
 			Dim sb As New Text.StringBuilder()
 			Dim sbPrimaryKeys As New Text.StringBuilder()
 			Dim identityFieldName As String = String.Empty
+			Dim rowGuidFieldName As String = String.Empty
 			Dim schemaName As String = If(String.IsNullOrEmpty(schema), Nothing, $"""{schema}"".")
 			If Not isTableOnly AndAlso Not isNewTable Then
 				sb.AppendLine(String.Format(Globalization.CultureInfo.InvariantCulture, "DROP TABLE {0}""{1}"";", schemaName, name))
@@ -217,10 +218,11 @@ Namespace QueryBuilders
 						sb.AppendLine(String.Format(Globalization.CultureInfo.InvariantCulture, "    ""{0}"" {1} NOT NULL,", field.FieldName, field.DataType))
 					ElseIf field.IsRowGuidCol Then
 						hasRowGuid = True
-						' Identity and ROWGUIDCOL share identityFieldName, so the sequence and
-						' trigger names follow whichever of them came last. Table "T" with
-						' identity "Id" gives sequence SQ_T_Id and trigger TR_T_Id.
-						identityFieldName = field.FieldName
+						rowGuidFieldName = field.FieldName
+						' The sequence and trigger are named after the identity, or else after
+						' the ROWGUIDCOL. Table "T" with identity "Id" gives sequence SQ_T_Id and
+						' trigger TR_T_Id.
+						If Not hasIdentity Then identityFieldName = field.FieldName
 						sb.AppendLine(String.Format(Globalization.CultureInfo.InvariantCulture, "    ""{0}"" {1} NOT NULL,", field.FieldName, field.DataType))
 					Else
 						If field.IsPrimaryKey Then
@@ -265,9 +267,9 @@ Namespace QueryBuilders
 					sb.AppendLine()
 					sb.AppendLine(String.Format(Globalization.CultureInfo.InvariantCulture, "prompt Sequence {0}""SQ_{1}_{2}"" created", schemaName, name, identityFieldName))
 				End If
-				' Oracle gets the key value from a BEFORE INSERT trigger. It is filled from the
-				' sequence or from SYS_GUID() only when the insert leaves the column null, so
-				' explicit values are kept.
+				' Oracle gets the key value from a BEFORE INSERT trigger. The identity is filled from
+				' the sequence and the ROWGUIDCOL from SYS_GUID(), each only when the insert leaves
+				' it null, so explicit values are kept.
 				If hasIdentity OrElse hasRowGuid Then
 					sb.AppendLine()
 					sb.AppendLine(
@@ -283,6 +285,11 @@ Namespace QueryBuilders
 						sb.AppendLine(String.Format(Globalization.CultureInfo.InvariantCulture, "    SELECT SYS_GUID() INTO :new.""{0}"" FROM dual;", identityFieldName))
 					End If
 					sb.AppendLine("  END IF;")
+					If hasIdentity AndAlso hasRowGuid Then
+						sb.AppendLine(String.Format(Globalization.CultureInfo.InvariantCulture, "  IF :new.""{0}"" IS NULL THEN", rowGuidFieldName))
+						sb.AppendLine(String.Format(Globalization.CultureInfo.InvariantCulture, "    SELECT SYS_GUID() INTO :new.""{0}"" FROM dual;", rowGuidFieldName))
+						sb.AppendLine("  END IF;")
+					End If
 					sb.AppendLine("END;")
 					' "/" ends the PL/SQL trigger block for SQL*Plus. Without it the following
 					' lines would be read as part of the block.
