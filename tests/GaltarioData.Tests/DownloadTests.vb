@@ -196,6 +196,14 @@ Public Class DownloadTests
             Assert.Equal(0, r.ExitCode)
             Assert.Equal("page 7", File.ReadAllText(Path.Combine(folder, "a.txt")))
             Assert.Equal(DataCsv, File.ReadAllText(Path.Combine(folder, "b.csv")))
+            ' A list may start with an empty line, or end in a lone Cr.
+            File.WriteAllText(Path.Combine(folder, "list.txt"), vbLf & server.Url & "page?p=8 c.txt" & vbLf & server.Url & "page?p=9 d.txt")
+            Assert.Equal(0, Program.Run(folder, "download", "@list.txt").ExitCode)
+            Assert.Equal("page 8", File.ReadAllText(Path.Combine(folder, "c.txt")))
+            Assert.Equal("page 9", File.ReadAllText(Path.Combine(folder, "d.txt")))
+            File.WriteAllText(Path.Combine(folder, "list.txt"), server.Url & "page?p=6 e.txt" & vbCr)
+            Assert.Equal(0, Program.Run(folder, "download", "@list.txt").ExitCode)
+            Assert.Equal("page 6", File.ReadAllText(Path.Combine(folder, "e.txt")))
 
             ' -TaskFile gives the values that fill the URL and output name of each task.
             File.WriteAllText(Path.Combine(folder, "values.csv"), "p" & vbLf & "4" & vbLf & "5" & vbLf)

@@ -305,14 +305,13 @@ Friend NotInheritable Class CmdTaskReader
         Dim delimiters = New Char() {" "c, ControlChars.Tab}
 
         ' The line ending is taken from the first break only and then used to split every line, so
-        ' "a\nb" splits on Lf, "a\r\nb" on CrLf and a lone Cr on Cr. A break at position 0 keeps
-        ' the CrLf default.
+        ' "a\nb" splits on Lf, "a\r\nb" on CrLf and a lone Cr on Cr.
         Dim endLineIndex = text.IndexOfAny(New Char() {ControlChars.Cr, ControlChars.Lf})
         Dim eol = ControlChars.CrLf
-        If endLineIndex > 0 Then
+        If endLineIndex >= 0 Then
             If text.Chars(endLineIndex) = ControlChars.Lf Then
                 eol = ControlChars.Lf
-            ElseIf text.Substring(endLineIndex + 1, 1) <> ControlChars.Lf Then
+            ElseIf endLineIndex + 1 = text.Length OrElse text.Chars(endLineIndex + 1) <> ControlChars.Lf Then
                 eol = ControlChars.Cr
             End If
         End If
