@@ -212,7 +212,8 @@ Namespace Converters
                     End If
                 End If
 
-                ' Write errors are ignored, so one failed page file does not stop the download.
+                ' A write error is kept as the status and message, as a failed request is. It does
+                ' not stop the download of later pages.
                 Try
                     IO.File.WriteAllText(parameters.OutputFileName, parameters.Content, If(parameters.OutputEncoding, Text.Encoding.UTF8))
 
@@ -220,6 +221,8 @@ Namespace Converters
                         IO.File.SetLastWriteTime(parameters.OutputFileName, parameters.LastModified)
                     End If
                 Catch ex As Exception
+                    parameters.StatusCode = CInt(WebExceptionStatus.UnknownError)
+                    parameters.Message = ex.Message
                 End Try
             End If
         End Sub

@@ -147,6 +147,9 @@ Public Class DownloadTests
                 Assert.Equal("page " & n, File.ReadAllText(Path.Combine(folder, "pg-" & n & ".txt")))
             Next
             Assert.False(File.Exists(Path.Combine(folder, "pg-4.txt")))
+            ' A page file that cannot be written shows its error.
+            r = Program.Run(folder, "download", server.Url & "page?p={$page}", "none/pg.txt", "-Pages=2")
+            Assert.Contains(Path.Combine(folder, "none"), r.Output)
         End Using
     End Sub
 
